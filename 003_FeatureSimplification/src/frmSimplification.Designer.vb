@@ -1,0 +1,52 @@
+Partial Class frmSimplification
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
+    Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LoadFeaturesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents panelControl As System.Windows.Forms.Panel
+    Friend WithEvents panelMap As System.Windows.Forms.Panel
+    Friend WithEvents mapMain As DotSpatial.Controls.Map
+    Friend WithEvents lblProgress As System.Windows.Forms.Label
+    Friend WithEvents radSelect As System.Windows.Forms.RadioButton
+    Friend WithEvents radPan As System.Windows.Forms.RadioButton
+    Friend WithEvents radZoom As System.Windows.Forms.RadioButton
+    Friend WithEvents textTolerance As System.Windows.Forms.TextBox
+    Friend WithEvents btnSimplify As System.Windows.Forms.Button
+    Friend WithEvents toolTipManager As System.Windows.Forms.ToolTip
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents lblUnits As System.Windows.Forms.Label
+    Friend WithEvents checkAutoSimplify As System.Windows.Forms.CheckBox
+    Friend WithEvents panelTrackBar As System.Windows.Forms.Panel
+    Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents panelSimplificationControls As System.Windows.Forms.Panel
+    Friend WithEvents trackTolerance As System.Windows.Forms.TrackBar
+    Friend WithEvents cmbMethod As System.Windows.Forms.ComboBox
+    Friend WithEvents radExpand As System.Windows.Forms.RadioButton
+    Friend WithEvents SaveSimplifiedFeaturesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents panelOptions As System.Windows.Forms.Panel
+    Friend WithEvents grpDisplacementMetric As System.Windows.Forms.GroupBox
+    Friend WithEvents grpAreaField As System.Windows.Forms.GroupBox
+    Friend WithEvents cmbAreaField As System.Windows.Forms.ComboBox
+    Friend WithEvents btnRemoveAngles As System.Windows.Forms.Button
+    Friend WithEvents lblMaxPoints As System.Windows.Forms.Label
+    Friend WithEvents udMaxPoints As System.Windows.Forms.NumericUpDown
+    Friend WithEvents FlowLayoutPanel1 As System.Windows.Forms.FlowLayoutPanel
+    Friend WithEvents lblMinAngle As System.Windows.Forms.Label
+    Friend WithEvents udMinAngle As System.Windows.Forms.NumericUpDown
+    Friend WithEvents ExperimentalToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents RecordRemoveAnglesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LoadSimplificationSliceToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents SaveSimplificationSliceToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents radSmoothTuticLapaine As RadioButton
+    Friend WithEvents radSmoothExpand As RadioButton
+    Friend WithEvents AutoSimplifyToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents AutoCentralizeToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents btnRestore As Button
+    Friend WithEvents lblScale As Label
+    Friend WithEvents lblPPI As Label
+    Friend WithEvents txtPPI As MaskedTextBox
+    Friend WithEvents Label3 As Label
+    Friend WithEvents txtTargetScale As MaskedTextBox
+    Friend WithEvents btnZoomToTargetScale As Button
+End Class
