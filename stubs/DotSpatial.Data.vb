@@ -691,8 +691,9 @@ Namespace DotSpatial.Data
         End Function
 
         ''' <summary>
-        ''' Writes .shp, .shx and .dbf (Boolean columns as logical fields) and, when the set has a
-        ''' projection, the .prj; files of the same name are replaced.
+        ''' Writes .shp, .shx and .dbf (Boolean columns as logical fields, names cut to the ten
+        ''' characters a dbf holds) and, when the set has a projection, the .prj; files of the same
+        ''' name are replaced.
         ''' </summary>
         Public Sub SaveAs(fileName As String, overwrite As Boolean) Implements IFeatureSet.SaveAs
             Dim feats = pFeatures.Cast(Of Feature)().ToList()
@@ -701,7 +702,7 @@ Namespace DotSpatial.Data
             Dim shpType = If(kind = FeatureType.Point, ShapeType.Point, If(kind = FeatureType.MultiPoint, ShapeType.MultiPoint,
                           If(kind = FeatureType.Line, ShapeType.PolyLine, ShapeType.Polygon)))
             Dim types = pTable.Columns.Cast(Of DataColumn).Select(Function(c) dbfType(c.DataType)).ToList()
-            Dim fields = pTable.Columns.Cast(Of DataColumn).Select(Function(c, i) DbfField.Create(c.ColumnName, types(i))).ToArray()
+            Dim fields = pTable.Columns.Cast(Of DataColumn).Select(Function(c, i) DbfField.Create(Left(c.ColumnName, 10), types(i))).ToArray()
             Dim options As New ShapefileWriterOptions(shpType, fields)
             Dim prj = Path.ChangeExtension(fileName, ".prj")
             If Projection IsNot Nothing Then

@@ -39,9 +39,9 @@ Namespace dsUtils
                         'add quotes for a String
                         geoJSON &= """" & feat.DataRow(col) & """"
                     Else
-                        Dim s As String = Str(feat.DataRow(col))
+                        Dim s As String = Str(feat.DataRow(col)).Trim
                         If IsNumeric(feat.DataRow(col)) And s.Substring(0, 1) = "." Then s = "0" & s
-                        geoJSON &= Str(s)
+                        geoJSON &= s
                     End If
                     If col IsNot lastCol Then geoJSON &= ","
                     geoJSON &= vbCrLf
