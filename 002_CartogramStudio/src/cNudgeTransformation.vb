@@ -246,7 +246,7 @@ Public Class cNudgeTransformation
                 outNodes(i) = BKGeom.followVector(chordPt1, bearingChord, distanceFromChordPt1)
             Else
                 If circleMoverType = "circle" Then
-                    outNodes(i) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.Right, fraction, centerOfCir)
+                    outNodes(i) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.clockwise, fraction, centerOfCir)
                 ElseIf circleMoverType = "sinewave" Then
                     Dim nudDist As Double = BKGeom.distance(fromPt, toPt)
                     Dim circPt = BKGeom.moveAlongLine(chordPt1, chordPt2, fraction)
@@ -262,11 +262,11 @@ Public Class cNudgeTransformation
         '_/_/_/ Move the rest of the nodes.
         For j As Integer = n + 2 To 2 * n + 2
             Dim fraction As Double = (j - (n + 1)) / (2 * n + 3 - (n + 1))
-            outNodes(j) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.Left, fraction, fromPt)
+            outNodes(j) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.ccwise, fraction, fromPt)
         Next
         For j As Integer = 2 * n + 3 To 3 * n + 3
             Dim fraction As Double = (j - (2 * n + 2)) / (3 * n + 4 - (2 * n + 2))
-            outNodes(j) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.Right, fraction, fromPt)
+            outNodes(j) = BKGeom.moveAlongCircle(chordPt1, chordPt2, eClockDir.clockwise, fraction, fromPt)
         Next
         Return outNodes
     End Function

@@ -3801,16 +3801,16 @@ Public Class cTriangularNetwork
         ' The two candidates are the neighbouring edges on the side of fromEdge that faces inDir.
         Dim relOrient As eRelativeOrientation = relativeOrientation(closestCardinalDirection(x1, y1, x2, y2), inDir)
         Select Case relOrient
-            Case eRelativeOrientation.FromAhead
+            Case eRelativeOrientation.forward
                 dirEdges.Add(forwardLeft(fromEdge))
                 dirEdges.Add(forwardRight(fromEdge))
-            Case eRelativeOrientation.FromRight
+            Case eRelativeOrientation.right
                 dirEdges.Add(forwardRight(fromEdge))
                 dirEdges.Add(backwardRight(fromEdge))
-            Case eRelativeOrientation.FromBehind
+            Case eRelativeOrientation.backward
                 dirEdges.Add(backwardRight(fromEdge))
                 dirEdges.Add(backwardLeft(fromEdge))
-            Case eRelativeOrientation.FromLeft
+            Case eRelativeOrientation.left
                 dirEdges.Add(backwardLeft(fromEdge))
                 dirEdges.Add(forwardLeft(fromEdge))
 
