@@ -60,8 +60,8 @@ Namespace Global.SpatialIndexing
         ''' <summary>
         ''' Adds a point and returns its tree position. With allowCoincident a point is added even
         ''' where one already stands (the coincidence queries rely on that); without it the position
-        ''' of the point already there comes back instead. Every caller passes True for both flags;
-        ''' none shows what a False flag2 would change, so it is not read.
+        ''' of the point already there comes back instead. Every caller passes True for both flags (one
+        ''' leaves flag2 out); none shows what a False flag2 would change, so it is not read.
         ''' </summary>
         Public Function addPoint(x As Double, y As Double, userIndex As Integer, shapeIndex As Integer, pointIndex As Integer,
                                  allowCoincident As Boolean, Optional flag2 As Boolean = True) As Integer
