@@ -540,7 +540,7 @@ Public Module cCartogramUtils
 
                 ' Boundary nodes are skipped as steps on the path, but "dest" is always allowed,
                 ' even when it lies on the boundary.
-                If excludeBoundaryNodes And C.isBoundaryNode(neighbor) Then validRoute = False
+                If excludeBoundaryNodes And C.nodeOnPolyBoundary(neighbor) Then validRoute = False
                 If neighbor = dest Then validRoute = True
 
                 If validRoute Then

@@ -285,7 +285,7 @@ Public Class cTopoBuilder
                     Dim formerCenterPointID = TIN.forwardLeft(r)
                     ' Read before r's ToNode is overwritten below; afterwards this node is the end
                     ' of newEdge, not of r.
-                    Dim formerCenterNodeID = TIN.get_ToNode(r)
+                    Dim formerCenterNodeID = TIN.ToNode(r)
 
                     'add a node at the middle coordinate
                     Dim newNodeID As Integer = TIN.addNode(newCandedges(1).X, newCandedges(1).Y, r)
@@ -294,40 +294,40 @@ Public Class cTopoBuilder
                     Dim newEdgeInFeature As New Feature(FeatureType.Line, {newCandedges(1), newCandedges(2)})
                     ' newEdge inherits r's sides, end node and forward link, so walking forward
                     ' past B continues where r used to.
-                    Dim newEdge As Integer = TIN.addEdge(newEdgeInFeature, TIN.get_LPoly(r), TIN.get_RPoly(r), newNodeID, TIN.get_ToNode(r), TIN.get_NextForward(r), r)
+                    Dim newEdge As Integer = TIN.addEdge(newEdgeInFeature, TIN.LPoly(r), TIN.RPoly(r), newNodeID, TIN.ToNode(r), TIN.NextForward(r), r)
 
                     'now r is shortened to end at the new node
                     Dim newEdgeFeature As New Feature(FeatureType.Line, {newCandedges(0), newCandedges(1)})
-                    Dim newLeft As Integer = TIN.get_LPoly(r)
-                    Dim newRight As Integer = TIN.get_RPoly(r)
-                    Dim newFrom As Integer = TIN.get_FromNode(r)
-                    Dim newTo As Integer = TIN.get_ToNode(r)
-                    Dim newnF As Integer = TIN.get_NextForward(r)
-                    Dim newnB As Integer = TIN.get_NextBackward(r)
+                    Dim newLeft As Integer = TIN.LPoly(r)
+                    Dim newRight As Integer = TIN.RPoly(r)
+                    Dim newFrom As Integer = TIN.FromNode(r)
+                    Dim newTo As Integer = TIN.ToNode(r)
+                    Dim newnF As Integer = TIN.NextForward(r)
+                    Dim newnB As Integer = TIN.NextBackward(r)
 
                     ' Removing and inserting at r keeps the edge's index, so every stored
                     ' reference to edge r still points at it.
                     edgefs.Features.RemoveAt(r)
                     edgefs.Features.Insert(r, newEdgeFeature)
-                    TIN.set_LPoly(r, newLeft)
-                    TIN.set_RPoly(r, newRight)
-                    TIN.set_FromNode(r, newFrom)
-                    TIN.set_ToNode(r, newNodeID)
+                    TIN.LPoly(r) = newLeft
+                    TIN.RPoly(r) = newRight
+                    TIN.FromNode(r) = newFrom
+                    TIN.ToNode(r) = newNodeID
                     ' r now leads straight into newEdge; its start node, sides and backward link
                     ' keep their values.
-                    TIN.set_NextForward(r, newEdge)
-                    TIN.set_NextBackward(r, newnB)
+                    TIN.NextForward(r) = newEdge
+                    TIN.NextBackward(r) = newnB
                     'also, the __nextbackward value for formerCenterPoint and the __nodeEdge value for newTo need to be reset
                     'the former center Point goes from 'r' to 'newEdge' for its neighbor.
-                    If TIN.get_NextForward(formerCenterPointID) = r Then
-                        TIN.set_NextForward(formerCenterPointID, newEdge)
-                    ElseIf TIN.get_NextBackward(formerCenterPointID) = r Then
-                        TIN.set_NextBackward(formerCenterPointID, newEdge)
+                    If TIN.NextForward(formerCenterPointID) = r Then
+                        TIN.NextForward(formerCenterPointID) = newEdge
+                    ElseIf TIN.NextBackward(formerCenterPointID) = r Then
+                        TIN.NextBackward(formerCenterPointID) = newEdge
                     Else
                         Return Nothing
                     End If
                     'set the new to node's edge to newEdge, as this is a forward edge for the node
-                    TIN.set_nodeEdge(formerCenterNodeID, newEdge)
+                    TIN.nodeEdge(formerCenterNodeID) = newEdge
 
                 Else
                     ' Only edges with two or three coordinates pass; any longer edge ends the
@@ -344,10 +344,10 @@ Public Class cTopoBuilder
         ' with a -1 side is recorded (twice if both sides are -1), and nothing is scanned if
         ' pNullPolyEdge already holds an entry.
         While TIN.pNullPolyEdge.Count = 0 And i < TIN.numEdges
-            If TIN.get_LPoly(i) = -1 Then
+            If TIN.LPoly(i) = -1 Then
                 TIN.pNullPolyEdge.Add(i)
             End If
-            If TIN.get_RPoly(i) = -1 Then
+            If TIN.RPoly(i) = -1 Then
                 TIN.pNullPolyEdge.Add(i)
             End If
             i += 1
@@ -399,10 +399,10 @@ Public Class cTopoBuilder
         ' is recorded (twice if both sides are -1), and nothing is scanned if pNullPolyEdge
         ' already holds an entry.
         While DCEL.pNullPolyEdge.Count = 0 And i < DCEL.numEdges
-            If DCEL.get_LPoly(i) = -1 Then
+            If DCEL.LPoly(i) = -1 Then
                 DCEL.pNullPolyEdge.Add(i)
             End If
-            If DCEL.get_RPoly(i) = -1 Then
+            If DCEL.RPoly(i) = -1 Then
                 DCEL.pNullPolyEdge.Add(i)
             End If
             i += 1
@@ -605,8 +605,8 @@ Public Class cTopoBuilder
         For i As Integer = 0 To DCEL.numEdges - 1
             ' Edges still carrying LPoly -1 after step 3 were met from one polygon only; keyed by
             ' end node and sorted, all edges ending at one node form a single run.
-            If DCEL.get_LPoly(i) = -1 Then
-                backwardEdgeEndAndID.Add(New TwoInts(DCEL.get_ToNode(i), i))
+            If DCEL.LPoly(i) = -1 Then
+                backwardEdgeEndAndID.Add(New TwoInts(DCEL.ToNode(i), i))
             End If
         Next
         Dim sorter As New TwoIntComparer
@@ -624,7 +624,7 @@ Public Class cTopoBuilder
         Dim edgeID As Integer
         For Each backDE As TwoInts In backwardEdgeEndAndID
             edgeID = backDE.OtherIntValue
-            startOfEdge = DCEL.get_FromNode(edgeID)
+            startOfEdge = DCEL.FromNode(edgeID)
             ' Position of the last listed edge that ends where this edge starts.
             lastIndexOfStartNode = sortIndex.LastIndexOf(startOfEdge)
             startOfLastEdge = backwardEdgeEndAndID(lastIndexOfStartNode).OtherIntValue
@@ -659,7 +659,7 @@ Public Class cTopoBuilder
                 End If
             End If
             ' This edge's NextBackward becomes the chosen edge ending at its start node.
-            DCEL.set_NextBackward(backDE.OtherIntValue, backwardEdgeEndAndID(lastIndexOfStartNode).OtherIntValue)
+            DCEL.NextBackward(backDE.OtherIntValue) = backwardEdgeEndAndID(lastIndexOfStartNode).OtherIntValue
         Next
     End Sub
 
@@ -753,7 +753,7 @@ Public Class cTopoBuilder
 
                     If edgeExists(startID, nodeEdges(startID), newNextC.X, newNextC.Y, DCEL, firstEdgeMadeForPart(groupCount)) = True Then
                         'the edge will have already been created in this direction
-                        DCEL.set_LPoly(firstEdgeMadeForPart(groupCount), ptInfo(thisID).ShpID)
+                        DCEL.LPoly(firstEdgeMadeForPart(groupCount)) = ptInfo(thisID).ShpID
                         edgeEndIsLPoly(groupCount) = True
 
                     Else
@@ -785,8 +785,8 @@ Public Class cTopoBuilder
                         'For the edge that starts at StartID, need to make sure it's added to startID's list of edges so that it can be checked for edge dupes.
                         nodeEdges(startID).Add(firstEdgeMadeForPart(groupCount))
                         nodeEdges(endID).Add(firstEdgeMadeForPart(groupCount))
-                        DCEL.set_nodeEdge(startID, firstEdgeMadeForPart(groupCount))
-                        DCEL.set_nodeEdge(endID, firstEdgeMadeForPart(groupCount))
+                        DCEL.nodeEdge(startID) = firstEdgeMadeForPart(groupCount)
+                        DCEL.nodeEdge(endID) = firstEdgeMadeForPart(groupCount)
 
                         edgeEndIsLPoly(groupCount) = False
                     End If
@@ -823,9 +823,9 @@ Public Class cTopoBuilder
 
                     'ip1 is the next backward edge for whichpair
                     If edgeEndIsLPoly(ip) Then
-                        DCEL.set_NextBackward(firstEdgeMadeForPart(ip), firstEdgeMadeForPart(whichPair))
+                        DCEL.NextBackward(firstEdgeMadeForPart(ip)) = firstEdgeMadeForPart(whichPair)
                     Else
-                        DCEL.set_NextForward(firstEdgeMadeForPart(ip), firstEdgeMadeForPart(whichPair))
+                        DCEL.NextForward(firstEdgeMadeForPart(ip)) = firstEdgeMadeForPart(whichPair)
                     End If
                 Next
 
@@ -844,7 +844,7 @@ Public Class cTopoBuilder
             Dim earlyEdge As Feature = DCEL.edgeFS.GetFeature(earlyEdgeID)
 
             'make sure this edge starts at NodeID
-            If DCEL.get_FromNode(earlyEdgeID) = nodeID Then
+            If DCEL.FromNode(earlyEdgeID) = nodeID Then
                 Dim adjacentCoord As Coordinate = earlyEdge.Coordinates.Item(1)
                 If adjacentCoord.X = adjacentPointX And adjacentCoord.Y = adjacentPointY Then
                     'the only interesting case is when equal (done):  in this case, you can pass these earlyEdgeID, pointlistA, and pointListB as the 'duplicate' edge and tell the 'forward' and 'backward' direction to store the full edge there.
@@ -853,7 +853,7 @@ Public Class cTopoBuilder
                     duplicateEdgeID = earlyEdgeID
                 End If
             End If
-            If DCEL.get_ToNode(earlyEdgeID) = nodeID Then
+            If DCEL.ToNode(earlyEdgeID) = nodeID Then
                 'make sure this edge ends at NodeID
                 'if this edge is the same edgestep as 'earlyEdgeID', then the coordinates at the points must be the same.
                 Dim adjacentCoord As Coordinate = earlyEdge.Coordinates.Item(earlyEdge.NumPoints - 2)
@@ -1096,7 +1096,7 @@ Public Class cTopoBuilder
             pastEdgeID = tempEdgeID
             tempEdgeID = nextEdgeCCWaroundNode(nodeID, tempEdgeID, DCEL)
             If Not (tempEdgeID = -1) Then
-                If (DCEL.get_ToNode(tempEdgeID) = nodeID) AndAlso (DCEL.get_FromNode(tempEdgeID) = nodeID) Then
+                If (DCEL.ToNode(tempEdgeID) = nodeID) AndAlso (DCEL.FromNode(tempEdgeID) = nodeID) Then
                     'reset temp and past edges to before adjustment
                     'this only happens when there are >=2 branching edges from one node
                     pastEdgeID = tempEdgeID
@@ -1116,10 +1116,10 @@ Public Class cTopoBuilder
     Private Function nextEdgeCCWaroundNode(ByVal nodeID As Integer, ByVal edgeID As Integer, ByVal DCEL As DoublyConnectedEdgeList) As Integer
         ' ToNode is tested first, so an edge with both ends at the node always follows
         ' NextForward.
-        If DCEL.get_ToNode(edgeID) = nodeID Then
-            Return DCEL.get_NextForward(edgeID)
-        ElseIf DCEL.get_FromNode(edgeID) = nodeID Then
-            Return DCEL.get_NextBackward(edgeID)
+        If DCEL.ToNode(edgeID) = nodeID Then
+            Return DCEL.NextForward(edgeID)
+        ElseIf DCEL.FromNode(edgeID) = nodeID Then
+            Return DCEL.NextBackward(edgeID)
         Else
             Return -1
         End If

@@ -239,34 +239,34 @@ Public Class cTriangularNetwork
 
         ' Fix the forward/back references for the inside edges
         ' First edge
-        set_NextBackward(newEdgeID(0), newEdgeID(2))
+        NextBackward(newEdgeID(0)) = newEdgeID(2)
         ' The backward links left as -1 at creation are closed here. The three spokes then link
         ' backward in a ring: 0 to 2, 1 to 0 and 2 to 1.
-        set_NextBackward(newEdgeID(1), newEdgeID(0))
+        NextBackward(newEdgeID(1)) = newEdgeID(0)
         ' Second edge
-        If get_RPoly(triEdgeIDs(0)) = TriID Then
+        If RPoly(triEdgeIDs(0)) = TriID Then
             ' Each original edge may be stored either way round relative to TriID, so the link and
             ' polygon on the side that faced TriID are the ones changed. Edge 0 stays with TriID
             ' and only gets a new link.
-            set_NextForward(triEdgeIDs(0), newEdgeID(1))
+            NextForward(triEdgeIDs(0)) = newEdgeID(1)
         Else
-            set_NextBackward(triEdgeIDs(0), newEdgeID(1))
+            NextBackward(triEdgeIDs(0)) = newEdgeID(1)
         End If
         ' third edge
-        If get_RPoly(triEdgeIDs(1)) = TriID Then
-            set_NextForward(triEdgeIDs(1), newEdgeID(2))
-            set_RPoly(triEdgeIDs(1), newTriID(1))
+        If RPoly(triEdgeIDs(1)) = TriID Then
+            NextForward(triEdgeIDs(1)) = newEdgeID(2)
+            RPoly(triEdgeIDs(1)) = newTriID(1)
         Else
-            set_NextBackward(triEdgeIDs(1), newEdgeID(2))
-            set_LPoly(triEdgeIDs(1), newTriID(1))
+            NextBackward(triEdgeIDs(1)) = newEdgeID(2)
+            LPoly(triEdgeIDs(1)) = newTriID(1)
         End If
         ' First edge
-        If get_RPoly(triEdgeIDs(2)) = TriID Then
-            set_NextForward(triEdgeIDs(2), newEdgeID(0))
-            set_RPoly(triEdgeIDs(2), newTriID(2))
+        If RPoly(triEdgeIDs(2)) = TriID Then
+            NextForward(triEdgeIDs(2)) = newEdgeID(0)
+            RPoly(triEdgeIDs(2)) = newTriID(2)
         Else
-            set_NextBackward(triEdgeIDs(2), newEdgeID(0))
-            set_LPoly(triEdgeIDs(2), newTriID(2))
+            NextBackward(triEdgeIDs(2)) = newEdgeID(0)
+            LPoly(triEdgeIDs(2)) = newTriID(2)
         End If
 
 
@@ -285,10 +285,10 @@ Public Class cTriangularNetwork
     Public Overridable Sub insertPointOnConvexHull(ptX As Double, ptY As Double, HullEdge As Integer, Optional makeDelauney As Boolean = True)
         ' This sub is only called if we know that (ptX, ptY) falls on an edge segment on the convex hull of the TIN
         Dim LinkTriID As Integer
-        If get_RPoly(HullEdge) <> -1 Then
-            LinkTriID = get_RPoly(HullEdge)
-        ElseIf get_LPoly(HullEdge) <> -1 Then
-            LinkTriID = get_LPoly(HullEdge)
+        If RPoly(HullEdge) <> -1 Then
+            LinkTriID = RPoly(HullEdge)
+        ElseIf LPoly(HullEdge) <> -1 Then
+            LinkTriID = LPoly(HullEdge)
         Else
             MsgBox("cTriangularNetwork.insertPointOnConvexHull called with edge off convex hull.")
         End If
@@ -306,47 +306,47 @@ Public Class cTriangularNetwork
         ' left, middleTri is on the right and the edge is read from-to. Otherwise the from and to
         ' nodes and the forward and backward links trade places, so the rest of the method can
         ' treat both cases alike.
-        If get_LPoly(HullEdge) = -1 Then
-            middleTri = get_RPoly(HullEdge)
+        If LPoly(HullEdge) = -1 Then
+            middleTri = RPoly(HullEdge)
         Else
-            middleTri = get_LPoly(HullEdge)
+            middleTri = LPoly(HullEdge)
         End If
 
-        If get_LPoly(HullEdge) = -1 Then
-            outerNode = get_ToNode(HullEdge)
+        If LPoly(HullEdge) = -1 Then
+            outerNode = ToNode(HullEdge)
         Else
-            outerNode = get_FromNode(HullEdge)
+            outerNode = FromNode(HullEdge)
         End If
 
-        If get_LPoly(HullEdge) = -1 Then
-            hullNode = get_FromNode(HullEdge)
+        If LPoly(HullEdge) = -1 Then
+            hullNode = FromNode(HullEdge)
         Else
-            hullNode = get_ToNode(HullEdge)
+            hullNode = ToNode(HullEdge)
         End If
 
         Dim hullSpokeRight As Integer
-        If get_LPoly(HullEdge) = -1 Then
-            hullSpokeRight = get_NextForward(HullEdge)
+        If LPoly(HullEdge) = -1 Then
+            hullSpokeRight = NextForward(HullEdge)
         Else
-            hullSpokeRight = get_NextBackward(HullEdge)
+            hullSpokeRight = NextBackward(HullEdge)
         End If
         Dim hullSpokeBack As Integer
         Dim hullSpokeLeft As Integer
         Dim outerSpokeBack As Integer
         Dim outerSpokeFore As Integer
 
-        If get_LPoly(HullEdge) = -1 Then
-            hullSpokeLeft = get_NextBackward(HullEdge)
+        If LPoly(HullEdge) = -1 Then
+            hullSpokeLeft = NextBackward(HullEdge)
         Else
-            hullSpokeLeft = get_NextForward(HullEdge)
+            hullSpokeLeft = NextForward(HullEdge)
         End If
 
         ' hullSpokeBack is the edge that follows hullSpokeRight around hullNode2. It is
         ' middleTri's third edge, and it becomes newEdgeID2's forward link below.
-        If get_FromNode(hullSpokeRight) = outerNode Then
-            hullSpokeBack = get_NextForward(hullSpokeRight)
+        If FromNode(hullSpokeRight) = outerNode Then
+            hullSpokeBack = NextForward(hullSpokeRight)
         Else
-            hullSpokeBack = get_NextBackward(hullSpokeRight)
+            hullSpokeBack = NextBackward(hullSpokeRight)
         End If
 
         ' These are the neighbouring hull edges at outerNode and at hullNode. The one at outerNode
@@ -384,14 +384,14 @@ Public Class cTriangularNetwork
         edgeFS.GetFeature(HullEdge).Coordinates = {New Coordinate(startNodeC.X, startNodeC.Y),
                                                    New Coordinate(newNodeC.X, newNodeC.Y)}
 
-        set_edgeTopology(HullEdge,
-                         {-1, middleTri, hullNode, newNodeID, newEdgeID2, outerSpokeFore})
+        edgeTopology(HullEdge) =
+                         {-1, middleTri, hullNode, newNodeID, newEdgeID2, outerSpokeFore}
 
         ' Update the associations between this edge and shared resources
-        If get_RPoly(hullSpokeRight) = middleTri Then
-            set_RPoly(hullSpokeRight, newPolyID)
-        ElseIf get_LPoly(hullSpokeRight) = middleTri Then
-            set_LPoly(hullSpokeRight, newPolyID)
+        If RPoly(hullSpokeRight) = middleTri Then
+            RPoly(hullSpokeRight) = newPolyID
+        ElseIf LPoly(hullSpokeRight) = middleTri Then
+            LPoly(hullSpokeRight) = newPolyID
         Else
             MsgBox("Error in cTriangularNetwork.insertPointOnConvexHull")
         End If
@@ -399,31 +399,31 @@ Public Class cTriangularNetwork
         ' hullSpokeRight now bounds newPolyID, and its link that led to hullSpokeBack now leads to
         ' newEdgeID2. Each relink must find the old reference on one side. The message boxes
         ' report links that do not match what was read above.
-        If get_NextForward(hullSpokeRight) = hullSpokeBack Then
-            set_NextForward(hullSpokeRight, newEdgeID2)
-        ElseIf get_NextBackward(hullSpokeRight) = hullSpokeBack Then
-            set_NextBackward(hullSpokeRight, newEdgeID2)
+        If NextForward(hullSpokeRight) = hullSpokeBack Then
+            NextForward(hullSpokeRight) = newEdgeID2
+        ElseIf NextBackward(hullSpokeRight) = hullSpokeBack Then
+            NextBackward(hullSpokeRight) = newEdgeID2
         Else
             MsgBox("Error in cTriangularNetwork.insertPointOnConvexHull")
         End If
 
         ' The neighbouring hull edge at outerNode pointed at HullEdge and now continues into
         ' newEdgeID1.
-        If get_NextForward(outerSpokeBack) = HullEdge Then
-            set_NextForward(outerSpokeBack, newEdgeID1)
-        ElseIf get_NextBackward(outerSpokeBack) = HullEdge Then
-            set_NextBackward(outerSpokeBack, newEdgeID1)
+        If NextForward(outerSpokeBack) = HullEdge Then
+            NextForward(outerSpokeBack) = newEdgeID1
+        ElseIf NextBackward(outerSpokeBack) = HullEdge Then
+            NextBackward(outerSpokeBack) = newEdgeID1
         Else
             MsgBox("Error in cTriangularNetwork.insertPointOnConvexHull")
         End If
 
         ' Make sure each node has a edge
-        set_nodeEdge(newNodeID, HullEdge)
+        nodeEdge(newNodeID) = HullEdge
         ' outerNode may have referenced HullEdge, which no longer reaches it.
-        set_nodeEdge(outerNode, newEdgeID1)
+        nodeEdge(outerNode) = newEdgeID1
 
-        set_polyEdges(newPolyID, {hullSpokeRight}.ToList)
-        set_polyEdges(middleTri, {HullEdge}.ToList)
+        polyEdges(newPolyID) = {hullSpokeRight}.ToList
+        polyEdges(middleTri) = {HullEdge}.ToList
 
         ' Ensure that the new triangles are Delauney compliant
         If makeDelauney Then
@@ -456,19 +456,19 @@ Public Class cTriangularNetwork
         Dim lastEdgeVisible As Boolean = False
         For Each E As Integer In outerEdgeIDs
             Dim fromNode, toNode As geoPoint
-            fromNode = nodeGeo(get_FromNode(E))
-            toNode = nodeGeo(get_ToNode(E))
+            fromNode = nodeGeo(FromNode(E))
+            toNode = nodeGeo(ToNode(E))
             ' This holds pointRightOfLine for the edge's from node, its to node and the new point.
-            Dim leftOfLineFromFirstNodeToNewPt As Boolean = pointRightOfLine(nodeGeo(get_FromNode(E)), nodeGeo(get_ToNode(E)), geo(ptX, ptY), True)
+            Dim leftOfLineFromFirstNodeToNewPt As Boolean = pointRightOfLine(nodeGeo(FromNode(E)), nodeGeo(ToNode(E)), geo(ptX, ptY), True)
 
             Dim onOuterSide As Boolean = False
             Dim possVis As Boolean = False
 
             ' Is the edge on the correct side of the TIN?
-            If get_RPoly(E) = -1 And leftOfLineFromFirstNodeToNewPt = True Then onOuterSide = True
+            If RPoly(E) = -1 And leftOfLineFromFirstNodeToNewPt = True Then onOuterSide = True
             ' An edge faces the point only when the point lies on the same side of it as the outer
             ' region.
-            If get_LPoly(E) = -1 And leftOfLineFromFirstNodeToNewPt = False Then onOuterSide = True
+            If LPoly(E) = -1 And leftOfLineFromFirstNodeToNewPt = False Then onOuterSide = True
 
             If onOuterSide Then
                 Dim angle1 As Double
@@ -518,8 +518,8 @@ Public Class cTriangularNetwork
             For i As Integer = 0 To edgeGroups.Count - 1
                 Dim groupEdgeIDs As List(Of Integer) = edgeGroups(i)
                 For Each eID As Integer In groupEdgeIDs
-                    Dim pt1 As geoPoint = nodeGeo(get_FromNode(eID))
-                    Dim pt2 As geoPoint = nodeGeo(get_ToNode(eID))
+                    Dim pt1 As geoPoint = nodeGeo(FromNode(eID))
+                    Dim pt2 As geoPoint = nodeGeo(ToNode(eID))
                     ' The winning group is the one holding the edge with the largest angle between
                     ' the point and that edge's ends.
                     Dim theAngle As Double = angle(pointAsGeo, pt2, pt1, True, True)
@@ -571,18 +571,18 @@ Public Class cTriangularNetwork
 
             ' Swapping when the outer region lies on the left makes currNodeID and otherNodeID
             ' follow the ring direction whatever the edge's stored direction.
-            If get_RPoly(OldEdgeID) = -1 Then   ' If it's on the right
-                currNodeID = get_FromNode(OldEdgeID)
-                otherNodeID = get_ToNode(OldEdgeID)
+            If RPoly(OldEdgeID) = -1 Then   ' If it's on the right
+                currNodeID = FromNode(OldEdgeID)
+                otherNodeID = ToNode(OldEdgeID)
             Else
-                currNodeID = get_ToNode(OldEdgeID)
-                otherNodeID = get_FromNode(OldEdgeID)
+                currNodeID = ToNode(OldEdgeID)
+                otherNodeID = FromNode(OldEdgeID)
             End If
             ' Find the next edge (which should have already been modified)
-            If get_RPoly(OldEdgeID) = -1 Then
-                nextEdgeID = get_NextForward(OldEdgeID)
+            If RPoly(OldEdgeID) = -1 Then
+                nextEdgeID = NextForward(OldEdgeID)
             Else
-                nextEdgeID = get_NextBackward(OldEdgeID)
+                nextEdgeID = NextBackward(OldEdgeID)
             End If
 
             Dim fromC As Coordinate = nodeCoordinate(currNodeID)
@@ -603,21 +603,21 @@ Public Class cTriangularNetwork
             End If
 
             ' Now set the topology of the new edge
-            set_NextForward(visEdgeID, RightSpokeID)
+            NextForward(visEdgeID) = RightSpokeID
 
             ' Update the old edge's topology too
-            If get_RPoly(OldEdgeID) = -1 Then
+            If RPoly(OldEdgeID) = -1 Then
                 ' The old hull edge becomes interior: its outer side now belongs to the new
                 ' triangle.
-                set_RPoly(OldEdgeID, newPolyID)
-                set_NextForward(OldEdgeID, visEdgeID)
+                RPoly(OldEdgeID) = newPolyID
+                NextForward(OldEdgeID) = visEdgeID
             Else
-                set_LPoly(OldEdgeID, newPolyID)
-                set_NextBackward(OldEdgeID, visEdgeID)
+                LPoly(OldEdgeID) = newPolyID
+                NextBackward(OldEdgeID) = visEdgeID
             End If
 
             If Not isfirstEdge Then
-                set_LPoly(previousEdgeID, newPolyID)
+                LPoly(previousEdgeID) = newPolyID
             End If
 
             previousEdgeID = visEdgeID
@@ -625,19 +625,19 @@ Public Class cTriangularNetwork
         Next
 
         ' finally, make sure that the right spoke is used at both the first and last triangles
-        set_NextForward(firstEdgeID, previousEdgeID)
+        NextForward(firstEdgeID) = previousEdgeID
         ' The first spoke links forward to the last one, and the hull edge before the run links to
         ' the first spoke. The new outer boundary therefore passes through the new node.
-        If get_RPoly(OuterEdgeID) = -1 Then
-            set_NextForward(OuterEdgeID, firstEdgeID)
+        If RPoly(OuterEdgeID) = -1 Then
+            NextForward(OuterEdgeID) = firstEdgeID
         Else
-            set_NextBackward(OuterEdgeID, firstEdgeID)
+            NextBackward(OuterEdgeID) = firstEdgeID
         End If
 
         ' The outer region's edge list is reset to the first spoke, which lies on the new hull.
         Dim L As New List(Of Integer)
         L.Add(firstEdgeID)
-        Me.Item(-1) = L
+        Me.polyStartEdgeList(-1) = L
 
         ' Update the node index
         Dim newID As Integer = addNode(ptX, ptY, firstEdgeID)
@@ -817,10 +817,10 @@ Public Class cTriangularNetwork
             '   convex hull. If it does, determine if the angle is small enough that it might fall on the 
             '   convex hull. If it is, return that edge. Otherwise, don't bother with the edge-specific test
             '   below, and perhaps return a "not found" result below.
-            If get_RPoly(E) = -1 OrElse get_LPoly(E) = -1 Then
+            If RPoly(E) = -1 OrElse LPoly(E) = -1 Then
                 Dim fromNode, toNode As geoPoint
-                fromNode = nodeGeo(get_FromNode(E))
-                toNode = nodeGeo(get_ToNode(E))
+                fromNode = nodeGeo(FromNode(E))
+                toNode = nodeGeo(ToNode(E))
                 Dim interiorAngle As Double = angle(P, fromNode, toNode, True, False)
                 If interiorAngle > maxAngleToHull Then Return E
             End If
@@ -831,8 +831,8 @@ Public Class cTriangularNetwork
         ' end nodes.
         For Each E As Integer In polyEdgeIDs(onPoly)
             Dim fromNode, toNode As geoPoint
-            fromNode = nodeGeo(get_FromNode(E))
-            toNode = nodeGeo(get_ToNode(E))
+            fromNode = nodeGeo(FromNode(E))
+            toNode = nodeGeo(ToNode(E))
 
             ' Easy test: does the point fall within the tolerance of the from node
             ' of the line segment?
@@ -898,11 +898,11 @@ Public Class cTriangularNetwork
             ' The first edge runs from node 0 to node 1, with the outer region on both sides and
             ' no neighbours.
             addEdge(feat, -1, -1, 0, 1, -1, -1)
-            set_nodeEdge(0, 0)
-            set_nodeEdge(1, 0)
+            nodeEdge(0) = 0
+            nodeEdge(1) = 0
             ' New Integer(0) {} is a one-element array holding 0, so the outer region's edge list
             ' names edge 0.
-            set_polyEdges(-1, New Integer(0) {})
+            polyEdges(-1) = New Integer(0) {}
 
         ElseIf ptCount = 2 Then
             ' ======== If it's the third point to be added, we need to create the first triangle
@@ -938,8 +938,8 @@ Public Class cTriangularNetwork
 
 
             ' Now that we have the edge list, we need to get the node and polygon indicies. 
-            set_nodeEdge(1, 1)
-            set_nodeEdge(2, 2)
+            nodeEdge(1) = 1
+            nodeEdge(2) = 2
 
             ' The create function also makes a null polygon to the left of the first triangle.
             ' This is needed for all functions related to the TIN once it is a complete TIN with more than 2 points.
@@ -957,7 +957,7 @@ Public Class cTriangularNetwork
 
             If edgeID > -1 Then
                 ' If the new point is on the convex hull
-                If get_LPoly(edgeID) = -1 OrElse get_RPoly(edgeID) = -1 Then
+                If LPoly(edgeID) = -1 OrElse RPoly(edgeID) = -1 Then
                     ' A point on a hull edge extends the hull. A point on an interior edge splits
                     ' that edge into four triangles.
                     insertPointOnConvexHull(C.X, C.Y, edgeID, makeDelauney)
@@ -1035,22 +1035,22 @@ Public Class cTriangularNetwork
     ''' the outer region or when the new diagonal would not fit inside the two triangles.
     ''' </summary>
     Public Overridable Function flipEdge(edgeNum As Integer) As Boolean
-        Dim oldLeftPoly As Integer = get_LPoly(edgeNum)
-        Dim oldRightPoly As Integer = get_RPoly(edgeNum)
+        Dim oldLeftPoly As Integer = LPoly(edgeNum)
+        Dim oldRightPoly As Integer = RPoly(edgeNum)
 
         ' Do not flip the edge if the edge does not have a triangle on each side of it.
         If oldLeftPoly = -1 Then Return (False)
         If oldRightPoly = -1 Then Return (False)
 
-        Dim toNode As Integer = get_ToNode(edgeNum)
-        Dim fromNode As Integer = get_FromNode(edgeNum)
+        Dim toNode As Integer = ToNode(edgeNum)
+        Dim fromNode As Integer = FromNode(edgeNum)
 
         'Re-reference the nodes to avoid referencing the currently-flipped edge.
-        set_nodeEdge(toNode, nodeNextEdge(toNode, edgeNum))
+        nodeEdge(toNode) = nodeNextEdge(toNode, edgeNum)
         ' Neither end node is on the edge after the flip, so both are first pointed at another of
         ' their edges. This runs before the checks below, so a rejected flip also leaves these
         ' changed references.
-        set_nodeEdge(fromNode, nodeNextEdge(fromNode, edgeNum))
+        nodeEdge(fromNode) = nodeNextEdge(fromNode, edgeNum)
 
         ' The left polygon's lists are stored in the rightTriangle variables and the right
         ' polygon's in the leftTriangle ones. The code below keeps that pairing.
@@ -1111,12 +1111,12 @@ Public Class cTriangularNetwork
         Dim newEdgeFeature As Feature = createEdgeFeature(rightTrianglePoints(2), leftTriangleNodes(2))
 
         'Rewrite the forward and backward pointers to reflect the new topology.
-        Dim leftPolyID As Integer = get_LPoly(edgeNum)
-        Dim rightPolyID As Integer = get_RPoly(edgeNum)
-        Dim fromNodeID As Integer = get_FromNode(edgeNum)
-        Dim toNodeID As Integer = get_ToNode(edgeNum)
-        Dim nextEdgeForward As Integer = get_NextForward(edgeNum)
-        Dim nextEdgeBack As Integer = get_NextBackward(edgeNum)
+        Dim leftPolyID As Integer = LPoly(edgeNum)
+        Dim rightPolyID As Integer = RPoly(edgeNum)
+        Dim fromNodeID As Integer = FromNode(edgeNum)
+        Dim toNodeID As Integer = ToNode(edgeNum)
+        Dim nextEdgeForward As Integer = NextForward(edgeNum)
+        Dim nextEdgeBack As Integer = NextBackward(edgeNum)
 
         dsUtils.FS.editMoveCoordinate(edgeFS, edgeNum, 0, newEdgeFeature.Coordinates(0))
         dsUtils.FS.editMoveCoordinate(edgeFS, edgeNum, 1, newEdgeFeature.Coordinates(1))
@@ -1134,56 +1134,56 @@ Public Class cTriangularNetwork
         Dim botNodeCW As Integer = leftTriangleEdges(1)
         Dim botNodeCCW As Integer = leftTriangleEdges(2)
 
-        If get_RPoly(topNodeCCW) = oldLeftPoly Then
-            set_RPoly(topNodeCCW, oldRightPoly)
+        If RPoly(topNodeCCW) = oldLeftPoly Then
+            RPoly(topNodeCCW) = oldRightPoly
         End If
-        If get_LPoly(topNodeCCW) = oldLeftPoly Then
-            set_LPoly(topNodeCCW, oldRightPoly)
-        End If
-
-        If get_RPoly(botNodeCW) = oldRightPoly Then
-            set_RPoly(botNodeCW, oldLeftPoly)
-        End If
-        If get_LPoly(botNodeCW) = oldRightPoly Then
-            set_LPoly(botNodeCW, oldLeftPoly)
+        If LPoly(topNodeCCW) = oldLeftPoly Then
+            LPoly(topNodeCCW) = oldRightPoly
         End If
 
-        set_NextForward(edgeNum, botNodeCCW)
-        set_NextBackward(edgeNum, topNodeCW)
+        If RPoly(botNodeCW) = oldRightPoly Then
+            RPoly(botNodeCW) = oldLeftPoly
+        End If
+        If LPoly(botNodeCW) = oldRightPoly Then
+            LPoly(botNodeCW) = oldLeftPoly
+        End If
+
+        NextForward(edgeNum) = botNodeCCW
+        NextBackward(edgeNum) = topNodeCW
 
         ' Each outer edge is checked on both links because its stored direction is unknown. Only
         ' the link that pointed at the old neighbour is changed.
-        If get_NextForward(topNodeCCW) = topNodeCW Then
-            set_NextForward(topNodeCCW, edgeNum)
+        If NextForward(topNodeCCW) = topNodeCW Then
+            NextForward(topNodeCCW) = edgeNum
         End If
-        If get_NextBackward(topNodeCCW) = topNodeCW Then
-            set_NextBackward(topNodeCCW, edgeNum)
+        If NextBackward(topNodeCCW) = topNodeCW Then
+            NextBackward(topNodeCCW) = edgeNum
         End If
-        If get_NextForward(topNodeCW) = edgeNum Then
-            set_NextForward(topNodeCW, botNodeCW)
+        If NextForward(topNodeCW) = edgeNum Then
+            NextForward(topNodeCW) = botNodeCW
         End If
-        If get_NextBackward(topNodeCW) = edgeNum Then
-            set_NextBackward(topNodeCW, botNodeCW)
+        If NextBackward(topNodeCW) = edgeNum Then
+            NextBackward(topNodeCW) = botNodeCW
         End If
-        If get_NextForward(botNodeCW) = botNodeCCW Then
-            set_NextForward(botNodeCW, edgeNum)
+        If NextForward(botNodeCW) = botNodeCCW Then
+            NextForward(botNodeCW) = edgeNum
         End If
-        If get_NextBackward(botNodeCW) = botNodeCCW Then
-            set_NextBackward(botNodeCW, edgeNum)
+        If NextBackward(botNodeCW) = botNodeCCW Then
+            NextBackward(botNodeCW) = edgeNum
         End If
-        If get_NextForward(botNodeCCW) = edgeNum Then
-            set_NextForward(botNodeCCW, topNodeCCW)
+        If NextForward(botNodeCCW) = edgeNum Then
+            NextForward(botNodeCCW) = topNodeCCW
         End If
-        If get_NextBackward(botNodeCCW) = edgeNum Then
-            set_NextBackward(botNodeCCW, topNodeCCW)
+        If NextBackward(botNodeCCW) = edgeNum Then
+            NextBackward(botNodeCCW) = topNodeCCW
         End If
 
         ' Both polygon edge lists are reset to the flipped edge, the one edge known to border
         ' both.
-        Me.Item(oldLeftPoly).Clear()
-        Me.Item(oldRightPoly).Clear()
-        Me.Item(oldLeftPoly).Add(edgeNum)
-        Me.Item(oldRightPoly).Add(edgeNum)
+        Me.polyStartEdgeList(oldLeftPoly).Clear()
+        Me.polyStartEdgeList(oldRightPoly).Clear()
+        Me.polyStartEdgeList(oldLeftPoly).Add(edgeNum)
+        Me.polyStartEdgeList(oldRightPoly).Add(edgeNum)
 
         Return (True)
     End Function
@@ -1199,13 +1199,13 @@ Public Class cTriangularNetwork
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function tryDelauneyFlip(edgeNum As Integer, Optional toleranceInDegrees As Double = 0.01) As Boolean
-        If get_LPoly(edgeNum) = -1 Then Return False
-        If get_RPoly(edgeNum) = -1 Then Return False
+        If LPoly(edgeNum) = -1 Then Return False
+        If RPoly(edgeNum) = -1 Then Return False
 
         ' If this edge's shape doesn't match the angle-sum criterion, attempt to flip the edge. 
         ' This computationally easy way to pick which direction to twist the edge insures that the "inner" angle will never exceed 180 degrees.
-        Dim A As Coordinate = nodeCoordinate(get_FromNode(edgeNum))
-        Dim B As Coordinate = nodeCoordinate(get_ToNode(edgeNum))
+        Dim A As Coordinate = nodeCoordinate(FromNode(edgeNum))
+        Dim B As Coordinate = nodeCoordinate(ToNode(edgeNum))
         Dim left As Coordinate = nodeCoordinate(leftNode(edgeNum))
         Dim right As Coordinate = nodeCoordinate(rightNode(edgeNum))
         Dim angle1 As Double = angle(left.X, left.Y, A.X, A.Y, B.X, B.Y, True, True)
@@ -1227,8 +1227,8 @@ Public Class cTriangularNetwork
         If fixedNode = 3334 And triangle = 6640 Then cTINUtils.checkTopology(Me, 179.99)
 
         If flipped Then
-            forceDelauney(fixedNode, get_LPoly(otherEdge), 0.1)
-            forceDelauney(fixedNode, get_RPoly(otherEdge), 0.1)
+            forceDelauney(fixedNode, LPoly(otherEdge), 0.1)
+            forceDelauney(fixedNode, RPoly(otherEdge), 0.1)
         End If
     End Sub
 
@@ -1292,19 +1292,19 @@ Public Class cTriangularNetwork
         While edgeID > -1 And edgeID2 > -1
             ' Don't flip an edge if it has a null triangle on either side of it.
 
-            If get_RPoly(edgeID) = -1 Then
+            If RPoly(edgeID) = -1 Then
                 Return (False)
             End If
 
-            If get_LPoly(edgeID) = -1 Then
+            If LPoly(edgeID) = -1 Then
                 Return (False)
             End If
 
-            If get_RPoly(edgeID2) = -1 Then
+            If RPoly(edgeID2) = -1 Then
                 Return (False)
             End If
 
-            If get_LPoly(edgeID2) = -1 Then
+            If LPoly(edgeID2) = -1 Then
                 Return (False)
             End If
 
@@ -1339,12 +1339,12 @@ Public Class cTriangularNetwork
     ''' </summary>
     Public Overridable Function edgeFlippable(edgeID As Integer) As Boolean
         ' If the edge does not belong to the triangles on both sides of it then the answer is no.
-        If get_LPoly(edgeID) = -1 Then Return False
-        If get_RPoly(edgeID) = -1 Then Return False
+        If LPoly(edgeID) = -1 Then Return False
+        If RPoly(edgeID) = -1 Then Return False
 
         ' Get the elements needed for the evaluation 
-        Dim fromPt As geoPoint = geo(nodeCoordinate(get_FromNode(edgeID)))
-        Dim toPt As geoPoint = geo(nodeCoordinate(get_ToNode(edgeID)))
+        Dim fromPt As geoPoint = geo(nodeCoordinate(FromNode(edgeID)))
+        Dim toPt As geoPoint = geo(nodeCoordinate(ToNode(edgeID)))
         Dim leftPt As geoPoint = geo(nodeCoordinate(leftNode(edgeID)))
         Dim rightPt As geoPoint = geo(nodeCoordinate(rightNode(edgeID)))
 
@@ -1365,9 +1365,9 @@ Public Class cTriangularNetwork
         ' Returns the difference between 180 and the smallest of the conflicting angles
 
         ' If the edge is on the convex hull, then flipping is not an option
-        If get_RPoly(edgeID) = -1 OrElse get_LPoly(edgeID) = -1 Then Return Double.PositiveInfinity
-        Dim A As Coordinate = nodeCoordinate(get_FromNode(edgeID))
-        Dim B As Coordinate = nodeCoordinate(get_ToNode(edgeID))
+        If RPoly(edgeID) = -1 OrElse LPoly(edgeID) = -1 Then Return Double.PositiveInfinity
+        Dim A As Coordinate = nodeCoordinate(FromNode(edgeID))
+        Dim B As Coordinate = nodeCoordinate(ToNode(edgeID))
         Dim aCoord As Coordinate = nodeCoordinate(rightNode(edgeID))
         Dim bCoord As Coordinate = nodeCoordinate(leftNode(edgeID))
 
@@ -1385,8 +1385,8 @@ Public Class cTriangularNetwork
     End Function
 
     Friend Function getParallelogramNodes(edgeID As Integer) As Integer()
-        Dim Tri1 As Integer = get_RPoly(edgeID)
-        Dim Tri2 As Integer = get_LPoly(edgeID)
+        Dim Tri1 As Integer = RPoly(edgeID)
+        Dim Tri2 As Integer = LPoly(edgeID)
         Return getParallelogramNodes(Tri1, Tri2)
     End Function
     ''' <summary>
@@ -1399,11 +1399,11 @@ Public Class cTriangularNetwork
         edgeID = sharedEdge_triangles(tri1, tri2)
 
         Dim parNodes(3) As Integer
-        parNodes(0) = get_FromNode(edgeID)
-        Dim edgeID2 As Integer = get_NextBackward(edgeID)
+        parNodes(0) = FromNode(edgeID)
+        Dim edgeID2 As Integer = NextBackward(edgeID)
         parNodes(1) = otherNode(parNodes(0), edgeID2)
-        parNodes(2) = get_ToNode(edgeID)
-        Dim edgeID4 As Integer = get_NextForward(edgeID)
+        parNodes(2) = ToNode(edgeID)
+        Dim edgeID4 As Integer = NextForward(edgeID)
         parNodes(3) = otherNode(parNodes(2), edgeID4)
 
         Return parNodes
@@ -1426,7 +1426,7 @@ Public Class cTriangularNetwork
         Dim counter As Integer = 0
         ' The walk stops at the first edge that touches the destination, and that edge is not
         ' added.
-        While (get_FromNode(edgeID) <> destinationNodeID) And (get_ToNode(edgeID) <> destinationNodeID) And (counter < numNodes)
+        While (FromNode(edgeID) <> destinationNodeID) And (ToNode(edgeID) <> destinationNodeID) And (counter < numNodes)
             counter += 1
             pathEdges.Add(edgeID)
             edgeID = Me.edgeBetween(originNodeID, destinationNodeID, edgeID)
@@ -1457,20 +1457,20 @@ Public Class cTriangularNetwork
         Dim furthesttoNode As Integer
         Dim lastToNode As Integer
         ' First, find the far neighbour of our starting node (current node) that is furthest along the path between orig and dest
-        Dim fromTest As Integer = farNeighborOnPath(orig, dest, get_FromNode(firstEdge), EdgeIDs)
-        Dim toTest As Integer = farNeighborOnPath(orig, dest, get_ToNode(firstEdge), EdgeIDs)
+        Dim fromTest As Integer = farNeighborOnPath(orig, dest, FromNode(firstEdge), EdgeIDs)
+        Dim toTest As Integer = farNeighborOnPath(orig, dest, ToNode(firstEdge), EdgeIDs)
         Dim fromBest As Double = lineProportion(nodeGeo(orig), nodeGeo(dest), nodeGeo(fromTest))
         Dim toBest As Double = lineProportion(nodeGeo(orig), nodeGeo(dest), nodeGeo(toTest))
         ' Of the first crossed edge's two ends, the one whose furthest neighbour gets further
         ' along the path becomes the path's second node.
         If fromBest > toBest Then
             furthesttoNode = fromTest
-            Nodes.Add(get_FromNode(firstEdge))
-            firstEdge = sharedEdge_nodes(get_FromNode(firstEdge), fromTest)
+            Nodes.Add(FromNode(firstEdge))
+            firstEdge = sharedEdge_nodes(FromNode(firstEdge), fromTest)
         Else
             furthesttoNode = toTest
-            Nodes.Add(get_ToNode(firstEdge))
-            firstEdge = sharedEdge_nodes(get_ToNode(firstEdge), toTest)
+            Nodes.Add(ToNode(firstEdge))
+            firstEdge = sharedEdge_nodes(ToNode(firstEdge), toTest)
         End If
 
         ' Next, add the furthesttoNode node to the list of nodes.
@@ -1566,7 +1566,7 @@ Public Class cTriangularNetwork
 
         ' If the two nodes are neighbours (share the same edge) then return -1
         For Each edgeID As Integer In edgeIDs
-            If (get_FromNode(edgeID) = B) Or (get_ToNode(edgeID) = B) Then
+            If (FromNode(edgeID) = B) Or (ToNode(edgeID) = B) Then
                 edgeBetween = -1
                 Exit Function
             End If
@@ -1579,8 +1579,8 @@ Public Class cTriangularNetwork
         ' the segment crosses on leaving A. -999 means none crossed.
         For Each edgeID As Integer In surroundingEdgeIDs
 
-            Dim edgeFrom As geoPoint = nodeGeo(get_FromNode(edgeID))
-            Dim edgeTo As geoPoint = nodeGeo(get_ToNode(edgeID))
+            Dim edgeFrom As geoPoint = nodeGeo(FromNode(edgeID))
+            Dim edgeTo As geoPoint = nodeGeo(ToNode(edgeID))
 
             ' The edge crosses the line from origin to destination; return that edge
             If lineSegmentsIntersect(originNodePoint, destinationNodePoint, edgeFrom, edgeTo, False, Nothing, 0.0000001) Then
@@ -1612,8 +1612,8 @@ Public Class cTriangularNetwork
         Dim StartNodePt As geoPoint = nodeGeo(startNode)
         Dim TargetNodePt As geoPoint = nodeGeo(targetNode)
         Dim OldEdgeFromPt, OldEdgeToPt As geoPoint
-        OldEdgeFromPt = nodeGeo(get_FromNode(priorEdge))
-        OldEdgeToPt = nodeGeo(get_ToNode(priorEdge))
+        OldEdgeFromPt = nodeGeo(FromNode(priorEdge))
+        OldEdgeToPt = nodeGeo(ToNode(priorEdge))
 
         ' The old edge must cross the search line for the node.
         If Not lineSegmentsIntersect(StartNodePt, TargetNodePt, OldEdgeFromPt, OldEdgeToPt, False, Nothing, 0.0000001) Then Return -1
@@ -1639,8 +1639,8 @@ Public Class cTriangularNetwork
         End If
 
         For Each E As Integer In edgeIDs
-            Dim edgeFrom As geoPoint = nodeGeo(get_FromNode(E))
-            Dim edgeTo As geoPoint = nodeGeo(get_ToNode(E))
+            Dim edgeFrom As geoPoint = nodeGeo(FromNode(E))
+            Dim edgeTo As geoPoint = nodeGeo(ToNode(E))
 
             ' The edge crosses the line from origin to destination; return that edge
             If lineSegmentsIntersect(StartNodePt, TargetNodePt, edgeFrom, edgeTo, False, Nothing, 0.0000001) Then
@@ -1664,16 +1664,16 @@ Public Class cTriangularNetwork
         Dim bestDist As Double = -1
 
         For Each E As Integer In edgeIDs
-            Dim fromNode As Integer = get_FromNode(E)
-            Dim toNode As Integer = get_ToNode(E)
+            Dim fromNode As Integer = FromNode(E)
+            Dim toNode As Integer = ToNode(E)
             Dim otherPoly As Integer = -1
             Dim fromAndPolyLeft As Boolean
-            If get_LPoly(E) = triangleID Then
+            If LPoly(E) = triangleID Then
                 fromAndPolyLeft = True
-                otherPoly = get_RPoly(E)
-            ElseIf get_RPoly(E) = triangleID Then
+                otherPoly = RPoly(E)
+            ElseIf RPoly(E) = triangleID Then
                 fromAndPolyLeft = False
-                otherPoly = get_LPoly(E)
+                otherPoly = LPoly(E)
             Else
                 MsgBox("Topological error found in cTriangularNetwork.TriangleContainingPoint. Please report!")
             End If
@@ -1705,8 +1705,8 @@ Public Class cTriangularNetwork
                 bestDist = -1
 
                 For Each E As Integer In candidateEdges
-                    Dim fromIndex As Integer = get_FromNode(E)
-                    Dim toIndex As Integer = get_ToNode(E)
+                    Dim fromIndex As Integer = FromNode(E)
+                    Dim toIndex As Integer = ToNode(E)
 
                     Dim fromCoord As Coordinate = nodeCoordinate(fromIndex)
                     Dim toCoord As Coordinate = nodeCoordinate(toIndex)
@@ -1750,7 +1750,7 @@ Public Class cTriangularNetwork
         Dim edgeIDs As List(Of Integer) = polyEdgeIDs(onTriangle)
         Dim returnEdge As Integer = -1
         For Each E As Integer In edgeIDs
-            If get_FromNode(E) <> fromNode AndAlso get_ToNode(E) <> fromNode Then
+            If FromNode(E) <> fromNode AndAlso ToNode(E) <> fromNode Then
                 returnEdge = E
             End If
         Next
@@ -1819,7 +1819,7 @@ Public Class cTriangularNetwork
 
                 ' Then loop through all the edges connected to this node. Find the one with the most acute angle
                 For Each E As Integer In nodeEdgeIDs(closestNodeID)
-                    If get_RPoly(E) = -1 Or get_LPoly(E) = -1 Then
+                    If RPoly(E) = -1 Or LPoly(E) = -1 Then
                         ' Look only at the "outer" edges.
                         Dim otherNodeID As Integer = otherNode(closestNodeID, E)
                         Dim oNC As Coordinate = nodeCoordinate(otherNodeID)
@@ -1844,8 +1844,8 @@ Public Class cTriangularNetwork
 
         Dim polyEdgeList As List(Of Integer) = polyEdgeIDs(inTriangle)
         For Each E As Integer In polyEdgeList
-            Dim fromNode As Integer = get_FromNode(E)
-            Dim toNode As Integer = get_ToNode(E)
+            Dim fromNode As Integer = FromNode(E)
+            Dim toNode As Integer = ToNode(E)
             Dim fromC As Coordinate = nodeCoordinate(fromNode)
             Dim toC As Coordinate = nodeCoordinate(toNode)
 
@@ -1886,8 +1886,8 @@ Public Class cTriangularNetwork
 
         Dim edgeList As List(Of Integer) = polyEdgeIDs(triangleID)
         For Each eID As Integer In edgeList
-            Dim fromC As Coordinate = nodeCoordinate(get_FromNode(eID))
-            Dim toC As Coordinate = nodeCoordinate(get_ToNode(eID))
+            Dim fromC As Coordinate = nodeCoordinate(FromNode(eID))
+            Dim toC As Coordinate = nodeCoordinate(ToNode(eID))
             If pointOnLineSegment(ptX, ptY, fromC.X, fromC.Y, toC.X, toC.Y, 0.0000001) Then Return True
         Next
 
@@ -1927,8 +1927,8 @@ Public Class cTriangularNetwork
         '    search through the list of edges and find any lines that connect these points.
         If pPolyEdge Is Nothing OrElse pPolyEdge.Count = 0 Then
             For i As Integer = 0 To numEdges - 1
-                If (get_FromNode(i) = nodeA And get_ToNode(i) = nodeB) OrElse
-                   (get_ToNode(i) = nodeA And get_FromNode(i) = nodeB) Then
+                If (FromNode(i) = nodeA And ToNode(i) = nodeB) OrElse
+                   (ToNode(i) = nodeA And FromNode(i) = nodeB) Then
                     Return i
                 End If
             Next
@@ -2002,11 +2002,11 @@ Public Class cTriangularNetwork
 
 
             ' Check the triangle immediately to the right of the nearest node
-            startTriangle = Me.get_RPoly(Me.get_nodeEdge(nn))
+            startTriangle = Me.RPoly(Me.nodeEdge(nn))
 
 
             ' if the nodeNearestTriangle is -1 then try the other triangle.
-            If startTriangle = -1 Then startTriangle = Me.get_LPoly(Me.get_nodeEdge(nn))
+            If startTriangle = -1 Then startTriangle = Me.LPoly(Me.nodeEdge(nn))
         Else    ' If a guess triangle is in fact passed to this sub, just use it.
             startTriangle = guessTriangle
         End If
@@ -2041,10 +2041,10 @@ Public Class cTriangularNetwork
                 ' Move from the start triangle to the next
                 lastTriangle = startTriangle
 
-                If get_LPoly(edgeToward) = startTriangle Then
-                    startTriangle = get_RPoly(edgeToward)
-                ElseIf get_RPoly(edgeToward) = startTriangle Then
-                    startTriangle = get_LPoly(edgeToward)
+                If LPoly(edgeToward) = startTriangle Then
+                    startTriangle = RPoly(edgeToward)
+                ElseIf RPoly(edgeToward) = startTriangle Then
+                    startTriangle = LPoly(edgeToward)
                 Else
                     MsgBox("Found a topological error in cTriangularNetwork.TriangleContainingPoint (L2). Please report!")
                 End If
@@ -2088,8 +2088,8 @@ Public Class cTriangularNetwork
     End Function
     Public Function edgeLength(EdgeID As Integer) As Double
         If EdgeID = -1 Then Return -1
-        Dim fromNodeID As Integer = Me.get_FromNode(EdgeID)
-        Dim toNodeID As Integer = Me.get_ToNode(EdgeID)
+        Dim fromNodeID As Integer = Me.FromNode(EdgeID)
+        Dim toNodeID As Integer = Me.ToNode(EdgeID)
         Dim fromC As Coordinate = nodeCoordinate(fromNodeID)
         Dim toC As Coordinate = nodeCoordinate(toNodeID)
         Dim length As Double = distance(fromC.X, fromC.Y, toC.X, toC.Y)
@@ -2099,22 +2099,22 @@ Public Class cTriangularNetwork
     Public Function rightNode(EdgeID As Integer) As Integer
         ' Returns the opposite node along the right triangle of an edgeID
         ' Returns -1 if there is no right triangle
-        If get_RPoly(EdgeID) = -1 Then Return (-1)
+        If RPoly(EdgeID) = -1 Then Return (-1)
         ' Following the forward link from the to node reaches the next edge of the right triangle.
         ' Its other end is the right apex.
-        Dim node As Integer = get_ToNode(EdgeID)
-        Dim nextEdge As Integer = get_NextForward(EdgeID)
+        Dim node As Integer = ToNode(EdgeID)
+        Dim nextEdge As Integer = NextForward(EdgeID)
         Dim newNodeNdx As Integer = otherNode(node, nextEdge)
         Return (newNodeNdx)
     End Function
     Public Function leftNode(edgeID As Integer) As Integer
         ' Returns the opposite node along the left triangle of an edgeID
         ' Returns -1 if there is no left triangle
-        If get_LPoly(edgeID) = -1 Then Return (-1)
+        If LPoly(edgeID) = -1 Then Return (-1)
         ' Following the backward link from the from node reaches the next edge of the left
         ' triangle. Its other end is the left apex.
-        Dim node As Integer = get_FromNode(edgeID)
-        Dim nextEdge As Integer = get_NextBackward(edgeID)
+        Dim node As Integer = FromNode(edgeID)
+        Dim nextEdge As Integer = NextBackward(edgeID)
 
         Dim newNodeNdx As Integer = otherNode(node, nextEdge)
         Return (newNodeNdx)
@@ -2123,9 +2123,9 @@ Public Class cTriangularNetwork
     Public Function oppositeNode(fromEdge As Integer, onTriangle As Integer) As Integer
         ' Returns the node of the triangle that is not on the edge, or -1 if the edge
         ' does not belong to the triangle.
-        If get_RPoly(fromEdge) = onTriangle Then
+        If RPoly(fromEdge) = onTriangle Then
             Return (Me.rightNode(fromEdge))
-        ElseIf get_LPoly(fromEdge) = onTriangle Then
+        ElseIf LPoly(fromEdge) = onTriangle Then
             Return (Me.leftNode(fromEdge))
         Else
             Return (-1)
@@ -2456,7 +2456,7 @@ Public Class cTriangularNetwork
         For Each edgeID As Integer In nodeEdgeIDs(nodeID)
             Dim node As Integer
             ' Vertex 0 of an edge feature is its from node and vertex 1 its to node.
-            If get_FromNode(edgeID) = nodeID Then
+            If FromNode(edgeID) = nodeID Then
                 node = 0
             Else
                 node = 1
@@ -2486,8 +2486,8 @@ Public Class cTriangularNetwork
         '   if byProportion between 0 and 1 then the edge becomes shorter than before.
 
 
-        Dim fromNodeID As Integer = get_FromNode(EdgeID)
-        Dim toNodeID As Integer = get_ToNode(EdgeID)
+        Dim fromNodeID As Integer = FromNode(EdgeID)
+        Dim toNodeID As Integer = ToNode(EdgeID)
         Dim fromC As Coordinate = nodeCoordinate(fromNodeID)
         Dim toC As Coordinate = nodeCoordinate(toNodeID)
 
@@ -2522,8 +2522,8 @@ Public Class cTriangularNetwork
         ' rotates the edge in a clockwise direction around the midpoint of the edge.
 
 
-        Dim fromNodeID As Integer = get_FromNode(edgeID)
-        Dim toNodeID As Integer = get_ToNode(edgeID)
+        Dim fromNodeID As Integer = FromNode(edgeID)
+        Dim toNodeID As Integer = ToNode(edgeID)
         Dim fromC As Coordinate = nodeCoordinate(fromNodeID)
         Dim toC As Coordinate = nodeCoordinate(toNodeID)
 
@@ -2865,8 +2865,8 @@ Public Class cTriangularNetwork
     Public Function conditionEdge(edgeID As Integer, Optional pctThrottle As Double = 0.5) As Boolean
 
         ' Get the current coordinates of the nodes on the edge.
-        Dim fromNodeID As Integer = get_FromNode(edgeID)
-        Dim toNodeID As Integer = get_ToNode(edgeID)
+        Dim fromNodeID As Integer = FromNode(edgeID)
+        Dim toNodeID As Integer = ToNode(edgeID)
         Dim fromC As New Coordinate(nodeCoordinate(fromNodeID).X, nodeCoordinate(fromNodeID).Y)
         Dim toC As New Coordinate(nodeCoordinate(toNodeID).X, nodeCoordinate(toNodeID).Y)
         Dim midC As New Coordinate((fromC.X + toC.X) / 2, (fromC.Y + toC.Y) / 2)
@@ -2958,8 +2958,8 @@ Public Class cTriangularNetwork
 
         ' Find the opposite edge
         Dim edgeID As Integer = oppositeEdge(nodeToMove, TriangleID)
-        Dim originalFrom As Coordinate = nodeCoordinate(get_FromNode(edgeID))
-        Dim originalTo As Coordinate = nodeCoordinate(get_ToNode(edgeID))
+        Dim originalFrom As Coordinate = nodeCoordinate(FromNode(edgeID))
+        Dim originalTo As Coordinate = nodeCoordinate(ToNode(edgeID))
         Dim originalPointsT As Coordinate = nodeCoordinate(nodeToMove)
 
         ' Find the midpoint of the opposite side of the triangle.
@@ -3016,19 +3016,19 @@ Public Class cTriangularNetwork
         Dim lastTriangle = numPolys - 2
 
         ' ===================================== Prepare for unwrapping the split ==============================
-        Dim lastEdgeFromNode As Integer = get_FromNode(lastEdge)
-        Dim splitEdgeFromNode As Integer = get_FromNode(splitEdgeID)
-        Dim lastEdgeToNode As Integer = get_ToNode(lastEdge)                ' One of the outside nodes.
-        Dim lastEdgePlusOneToNode As Integer = get_ToNode(lastEdge + 1)     ' One of the outside nodes.
-        Dim lastEdgePlusTwoToNode As Integer = get_ToNode(lastEdge + 2)     ' One of the outside nodes.
+        Dim lastEdgeFromNode As Integer = FromNode(lastEdge)
+        Dim splitEdgeFromNode As Integer = FromNode(splitEdgeID)
+        Dim lastEdgeToNode As Integer = ToNode(lastEdge)                ' One of the outside nodes.
+        Dim lastEdgePlusOneToNode As Integer = ToNode(lastEdge + 1)     ' One of the outside nodes.
+        Dim lastEdgePlusTwoToNode As Integer = ToNode(lastEdge + 2)     ' One of the outside nodes.
 
-        Dim splitLeftPoly As Integer = get_LPoly(splitEdgeID)
-        Dim splitRightPoly As Integer = get_RPoly(splitEdgeID)
-        Dim splitBackwardEdge As Integer = get_NextBackward(splitEdgeID)
-        Dim splitForwardEdge As Integer = get_NextForward(lastEdge)
+        Dim splitLeftPoly As Integer = LPoly(splitEdgeID)
+        Dim splitRightPoly As Integer = RPoly(splitEdgeID)
+        Dim splitBackwardEdge As Integer = NextBackward(splitEdgeID)
+        Dim splitForwardEdge As Integer = NextForward(lastEdge)
 
         Dim lastEdgeOppositeSplitFromNode As Integer = oppositeEdge(lastEdgeFromNode, lastTriangle)
-        Dim lastEdgeOppositeSplitToNode As Integer = oppositeEdge(lastEdgeFromNode, get_RPoly(splitEdgeID))
+        Dim lastEdgeOppositeSplitToNode As Integer = oppositeEdge(lastEdgeFromNode, RPoly(splitEdgeID))
 
 
         ' All neighbour IDs are read above because these deletions drop the records they come
@@ -3042,44 +3042,44 @@ Public Class cTriangularNetwork
 
         ' Re-reference the original edge to point to the final node.
         ' Don't forget to change the vertices of the associated edgeFeature too
-        set_ToNode(splitEdgeID, lastEdgeToNode)
-        set_NextForward(splitEdgeID, splitForwardEdge)
+        ToNode(splitEdgeID) = lastEdgeToNode
+        NextForward(splitEdgeID) = splitForwardEdge
 
         ' Vertex 1 of the edge feature is moved back to the restored to node so that the geometry
         ' matches the topology again.
         dsUtils.FS.editMoveCoordinate(edgeFS, splitEdgeID, 1, nodeCoordinate(lastEdgeToNode))
 
-        If get_NextForward(lastEdgeOppositeSplitFromNode) = lastEdge Then
-            set_NextForward(lastEdgeOppositeSplitFromNode, splitEdgeID)
+        If NextForward(lastEdgeOppositeSplitFromNode) = lastEdge Then
+            NextForward(lastEdgeOppositeSplitFromNode) = splitEdgeID
         Else
-            set_NextBackward(lastEdgeOppositeSplitFromNode, splitEdgeID)
+            NextBackward(lastEdgeOppositeSplitFromNode) = splitEdgeID
         End If
 
-        If get_NextForward(splitBackwardEdge) = lastEdge + 1 Then
-            set_NextForward(splitBackwardEdge, lastEdgeOppositeSplitFromNode)
+        If NextForward(splitBackwardEdge) = lastEdge + 1 Then
+            NextForward(splitBackwardEdge) = lastEdgeOppositeSplitFromNode
         Else
-            set_NextBackward(splitBackwardEdge, lastEdgeOppositeSplitFromNode)
+            NextBackward(splitBackwardEdge) = lastEdgeOppositeSplitFromNode
         End If
 
-        If get_NextForward(splitForwardEdge) = lastEdge + 2 Then
-            set_NextForward(splitForwardEdge, lastEdgeOppositeSplitToNode)
+        If NextForward(splitForwardEdge) = lastEdge + 2 Then
+            NextForward(splitForwardEdge) = lastEdgeOppositeSplitToNode
         Else
-            set_NextBackward(splitForwardEdge, lastEdgeOppositeSplitToNode)
+            NextBackward(splitForwardEdge) = lastEdgeOppositeSplitToNode
         End If
 
-        If get_RPoly(lastEdgeOppositeSplitFromNode) = lastTriangle Then
-            set_RPoly(lastEdgeOppositeSplitFromNode, splitLeftPoly)
+        If RPoly(lastEdgeOppositeSplitFromNode) = lastTriangle Then
+            RPoly(lastEdgeOppositeSplitFromNode) = splitLeftPoly
         Else
-            set_LPoly(lastEdgeOppositeSplitFromNode, splitLeftPoly)
+            LPoly(lastEdgeOppositeSplitFromNode) = splitLeftPoly
         End If
 
-        If get_RPoly(splitForwardEdge) = lastTriangle + 1 Then
-            set_RPoly(splitForwardEdge, splitRightPoly)
+        If RPoly(splitForwardEdge) = lastTriangle + 1 Then
+            RPoly(splitForwardEdge) = splitRightPoly
         Else
-            set_LPoly(splitForwardEdge, splitRightPoly)
+            LPoly(splitForwardEdge) = splitRightPoly
         End If
 
-        set_nodeEdge(lastEdgeToNode, splitEdgeID)
+        nodeEdge(lastEdgeToNode) = splitEdgeID
         ' The index is rebuilt because the deleted node's entry would otherwise remain in it.
         updateNodeIndex(False)
 
@@ -3103,17 +3103,17 @@ Public Class cTriangularNetwork
 
         ' Part 2. Fetch the values of the elements that are related to the edge to be split:
         '   the "to" and "from" nodes of the edge;
-        Dim fromNodeID As Integer = Me.get_FromNode(edgeID)
-        Dim toNodeID As Integer = Me.get_ToNode(edgeID)
+        Dim fromNodeID As Integer = Me.FromNode(edgeID)
+        Dim toNodeID As Integer = Me.ToNode(edgeID)
 
         '   the triangles on either side of the edge, the other nodes incident on each triangle,
         '   the "far" edges of the triangles and the next edges along the edge.
         Dim leftNodeID As Integer = leftNode(edgeID)
         Dim rightNodeID As Integer = rightNode(edgeID)
-        Dim LeftPolyID As Integer = get_LPoly(edgeID)
-        Dim rightPolyID As Integer = get_RPoly(edgeID)
-        Dim nextEdgeBackwardID As Integer = get_NextBackward(edgeID)
-        Dim nextEdgeForwardID As Integer = get_NextForward(edgeID)
+        Dim LeftPolyID As Integer = LPoly(edgeID)
+        Dim rightPolyID As Integer = RPoly(edgeID)
+        Dim nextEdgeBackwardID As Integer = NextBackward(edgeID)
+        Dim nextEdgeForwardID As Integer = NextForward(edgeID)
         ' The far edges are found before any link changes, because the rewiring below alters the
         ' links they are read from.
         Dim leftFarEdgeID As Integer = oppositeEdge(fromNodeID, LeftPolyID)
@@ -3190,53 +3190,53 @@ Public Class cTriangularNetwork
 
 
         ' Links from the new triangles to external nodes
-        If get_NextForward(nextEdgeForwardID) = rightFarEdgeID Then
+        If NextForward(nextEdgeForwardID) = rightFarEdgeID Then
             ' The outer edges of the old triangles still link to the edge they used to meet. Each
             ' is redirected on whichever of its forward or backward links held that reference,
             ' because its stored direction is not known here.
-            set_NextForward(nextEdgeForwardID, oldEdgeID + 2)
+            NextForward(nextEdgeForwardID) = oldEdgeID + 2
         Else
-            set_NextBackward(nextEdgeForwardID, oldEdgeID + 2)
+            NextBackward(nextEdgeForwardID) = oldEdgeID + 2
         End If
 
         ' Now, fix the edges themselves
-        If get_NextForward(leftFarEdgeID) = edgeID Then
-            set_NextForward(leftFarEdgeID, oldEdgeID)
+        If NextForward(leftFarEdgeID) = edgeID Then
+            NextForward(leftFarEdgeID) = oldEdgeID
         Else
-            set_NextBackward(leftFarEdgeID, oldEdgeID)
+            NextBackward(leftFarEdgeID) = oldEdgeID
         End If
 
-        If get_NextForward(nextEdgeBackwardID) = leftFarEdgeID Then
-            set_NextForward(nextEdgeBackwardID, oldEdgeID + 1)
+        If NextForward(nextEdgeBackwardID) = leftFarEdgeID Then
+            NextForward(nextEdgeBackwardID) = oldEdgeID + 1
         Else
-            set_NextBackward(nextEdgeBackwardID, oldEdgeID + 1)
+            NextBackward(nextEdgeBackwardID) = oldEdgeID + 1
         End If
 
         ' update the polygon links to account for the new triangles
-        If get_RPoly(nextEdgeForwardID) = rightPolyID Then
+        If RPoly(nextEdgeForwardID) = rightPolyID Then
             ' These two outer edges now border the new triangles instead of the original right and
             ' left ones. Their other sides are untouched.
-            set_RPoly(nextEdgeForwardID, oldTriID + 1)
+            RPoly(nextEdgeForwardID) = oldTriID + 1
         Else
-            set_LPoly(nextEdgeForwardID, oldTriID + 1)
+            LPoly(nextEdgeForwardID) = oldTriID + 1
         End If
 
-        If get_RPoly(leftFarEdgeID) = LeftPolyID Then
-            set_RPoly(leftFarEdgeID, oldTriID)
+        If RPoly(leftFarEdgeID) = LeftPolyID Then
+            RPoly(leftFarEdgeID) = oldTriID
         Else
-            set_LPoly(leftFarEdgeID, oldTriID)
+            LPoly(leftFarEdgeID) = oldTriID
         End If
 
         ' Give the nodes an edge reference
-        set_nodeEdge(oldNodeID, edgeID)
+        nodeEdge(oldNodeID) = edgeID
         ' The to node may have referenced edgeID, which no longer reaches it, so it is pointed at
         ' the far half.
-        set_nodeEdge(toNodeID, oldEdgeID)
+        nodeEdge(toNodeID) = oldEdgeID
         ' Update the polyEdges array with the newly modified polys
-        set_polyEdges(LeftPolyID, {edgeID}.ToList)
+        polyEdges(LeftPolyID) = {edgeID}.ToList
         ' The original triangles' edge lists are reset to edgeID, which still borders both of
         ' them.
-        set_polyEdges(rightPolyID, {edgeID}.ToList)
+        polyEdges(rightPolyID) = {edgeID}.ToList
 
         ' Update the neighbour index with the new node
         ptIndex.addPoint(pointCoord.X, pointCoord.Y, oldNodeID, -1, -1, True, True)
@@ -3275,8 +3275,8 @@ Public Class cTriangularNetwork
         For edge As Integer = 0 To edgeCount - 1
 
             ' Create a new point in the middle of each edge
-            Dim fromNodeID As Integer = get_FromNode(edge)
-            Dim toNodeID As Integer = get_ToNode(edge)
+            Dim fromNodeID As Integer = FromNode(edge)
+            Dim toNodeID As Integer = ToNode(edge)
             Dim fromC As Coordinate = nodeCoordinate(fromNodeID)
             Dim toC As Coordinate = nodeCoordinate(toNodeID)
             nodes(edge) = New Coordinate((fromC.X + toC.X) / 2, (fromC.Y + toC.Y) / 2)
@@ -3329,8 +3329,8 @@ Public Class cTriangularNetwork
         Dim dt As DataTable = newFS.DataTable
         ' Create the links for the halves of the original edges
         For oldEdge As Integer = 0 To edgeCount - 1
-            Dim leftPoly As Integer = get_LPoly(oldEdge)
-            Dim rightPoly As Integer = get_RPoly(oldEdge)
+            Dim leftPoly As Integer = LPoly(oldEdge)
+            Dim rightPoly As Integer = RPoly(oldEdge)
 
             Dim leftTriEdges As List(Of Integer) = polyEdgeIDs(leftPoly)
             Dim rightTriEdges As List(Of Integer) = polyEdgeIDs(rightPoly)
@@ -3345,12 +3345,12 @@ Public Class cTriangularNetwork
             If ccwEdge = 3 Then ccwEdge = 0
 
             ' Get the listed node for the edges
-            Dim fromNode As Integer = get_FromNode(oldEdge)
-            Dim toNode As Integer = get_ToNode(oldEdge)
+            Dim fromNode As Integer = FromNode(oldEdge)
+            Dim toNode As Integer = ToNode(oldEdge)
 
             ' Get the neighbour relationships for the original edge.
-            Dim nFwdEdge As Integer = get_NextForward(oldEdge)
-            Dim nBackEdge As Integer = get_NextBackward(oldEdge)
+            Dim nFwdEdge As Integer = NextForward(oldEdge)
+            Dim nBackEdge As Integer = NextBackward(oldEdge)
 
             ' Update the links of the first half 
             Dim rw1 As DataRow = dt.Rows(oldEdge)
@@ -3376,7 +3376,7 @@ Public Class cTriangularNetwork
             End If
             ' The old backward link is kept as whichever half touches fromNode: the first half of
             ' nBackEdge if it starts there, otherwise its second half.
-            If get_FromNode(nBackEdge) = fromNode Then
+            If FromNode(nBackEdge) = fromNode Then
                 rw1.Item(fNBBE) = nBackEdge
             Else
                 rw1.Item(fNBBE) = nBackEdge + edgeCount
@@ -3396,7 +3396,7 @@ Public Class cTriangularNetwork
             End If
             rw2.Item(fFrom) = nodeCount + oldEdge
             rw2.Item(fTo) = toNode
-            If get_FromNode(nFwdEdge) = toNode Then
+            If FromNode(nFwdEdge) = toNode Then
                 rw2.Item(fNFBE) = nFwdEdge
             Else
                 rw2.Item(fNFBE) = nFwdEdge + edgeCount
@@ -3436,7 +3436,7 @@ Public Class cTriangularNetwork
                     .Item(fTo) = nodeCount + originalEdge
                     .Item(fNFBE) = 2 * edgeCount + 3 * poly + cwEdge
 
-                    If get_FromNode(edgeOfOriginalEdgeBAckward) = oldFromNode Then
+                    If FromNode(edgeOfOriginalEdgeBAckward) = oldFromNode Then
                         .Item(fNBBE) = edgeOfOriginalEdgeBAckward
                     Else
                         .Item(fNBBE) = edgeOfOriginalEdgeBAckward + edgeCount
@@ -3534,11 +3534,11 @@ Public Class cTriangularNetwork
         newTIN.loadFromEdgeFeatureSet(newFS, Nothing)
 
         For i As Integer = 0 To numOldEdges - 1
-            Dim fromNode As Integer = get_FromNode(i)
+            Dim fromNode As Integer = FromNode(i)
             ' Old edge i runs from the from node of half i to the to node of half i + numOldEdges.
-            Dim toNode As Integer = get_ToNode(i + numOldEdges)
-            Dim LPoly As Integer = get_LPoly(i)
-            Dim RPoly As Integer = get_RPoly(i)
+            Dim toNode As Integer = ToNode(i + numOldEdges)
+            Dim LPoly As Integer = LPoly(i)
+            Dim RPoly As Integer = RPoly(i)
             ' Corner triangles (k + 1) * polyLength + p reduce to p. The outer region -1 is left
             ' as it is.
             While LPoly >= polyLength
@@ -3547,10 +3547,10 @@ Public Class cTriangularNetwork
             While RPoly >= polyLength
                 RPoly -= polyLength
             End While
-            Dim NFBE As Integer = get_NextForward(i + numOldEdges)
+            Dim NFBE As Integer = NextForward(i + numOldEdges)
             ' A link to a second half maps back to its edge by subtracting numOldEdges once.
             If NFBE >= numOldEdges Then NFBE -= numOldEdges
-            Dim NBBE As Integer = get_NextBackward(i)
+            Dim NBBE As Integer = NextBackward(i)
             If NBBE >= numOldEdges Then NBBE -= numOldEdges
 
             Dim fC As Coordinate = nodeCoordinate(fromNode)
@@ -3633,7 +3633,7 @@ Public Class cTriangularNetwork
 
                 ' Only add edges that connect two selected nodes and border a selected triangle.
                 If Not edgeSet.Contains(edgeID) AndAlso nodeSet.Contains(otherNode(nodeID, edgeID)) AndAlso
-                    ((polySet.Contains(get_LPoly(edgeID))) Or polySet.Contains(get_RPoly(edgeID))) Then
+                    ((polySet.Contains(LPoly(edgeID))) Or polySet.Contains(RPoly(edgeID))) Then
 
                     edgeSet.Add(edgeID)
                 End If
@@ -3687,42 +3687,42 @@ Public Class cTriangularNetwork
 
             ' Construct the left/right triangles and edges for the shapefile
             With newFS.DataTable.Rows(i)
-                Dim initLPoly As Integer = Me.get_LPoly(initEdgeID)
+                Dim initLPoly As Integer = Me.LPoly(initEdgeID)
                 If initLPoly > -1 Then initLPoly = polyRef(initLPoly)
                 .Item(propInds(0)) = initLPoly
-                Dim initRPoly As Integer = Me.get_RPoly(initEdgeID)
+                Dim initRPoly As Integer = Me.RPoly(initEdgeID)
                 If initRPoly > -1 Then initRPoly = polyRef(initRPoly)
                 .Item(propInds(1)) = initRPoly
-                .Item(propInds(2)) = nodeRef(get_FromNode(initEdgeID))
-                .Item(propInds(3)) = nodeRef(get_ToNode(initEdgeID))
+                .Item(propInds(2)) = nodeRef(FromNode(initEdgeID))
+                .Item(propInds(3)) = nodeRef(ToNode(initEdgeID))
 
                 ' Find the next forward edge that is included in the subset.
-                Dim nfbe As Integer = get_NextForward(initEdgeID)
+                Dim nfbe As Integer = NextForward(initEdgeID)
                 ' The forward link may point at an edge that was left out. The walk then turns
                 ' around the original to node, held in toNodeRef, following whichever link of each
                 ' skipped edge continues at that node, until it reaches an included edge.
-                Dim toNodeRef As Integer = get_ToNode(initEdgeID)
+                Dim toNodeRef As Integer = ToNode(initEdgeID)
 
                 While (Not edgeSet.Contains(nfbe))
 
-                    If get_ToNode(nfbe) = toNodeRef Then
-                        nfbe = get_NextForward(nfbe)
+                    If ToNode(nfbe) = toNodeRef Then
+                        nfbe = NextForward(nfbe)
                     Else
-                        nfbe = get_NextBackward(nfbe)
+                        nfbe = NextBackward(nfbe)
                     End If
                 End While
                 .Item(propInds(4)) = edgeRef(nfbe)
 
                 ' Find the next backward edge that is included in the subset.
-                Dim nbbe As Integer = get_NextBackward(initEdgeID)
+                Dim nbbe As Integer = NextBackward(initEdgeID)
                 ' The backward link is walked the same way around the original from node.
-                Dim fromNodeRef As Integer = get_FromNode(initEdgeID)
+                Dim fromNodeRef As Integer = FromNode(initEdgeID)
 
                 While (Not edgeSet.Contains(nbbe))
-                    If get_ToNode(nbbe) = fromNodeRef Then
-                        nbbe = get_NextForward(nbbe)
+                    If ToNode(nbbe) = fromNodeRef Then
+                        nbbe = NextForward(nbbe)
                     Else
-                        nbbe = get_NextBackward(nbbe)
+                        nbbe = NextBackward(nbbe)
                     End If
                 End While
                 .Item(propInds(5)) = edgeRef(nbbe)
@@ -3745,7 +3745,7 @@ Public Class cTriangularNetwork
         ' Update the polygon edge lists and node edge references of the new network.
         For Each eID As Integer In edgeSet
             Dim newEdgeID As Integer = edgeRef(eID)
-            Dim L_RPoly() As Integer = {newTIN.get_LPoly(newEdgeID), newTIN.get_RPoly(newEdgeID)}
+            Dim L_RPoly() As Integer = {newTIN.LPoly(newEdgeID), newTIN.RPoly(newEdgeID)}
             For Each polyID As Integer In L_RPoly
                 ' if the poly ID is -1 and there are no sets of edges for the NULL polygon,
                 '  then create the first list and populate it
@@ -3761,9 +3761,9 @@ Public Class cTriangularNetwork
                 End If
             Next
 
-            Dim FT() As Integer = {newTIN.get_FromNode(newEdgeID), newTIN.get_ToNode(newEdgeID)}
+            Dim FT() As Integer = {newTIN.FromNode(newEdgeID), newTIN.ToNode(newEdgeID)}
             For Each nodeID As Integer In FT
-                newTIN.set_nodeEdge(nodeID, newEdgeID)
+                newTIN.nodeEdge(nodeID) = newEdgeID
             Next
         Next
         Return newTIN
@@ -3786,8 +3786,8 @@ Public Class cTriangularNetwork
         ' If the two edges found do not share a node, only fromEdge is returned.
         Dim dirEdges As New List(Of Integer)
 
-        Dim fromNode As Integer = get_FromNode(fromEdge)
-        Dim toNode As Integer = get_ToNode(fromEdge)
+        Dim fromNode As Integer = FromNode(fromEdge)
+        Dim toNode As Integer = ToNode(fromEdge)
 
         Dim fromPt As Coordinate = nodeCoordinate(fromNode)
         Dim toPt As Coordinate = nodeCoordinate(toNode)
@@ -3826,13 +3826,13 @@ Public Class cTriangularNetwork
 
     Public Function sharedNode(E1 As Integer, E2 As Integer) As Integer
         ' Returns the shared node bewtween two edges. If there is no shared node, return -1
-        If get_FromNode(E1) = get_FromNode(E2) Or
-            get_FromNode(E1) = get_ToNode(E2) Then
+        If FromNode(E1) = FromNode(E2) Or
+            FromNode(E1) = ToNode(E2) Then
             ' The from node of E1 is tested first, so two identical edges return their from node.
-            Return (get_FromNode(E1))
-        ElseIf get_ToNode(E1) = get_FromNode(E2) Or
-            get_ToNode(E1) = get_ToNode(E2) Then
-            Return (get_ToNode(E1))
+            Return (FromNode(E1))
+        ElseIf ToNode(E1) = FromNode(E2) Or
+            ToNode(E1) = ToNode(E2) Then
+            Return (ToNode(E1))
         Else
             Return (-1)
         End If
@@ -3842,22 +3842,22 @@ Public Class cTriangularNetwork
         Dim EscapeNode As Integer = -1
         Dim dx1, dx2, dy1, dy2 As Double
         Dim dir1, dir2 As Double
-        If get_FromNode(E1) = get_FromNode(E2) Or
-            get_FromNode(E1) = get_ToNode(E2) Then
-            EscapeNode = get_FromNode(E1)
-        ElseIf (get_ToNode(E1) = get_FromNode(E2) Or
-            get_ToNode(E1) = get_ToNode(E2)) Then
-            EscapeNode = get_ToNode(E1)
+        If FromNode(E1) = FromNode(E2) Or
+            FromNode(E1) = ToNode(E2) Then
+            EscapeNode = FromNode(E1)
+        ElseIf (ToNode(E1) = FromNode(E2) Or
+            ToNode(E1) = ToNode(E2)) Then
+            EscapeNode = ToNode(E1)
 
         Else
             ' If there is no shared node, then return the edge whose center is 
             ' furthest in the selected direction.
             Dim centerX, centerY, centerX2, centerY2 As Double
             ' Without a shared node, the edge whose midpoint lies further in selDir wins.
-            centerX = (Me.nodeCoordinate(get_FromNode(E1)).X + Me.nodeCoordinate(get_ToNode(E1)).X) / 2
-            centerY = (Me.nodeCoordinate(get_FromNode(E1)).Y + Me.nodeCoordinate(get_ToNode(E1)).Y) / 2
-            centerX2 = (Me.nodeCoordinate(get_FromNode(E2)).X + Me.nodeCoordinate(get_ToNode(E2)).X) / 2
-            centerY2 = (Me.nodeCoordinate(get_FromNode(E2)).Y + Me.nodeCoordinate(get_ToNode(E2)).Y) / 2
+            centerX = (Me.nodeCoordinate(FromNode(E1)).X + Me.nodeCoordinate(ToNode(E1)).X) / 2
+            centerY = (Me.nodeCoordinate(FromNode(E1)).Y + Me.nodeCoordinate(ToNode(E1)).Y) / 2
+            centerX2 = (Me.nodeCoordinate(FromNode(E2)).X + Me.nodeCoordinate(ToNode(E2)).X) / 2
+            centerY2 = (Me.nodeCoordinate(FromNode(E2)).Y + Me.nodeCoordinate(ToNode(E2)).Y) / 2
             Select Case selDir
                 Case eCardinalDirection.East
                     If centerX > centerX2 Then
@@ -3944,7 +3944,7 @@ Public Class cTriangularNetwork
     ''' <param name="fromEdge"></param>
     ''' <returns></returns>
     Public Function forwardRight(fromEdge As Integer) As Integer
-        Return (get_NextForward(fromEdge))
+        Return (NextForward(fromEdge))
     End Function
 
     ''' <summary>
@@ -3954,32 +3954,32 @@ Public Class cTriangularNetwork
     ''' <returns></returns>
     Public Function forwardLeft(fromEdge As Integer) As Integer
 
-        Dim LPolygon As Integer = get_LPoly(fromEdge)
+        Dim LPolygon As Integer = LPoly(fromEdge)
         ' Next to the outer region there is no left triangle to walk through. The edges at the to
         ' node are searched for the one whose link points back at fromEdge, and -1 is returned
         ' when none does.
         If LPolygon = -1 Then
             ' If to the left of this edge is the outer triangle, then we have to do something different.
             ' Examine each edgeID that also references the to node as a "from" or "to" node.
-            Dim referenceNode As Integer = get_ToNode(fromEdge)
+            Dim referenceNode As Integer = ToNode(fromEdge)
             Dim nodeEdges As List(Of Integer) = nodeEdgeIDs(referenceNode)
             For Each nodeEdge As Integer In nodeEdges
-                If get_ToNode(nodeEdge) = referenceNode Then   ' If the edge is oriented with the reference node in common.
-                    If get_NextForward(nodeEdge) = fromEdge Then Return (nodeEdge)
+                If ToNode(nodeEdge) = referenceNode Then   ' If the edge is oriented with the reference node in common.
+                    If NextForward(nodeEdge) = fromEdge Then Return (nodeEdge)
                 Else
-                    If get_NextBackward(nodeEdge) = fromEdge Then Return (nodeEdge)
+                    If NextBackward(nodeEdge) = fromEdge Then Return (nodeEdge)
                 End If
             Next
             Return (-1)
 
         End If
-        Dim NBBE As Integer = get_NextBackward(fromEdge)
+        Dim NBBE As Integer = NextBackward(fromEdge)
         ' Otherwise the backward link is the left triangle's edge at the from node, and its link
         ' that stays in the left triangle reaches the third edge.
-        If get_RPoly(NBBE) = LPolygon Then
-            Return (get_NextForward(NBBE))
+        If RPoly(NBBE) = LPolygon Then
+            Return (NextForward(NBBE))
         Else
-            Return (get_NextBackward(NBBE))
+            Return (NextBackward(NBBE))
         End If
 
     End Function
@@ -3991,34 +3991,34 @@ Public Class cTriangularNetwork
     ''' <returns></returns>
     Public Function backwardLeft(fromEdge As Integer) As Integer
 
-        Return (get_NextBackward(fromEdge))
+        Return (NextBackward(fromEdge))
     End Function
 
     Public Function backwardRight(fromEdge As Integer) As Integer
 
-        Dim RPolygon As Integer = get_RPoly(fromEdge)
+        Dim RPolygon As Integer = RPoly(fromEdge)
         ' Next to the outer region the from node's edges are searched for the one whose link
         ' points back at fromEdge, or -1.
         If RPolygon = -1 Then
             ' If to the right of this edge is the outer triangle, then we have to do something different.
             ' Examine each edgeID that also references the from node as a "from" or "to" node.
-            Dim referenceNode As Integer = get_FromNode(fromEdge)
+            Dim referenceNode As Integer = FromNode(fromEdge)
             Dim nodeEdges As List(Of Integer) = nodeEdgeIDs(referenceNode)
             For Each nodeEdge As Integer In nodeEdges
-                If get_ToNode(nodeEdge) = referenceNode Then   ' If the edge is oriented with the reference node in common.
-                    If get_NextForward(nodeEdge) = fromEdge Then Return (nodeEdge)
+                If ToNode(nodeEdge) = referenceNode Then   ' If the edge is oriented with the reference node in common.
+                    If NextForward(nodeEdge) = fromEdge Then Return (nodeEdge)
                 Else
-                    If get_NextBackward(nodeEdge) = fromEdge Then Return (nodeEdge)
+                    If NextBackward(nodeEdge) = fromEdge Then Return (nodeEdge)
                 End If
             Next
             Return (-1)
 
         End If
-        Dim NFBE As Integer = get_NextForward(fromEdge)
-        If get_RPoly(NFBE) = RPolygon Then
-            Return (get_NextForward(NFBE))
+        Dim NFBE As Integer = NextForward(fromEdge)
+        If RPoly(NFBE) = RPolygon Then
+            Return (NextForward(NFBE))
         Else
-            Return (get_NextBackward(NFBE))
+            Return (NextBackward(NFBE))
         End If
     End Function
 
@@ -4034,21 +4034,21 @@ Public Class cTriangularNetwork
         Dim SurroundEdge As New List(Of Integer)
         For Each edgeID As Integer In nodeEdges
             Dim NFBE, Corner, NNFBE As Integer
-            If get_FromNode(edgeID) = nodeID Then
-                NFBE = get_NextForward(edgeID)
-                Corner = get_ToNode(edgeID)
+            If FromNode(edgeID) = nodeID Then
+                NFBE = NextForward(edgeID)
+                Corner = ToNode(edgeID)
             Else
-                NFBE = get_NextBackward(edgeID)
-                Corner = get_FromNode(edgeID)
+                NFBE = NextBackward(edgeID)
+                Corner = FromNode(edgeID)
             End If
             ' Look for the next edge to go from the corner node
-            If get_FromNode(NFBE) = Corner Then
-                NNFBE = get_NextForward(NFBE)
+            If FromNode(NFBE) = Corner Then
+                NNFBE = NextForward(NFBE)
             Else
-                NNFBE = get_NextBackward(NFBE)
+                NNFBE = NextBackward(NFBE)
             End If
 
-            If get_FromNode(NNFBE) = nodeID Or get_ToNode(NNFBE) = nodeID Then
+            If FromNode(NNFBE) = nodeID Or ToNode(NNFBE) = nodeID Then
                 ' The edge closes a triangle around the selected node
                 SurroundEdge.Add(NFBE)
             End If
