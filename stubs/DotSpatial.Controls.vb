@@ -210,6 +210,7 @@ Namespace DotSpatial.Controls
         ''' </summary>
         Public Property ViewExtents As Extent
             Get
+                If ClientSize.Width <= 0 OrElse ClientSize.Height <= 0 Then Return New Extent(pView.MinX, pView.MinY, pView.MaxX, pView.MaxY)
                 Dim s = unitsPerPixel()
                 Dim c = pView.Center
                 Dim halfW = s * ClientSize.Width / 2, halfH = s * ClientSize.Height / 2
