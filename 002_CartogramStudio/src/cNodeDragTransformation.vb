@@ -188,9 +188,9 @@ Public Class cNodeDragTransformation
                 spokeBoundary.Add(nodeID2)
                 spokeEdge.Add(T.nodeGeo(nodeID2))
             End While
-            'Based on this notion: the area of the polygon defined by a point set will be positive if ordered anticlockwise
-            'and negative if ordered clockwise.
-            If polygonArea(spokeEdge) > 0 Then
+            'Based on this notion: the area of the polygon defined by a point set will be negative if ordered anticlockwise
+            'and positive if ordered clockwise.
+            If polygonArea(spokeEdge) < 0 Then
                 For j = 0 To spokeBoundary.Count - 2
                     Dim P1 = T.nodeCoordinate(spokeBoundary(j))
                     Dim P2 = T.nodeCoordinate(spokeBoundary(j + 1))
