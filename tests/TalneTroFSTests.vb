@@ -240,4 +240,32 @@ Partial Public Class TalneTroTests
         Assert.Equal(6.0, polys.Extent.MaxY)
     End Sub
 
+    <Fact>
+    Public Sub PointIndexOfPolygonRings()
+        ' Feature 0: an anticlockwise square with its closing vertex repeated twice; feature 1: a
+        ' clockwise square with an anticlockwise hole.
+        Dim ccw = square(0, 0, 2)
+        ccw.Reverse()
+        ccw.Add(New Coordinate(0, 0))
+        Dim polys As New FeatureSet(FeatureType.Polygon)
+        polys.AddFeature(New Feature(FeatureType.Polygon, ccw))
+        polys.AddFeature(holedSquare())
+
+        Dim idx = conversion.FStoPtIndex(polys, Nothing, 6)
+        Assert.Equal(12, idx.Length)
+        Dim rings = idx.GroupBy(Function(p) (p.ShpID, p.PartNum)).ToList
+        Assert.Equal({(0, 0), (1, 0), (1, 1)}, rings.Select(Function(g) g.Key))
+        For Each ring In rings
+            ' Each ring is a closed loop of four distinct vertices, shells clockwise and holes not.
+            Dim ids = ring.Select(Function(p) p.PtID).ToList
+            Assert.Equal(4, ids.Count)
+            For Each p In ring
+                Assert.Equal(p.PtID, idx(p.nextID).prevID)
+                Assert.Contains(p.nextID, ids)
+            Next
+            Dim area = polygonArea(ring.Select(Function(p) New geoPoint(p.X, p.Y)))
+            Assert.Equal(If(ring.Key.PartNum = 0, 1, -1), Math.Sign(area))
+        Next
+    End Sub
+
 End Class
