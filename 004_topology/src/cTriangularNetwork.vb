@@ -456,10 +456,10 @@ Public Class cTriangularNetwork
         Dim lastEdgeVisible As Boolean = False
         For Each E As Integer In outerEdgeIDs
             Dim fromNode, toNode As geoPoint
-            fromNode = nodeGeo(FromNode(E))
-            toNode = nodeGeo(ToNode(E))
+            fromNode = nodeGeo(Me.FromNode(E))
+            toNode = nodeGeo(Me.ToNode(E))
             ' This holds pointRightOfLine for the edge's from node, its to node and the new point.
-            Dim leftOfLineFromFirstNodeToNewPt As Boolean = pointRightOfLine(nodeGeo(FromNode(E)), nodeGeo(ToNode(E)), geo(ptX, ptY), True)
+            Dim leftOfLineFromFirstNodeToNewPt As Boolean = pointRightOfLine(nodeGeo(Me.FromNode(E)), nodeGeo(Me.ToNode(E)), geo(ptX, ptY), True)
 
             Dim onOuterSide As Boolean = False
             Dim possVis As Boolean = False
@@ -819,8 +819,8 @@ Public Class cTriangularNetwork
             '   below, and perhaps return a "not found" result below.
             If RPoly(E) = -1 OrElse LPoly(E) = -1 Then
                 Dim fromNode, toNode As geoPoint
-                fromNode = nodeGeo(FromNode(E))
-                toNode = nodeGeo(ToNode(E))
+                fromNode = nodeGeo(Me.FromNode(E))
+                toNode = nodeGeo(Me.ToNode(E))
                 Dim interiorAngle As Double = angle(P, fromNode, toNode, True, False)
                 If interiorAngle > maxAngleToHull Then Return E
             End If
@@ -831,8 +831,8 @@ Public Class cTriangularNetwork
         ' end nodes.
         For Each E As Integer In polyEdgeIDs(onPoly)
             Dim fromNode, toNode As geoPoint
-            fromNode = nodeGeo(FromNode(E))
-            toNode = nodeGeo(ToNode(E))
+            fromNode = nodeGeo(Me.FromNode(E))
+            toNode = nodeGeo(Me.ToNode(E))
 
             ' Easy test: does the point fall within the tolerance of the from node
             ' of the line segment?
@@ -1042,8 +1042,8 @@ Public Class cTriangularNetwork
         If oldLeftPoly = -1 Then Return (False)
         If oldRightPoly = -1 Then Return (False)
 
-        Dim toNode As Integer = ToNode(edgeNum)
-        Dim fromNode As Integer = FromNode(edgeNum)
+        Dim toNode As Integer = Me.ToNode(edgeNum)
+        Dim fromNode As Integer = Me.FromNode(edgeNum)
 
         'Re-reference the nodes to avoid referencing the currently-flipped edge.
         nodeEdge(toNode) = nodeNextEdge(toNode, edgeNum)
@@ -1113,8 +1113,8 @@ Public Class cTriangularNetwork
         'Rewrite the forward and backward pointers to reflect the new topology.
         Dim leftPolyID As Integer = LPoly(edgeNum)
         Dim rightPolyID As Integer = RPoly(edgeNum)
-        Dim fromNodeID As Integer = FromNode(edgeNum)
-        Dim toNodeID As Integer = ToNode(edgeNum)
+        Dim fromNodeID As Integer = Me.FromNode(edgeNum)
+        Dim toNodeID As Integer = Me.ToNode(edgeNum)
         Dim nextEdgeForward As Integer = NextForward(edgeNum)
         Dim nextEdgeBack As Integer = NextBackward(edgeNum)
 
@@ -1664,8 +1664,8 @@ Public Class cTriangularNetwork
         Dim bestDist As Double = -1
 
         For Each E As Integer In edgeIDs
-            Dim fromNode As Integer = FromNode(E)
-            Dim toNode As Integer = ToNode(E)
+            Dim fromNode As Integer = Me.FromNode(E)
+            Dim toNode As Integer = Me.ToNode(E)
             Dim otherPoly As Integer = -1
             Dim fromAndPolyLeft As Boolean
             If LPoly(E) = triangleID Then
@@ -1750,7 +1750,7 @@ Public Class cTriangularNetwork
         Dim edgeIDs As List(Of Integer) = polyEdgeIDs(onTriangle)
         Dim returnEdge As Integer = -1
         For Each E As Integer In edgeIDs
-            If FromNode(E) <> fromNode AndAlso ToNode(E) <> fromNode Then
+            If Me.FromNode(E) <> fromNode AndAlso ToNode(E) <> fromNode Then
                 returnEdge = E
             End If
         Next
@@ -1844,8 +1844,8 @@ Public Class cTriangularNetwork
 
         Dim polyEdgeList As List(Of Integer) = polyEdgeIDs(inTriangle)
         For Each E As Integer In polyEdgeList
-            Dim fromNode As Integer = FromNode(E)
-            Dim toNode As Integer = ToNode(E)
+            Dim fromNode As Integer = Me.FromNode(E)
+            Dim toNode As Integer = Me.ToNode(E)
             Dim fromC As Coordinate = nodeCoordinate(fromNode)
             Dim toC As Coordinate = nodeCoordinate(toNode)
 
@@ -3345,8 +3345,8 @@ Public Class cTriangularNetwork
             If ccwEdge = 3 Then ccwEdge = 0
 
             ' Get the listed node for the edges
-            Dim fromNode As Integer = FromNode(oldEdge)
-            Dim toNode As Integer = ToNode(oldEdge)
+            Dim fromNode As Integer = Me.FromNode(oldEdge)
+            Dim toNode As Integer = Me.ToNode(oldEdge)
 
             ' Get the neighbour relationships for the original edge.
             Dim nFwdEdge As Integer = NextForward(oldEdge)
@@ -3376,7 +3376,7 @@ Public Class cTriangularNetwork
             End If
             ' The old backward link is kept as whichever half touches fromNode: the first half of
             ' nBackEdge if it starts there, otherwise its second half.
-            If FromNode(nBackEdge) = fromNode Then
+            If Me.FromNode(nBackEdge) = fromNode Then
                 rw1.Item(fNBBE) = nBackEdge
             Else
                 rw1.Item(fNBBE) = nBackEdge + edgeCount
@@ -3396,7 +3396,7 @@ Public Class cTriangularNetwork
             End If
             rw2.Item(fFrom) = nodeCount + oldEdge
             rw2.Item(fTo) = toNode
-            If FromNode(nFwdEdge) = toNode Then
+            If Me.FromNode(nFwdEdge) = toNode Then
                 rw2.Item(fNFBE) = nFwdEdge
             Else
                 rw2.Item(fNFBE) = nFwdEdge + edgeCount
@@ -3534,11 +3534,11 @@ Public Class cTriangularNetwork
         newTIN.loadFromEdgeFeatureSet(newFS, Nothing)
 
         For i As Integer = 0 To numOldEdges - 1
-            Dim fromNode As Integer = FromNode(i)
+            Dim fromNode As Integer = Me.FromNode(i)
             ' Old edge i runs from the from node of half i to the to node of half i + numOldEdges.
-            Dim toNode As Integer = ToNode(i + numOldEdges)
-            Dim LPoly As Integer = LPoly(i)
-            Dim RPoly As Integer = RPoly(i)
+            Dim toNode As Integer = Me.ToNode(i + numOldEdges)
+            Dim LPoly As Integer = Me.LPoly(i)
+            Dim RPoly As Integer = Me.RPoly(i)
             ' Corner triangles (k + 1) * polyLength + p reduce to p. The outer region -1 is left
             ' as it is.
             While LPoly >= polyLength
@@ -3786,8 +3786,8 @@ Public Class cTriangularNetwork
         ' If the two edges found do not share a node, only fromEdge is returned.
         Dim dirEdges As New List(Of Integer)
 
-        Dim fromNode As Integer = FromNode(fromEdge)
-        Dim toNode As Integer = ToNode(fromEdge)
+        Dim fromNode As Integer = Me.FromNode(fromEdge)
+        Dim toNode As Integer = Me.ToNode(fromEdge)
 
         Dim fromPt As Coordinate = nodeCoordinate(fromNode)
         Dim toPt As Coordinate = nodeCoordinate(toNode)
