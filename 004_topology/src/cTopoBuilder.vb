@@ -113,8 +113,10 @@ Public Class cTopoBuilder
         Dim sqrArrayHeight As Double = xt.MaxY - xt.MinY - nRows * squareSideLength
         Dim sqrArrayWidth As Double = xt.MaxX - xt.MinX - nCols * squareSideLength
 
-        Dim origX As Double = xt.MinX - sqrArrayWidth / 2
-        Dim origY As Double = xt.MinY - sqrArrayHeight / 2
+        ' Both differences are negative (the grid is larger), so half of each overhang goes
+        ' before the extent: the grid is centred on it.
+        Dim origX As Double = xt.MinX + sqrArrayWidth / 2
+        Dim origY As Double = xt.MinY + sqrArrayHeight / 2
 
 
         'code is simple and brute-force
