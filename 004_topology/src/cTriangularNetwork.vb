@@ -145,8 +145,9 @@ Public Class cTriangularNetwork
 
         ' Calculate the new location for the node. This is a two-step process. 
         ' First, identify a location (newLoc) that would provide the desired smoothing effect.
-        ' Then apply a weight to the movement vector.
-        Dim newLoc As geoPoint
+        ' Then apply a weight to the movement vector. A function with no branch below
+        ' (boundKernelCenter, which needs the cartogram's boundaries) leaves the node where it is.
+        Dim newLoc As geoPoint = nodeGeo(nodeID)
         Select Case smoothFunc
             Case eSmoothFunc.kernelCenter
                 Dim edgeIDs As List(Of Integer) = nodeEdgeIDs(nodeID)
