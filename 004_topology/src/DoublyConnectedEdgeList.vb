@@ -639,8 +639,8 @@ Public Class DoublyConnectedEdgeList
                 If data IsNot Nothing Then
 
                     For Each dc As DataColumn In data.Columns
-                        ' Data rows are taken by output row number, not by polyID i.
-                        polyFS.DataTable.Rows(newPolyID).Item(dc.ColumnName) = data.Rows(newPolyID).Item(dc.ColumnName)
+                        ' Data row i belongs to polygon i, whatever its output row.
+                        polyFS.DataTable.Rows(newPolyID).Item(dc.ColumnName) = data.Rows(i).Item(dc.ColumnName)
                     Next
 
                 End If
