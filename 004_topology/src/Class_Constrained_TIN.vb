@@ -283,6 +283,10 @@ Public Class cConstrainedTIN
 
     Public Overrides Sub loadFromEdgeFeatureSet(edgeFS As FeatureSet, Optional PT As ProgressTracker = Nothing)
         MyBase.loadFromEdgeFeatureSet(edgeFS, PT)
+        ' The loaded table replaces the constructor's, so the column is found again by name, and
+        ' added unconstrained when the file has none.
+        If Not edgeFS.DataTable.Columns.Contains("constraind") Then edgeFS.DataTable.Columns.Add(New DataColumn("constraind", GetType(Boolean)) With {.DefaultValue = False})
+        constraintField = edgeFS.DataTable.Columns.IndexOf("constraind")
         edgeFS.DataTable.Columns(constraintField).DefaultValue = False
 
     End Sub
