@@ -651,17 +651,16 @@ Public Module cTINUtils
                 Dim ni As Integer = nodes(n)
                 ' Hull nodes never move, and progress advances only for non-hull nodes.
                 If Not .nodeOnHull(ni) Then
-                    If smoothFunc = eSmoothFunc.random Then
+                    ' random draws a function for each node, leaving smoothFunc as given.
+                    Dim func As eSmoothFunc = smoothFunc
+                    If func = eSmoothFunc.random Then
                         ' Int(Rnd * 3) gives 0, 1 or 2, one for each smoothing function.
                         Dim r As Integer = CInt(Int(VB.Rnd * 3))
-                        If r = 0 Then smoothFunc = eSmoothFunc.angleWeightedSpring
-                        If r = 1 Then smoothFunc = eSmoothFunc.kernelCenter
-                        If r = 2 Then smoothFunc = eSmoothFunc.spring
+                        If r = 0 Then func = eSmoothFunc.angleWeightedSpring
+                        If r = 1 Then func = eSmoothFunc.kernelCenter
+                        If r = 2 Then func = eSmoothFunc.spring
                     End If
-                    Dim newLoc As geoPoint
-                    If smoothFunc = eSmoothFunc.angleWeightedSpring Then newLoc = .angleBasedSmoothLoc(ni)
-                    If smoothFunc = eSmoothFunc.kernelCenter Then newLoc = .kernelCenter(ni)
-                    If smoothFunc = eSmoothFunc.spring Then newLoc = .smoothNodeLoc(ni, 1, eSmoothFunc.random)
+                    Dim newLoc As geoPoint = .smoothNodeLoc(ni, 1, func)
 
                     ' A NaN X means no new location was found, so the node stays where it is.
                     If Not Double.IsNaN(newLoc.X) Then
