@@ -1760,7 +1760,9 @@ Public Class cTriangularNetwork
 #End Region
 
     Public Function nearestNodeID(fromX As Double, fromY As Double) As Integer
-        Return ptIndex.nearestNodeID(fromX, fromY, False)
+        ' The user index is the node ID; the tree position is one only when the index was built
+        ' in node order.
+        Return ptIndex.nearestNodeID(fromX, fromY, True)
     End Function
     ''' <summary>
     ''' Searches through all the nodes of one triangle (or polygon) and finds the one that is closest to the specified location.
@@ -3614,7 +3616,7 @@ Public Class cTriangularNetwork
 
                 ' Only add polygons to the set of triangles to be added to the TIN if all the nodes of the triangle
                 ' are contained in the set of selected nodes.
-                If Not polySet.Contains(polyID) Then
+                If polyID <> -1 AndAlso Not polySet.Contains(polyID) Then
                     Dim allNodesIncluded As Boolean = True
                     For Each triNodeID As Integer In polyNodeIDs(polyID)
                         If Not nodeSet.Contains(triNodeID) Then
