@@ -361,4 +361,159 @@ Public Class TopologyTests
         assertWhole(C)
     End Sub
 
+
+    ' ==== faults on the jobs' paths ===============================================================
+
+    <Fact>
+    Public Sub polygonFSGivesEachPolygonItsOwnRowWhenOneIsDropped()
+        ' As frmSimplification saves: the simplified edge shapes go into the DCEL, then savePolys
+        ' writes the polygons with the source table. Here polygon 1, a bump on polygon 0 bounded
+        ' by two edges, collapses when its outer edge is simplified to a straight line.
+        Dim fs = named(ring(0, 0, 0, 2, 2, 2, 2, 0), ring(2, 0, 2, 2, 3, 1), ring(5, 0, 5, 2, 7, 2, 7, 0))
+        Dim D As DoublyConnectedEdgeList = cTopoBuilder.buildDCELfromPolyFS(fs, Nothing, 6, 10000)
+        Dim bump = Enumerable.Range(0, D.numEdges).Single(Function(e) D.edgeFS.GetFeature(e).Coordinates.Any(Function(c) c.X = 3))
+        Dim ends = D.edgeFS.GetFeature(bump).Coordinates
+        D.edgeFS.GetFeature(bump).Coordinates = {ends.First, ends.Last}
+        Dim out As FeatureSet = D.polygonFS(fs.DataTable, Nothing)
+        Assert.Equal(2, out.NumRows)
+        Assert.Equal("p0", out.DataTable.Rows(0)("name"))
+        Assert.Equal(4.0, out.GetFeature(1).Area(), 9)
+        Assert.Equal("p2", out.DataTable.Rows(1)("name"))
+    End Sub
+
+    <Fact>
+    Public Sub constrainedTinReadsItsLocksByNameFromAnyEdgeFile()
+        ' As frmMeshMaker's Load TIN, which takes any edge shapefile.
+        Dim C As New cConstrainedTIN
+        C.AddFeatureSet(named(ring(0, 0, 0, 10, 10, 10, 10, 0)), Nothing, 10)
+        Dim locked = cTINUtils.filterEdgesByConstraint(C, True)
+        Dim T = gridTIN()
+        ' A cartogram's edge file has a Boolean column "Exclude" where a mesh has "constraind".
+        T.edgeFS.DataTable.Columns.Add(New System.Data.DataColumn("Exclude", GetType(Boolean)) With {.DefaultValue = True})
+        Dim dir = tempDir()
+        Try
+            C.saveEdges(Path.Combine(dir, "mesh.shp"))
+            Dim L As New cConstrainedTIN
+            L.loadFromShapefile(Path.Combine(dir, "mesh.shp"))
+            Assert.Equal(locked, cTINUtils.filterEdgesByConstraint(L, True))
+
+            T.saveEdges(Path.Combine(dir, "carto.shp"))
+            L = New cConstrainedTIN
+            L.loadFromShapefile(Path.Combine(dir, "carto.shp"))
+            Assert.Empty(cTINUtils.filterEdgesByConstraint(L, True))
+            ' The lock can be set on a file that had none.
+            Assert.True(L.constrainNodes(L.FromNode(0), L.ToNode(0)))
+            Assert.True(L.edgeConstrained(0))
+            Assert.False(L.flipEdge(0))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub smoothNodesMovesEachNodeByTheFunctionItIsGiven()
+        ' The square centres touch only corners, so smoothing one leaves the others' rings as
+        ' they were. Each is first pushed off its centre.
+        Dim T = gridTIN()
+        Dim centres = Enumerable.Range(0, T.numNodes).Where(Function(n) T.degree(n) = 4 AndAlso Not T.nodeOnHull(n)).ToList
+        Assert.Equal(9, centres.Count)
+        For i = 0 To centres.Count - 1
+            Dim c = T.nodeCoordinate(centres(i))
+            T.moveNode(centres(i), c.X + 1 + i / 4, c.Y + 2 - i / 3)
+        Next
+        Dim funcs = {eSmoothFunc.kernelCenter, eSmoothFunc.spring, eSmoothFunc.angleWeightedSpring}
+        Dim targets = centres.Select(Function(n) funcs.Select(Function(f) T.smoothNodeLoc(n, 1, f)).ToList).ToList
+        Dim used As New HashSet(Of Integer)
+        For Each f In funcs
+            Dim S = T.copyTIN()
+            cTINUtils.smoothNodes(S, centres, f, Nothing, 10)
+            For i = 0 To centres.Count - 1
+                Assert.Equal(targets(i)(f).X, S.nodeCoordinate(centres(i)).X, 9)
+                Assert.Equal(targets(i)(f).Y, S.nodeCoordinate(centres(i)).Y, 9)
+            Next
+        Next
+        ' random picks a function for each node.
+        Rnd(-1)
+        Randomize(5)
+        cTINUtils.smoothNodes(T, centres, eSmoothFunc.random, Nothing, 10)
+        For i = 0 To centres.Count - 1
+            Dim at = T.nodeCoordinate(centres(i))
+            used.Add(targets(i).FindIndex(Function(g) Math.Abs(g.X - at.X) < 0.000000001 AndAlso Math.Abs(g.Y - at.Y) < 0.000000001))
+        Next
+        Assert.DoesNotContain(-1, used)
+        Assert.True(used.Count > 1)
+    End Sub
+
+    <Fact>
+    Public Sub subsetOfEveryHullNodeKeepsTheTriangleNumbers()
+        Dim T = gridTIN()
+        Dim S = T.subsetByNodes(Enumerable.Range(0, T.numNodes))
+        Assert.Equal({T.numNodes, T.numEdges, T.numPolys}, {S.numNodes, S.numEdges, S.numPolys})
+        For p = 0 To T.numPolys - 1
+            Assert.Equal(T.polyNodeIDs(p).OrderBy(Function(n) n), S.polyNodeIDs(p).OrderBy(Function(n) n))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub nearestNodeIDIsTheNodeWhateverOrderTheIndexWasBuiltIn()
+        ' A cartogram builds its map TIN's index in random order (createTransformation).
+        Dim T = gridTIN()
+        T.updateNodeIndex(True)
+        For n = 0 To T.numNodes - 1
+            Dim c = T.nodeCoordinate(n)
+            Assert.Equal(n, T.nearestNodeID(c.X + 0.1, c.Y))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub buildAndAddPointRefuseWhatTheyCannotMesh()
+        ' A lone triangle's ring is one edge of four coordinates, which a TIN cannot hold.
+        Dim one As New FeatureSet(FeatureType.Polygon)
+        one.AddFeature(ring(0, 0, 0, 1, 1, 0))
+        Assert.Null(cTopoBuilder.buildTINfromPolyFS(one, 0.000001, Nothing, -1, 10000))
+        ' A point within the tolerance box of a node, or a third point on the first edge.
+        Dim T As New cTriangularNetwork
+        T.addPoint(New Coordinate(0, 0))
+        T.addPoint(New Coordinate(10, 0))
+        Assert.Equal(-1, T.addPoint(New Coordinate(0.000008, -0.000008)))
+        Assert.Equal(-1, T.addPoint(New Coordinate(4, 0)))
+        Assert.Equal({2, 1, 0}, {T.numNodes, T.numEdges, T.numPolys})
+        Assert.Equal(2, T.addPoint(New Coordinate(4, 3)))
+    End Sub
+
+    <Fact>
+    Public Sub editsThatWouldBreakTheMeshOrALockAreRefused()
+        Dim T = gridTIN()
+        Assert.False(T.flipEdge(T.polyEdgeIDs(-1)(0)))
+        ' With the centre (10,10) pulled to (7,7), the quad round its spoke to (5,5) is not convex.
+        Dim n = nodeAt(T, 10, 10)
+        Assert.True(T.moveNode(n, 7, 7))
+        Assert.False(T.flipEdge(T.sharedEdge_nodes(n, nodeAt(T, 5, 5))))
+        ' Past its ring the node would turn triangles over.
+        Assert.False(T.moveNode(n, 16, 7))
+        Assert.Equal(7.0, T.nodeCoordinate(n).X)
+        assertWhole(T)
+        ' A broken link is reported, not thrown.
+        T.NextForward(0) = T.numEdges - 1
+        Assert.NotNull(cTINUtils.checkTopology(T))
+
+        ' A locked edge is not flipped and its nodes do not move, until it is unlocked.
+        Dim C As New cConstrainedTIN
+        Dim corners As New FeatureSet(FeatureType.Point)
+        For Each q In {(0, 0), (0, 10), (10, 10), (10, 0)}
+            corners.AddFeature(New Feature(New Coordinate(q.Item1, q.Item2)))
+        Next
+        C.AddFeatureSet(corners)
+        Dim line As New FeatureSet(FeatureType.Line)
+        line.AddFeature(New Feature(FeatureType.Line, {New Coordinate(3, 5), New Coordinate(7, 5)}))
+        C.AddFeatureSet(line)
+        Dim a = nodeAt(C, 3, 5), e = C.sharedEdge_nodes(a, nodeAt(C, 7, 5))
+        Assert.True(C.edgeConstrained(e))
+        Assert.False(C.edgeFlippable(e))
+        Assert.False(C.flipEdge(e))
+        Assert.False(C.moveNode(a, 3.5, 5))
+        C.edgeConstrained(e) = False
+        Assert.True(C.moveNode(a, 3.5, 5))
+    End Sub
+
 End Class
