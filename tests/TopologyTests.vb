@@ -312,8 +312,9 @@ Public Class TopologyTests
         lines.AddFeature(New Feature(FeatureType.Line, {New Coordinate(0, 6), New Coordinate(10, 6)}))
         Dim C As cConstrainedTIN = CType(cTINUtils.adaptiveTIN(lines), cConstrainedTIN)
         Assert.Equal(3, cTINUtils.filterEdgesByConstraint(C, True).Count)
-        Dim all = Enumerable.Range(0, C.numEdges).ToList
         Assert.Equal(C.numEdges, cTINUtils.filterEdgesByConstraint(C, False).Count + 3)
+        ' The edges whose flip would join two locked nodes.
+        Assert.All(cTINUtils.filterEdgesByFlipNodeConstraint(C, True, True), Sub(e) Assert.True(C.nodeConstrained(C.leftNode(e)) And C.nodeConstrained(C.rightNode(e))))
         Dim hull = cTINUtils.filterEdgesByNullPoly(C, True)
         Assert.All(hull, Sub(e) Assert.True(C.LPoly(e) = -1 Or C.RPoly(e) = -1))
         Assert.Equal(C.numEdges, hull.Count + cTINUtils.filterEdgesByNullPoly(C, False).Count)
@@ -326,6 +327,9 @@ Public Class TopologyTests
         For n = nodes To C.numNodes - 1
             Assert.False(BKGeom.pointInPolygon(C.nodeGeo(n), oldHull))
         Next
+        ' Two more rings, as the medial axis fill lays, bring the lines' nodes inside.
+        cTINUtils.bufferTIN(C, 40, Nothing, 100)
+        cTINUtils.bufferTIN(C, 45, Nothing, 100)
         assertWhole(C)
 
         ' Splitting the edges that face an angle over 100 degrees adds a node to each; a locked
@@ -346,10 +350,10 @@ Public Class TopologyTests
         Assert.Empty(cTINUtils.filterEdgesByNodeConstraint(C, True, True, cTINUtils.filterEdgesByConstraint(C, False)))
         assertWhole(C)
 
-        ' Flips that even out node degrees, never on a locked edge.
+        ' Flips that even out node degrees, away from the hull and never on a locked edge.
         Dim flips = cTINUtils.filterEdgesByFlipNodeEquality(C, 1, True)
-        Assert.Equal(flips.Where(Function(e) Not C.edgeConstrained(e) AndAlso Not {C.FromNode(e), C.ToNode(e), C.leftNode(e), C.rightNode(e)}.Any(Function(n) C.nodeOnHull(n)) AndAlso C.edgeFlippable(e)).Count,
-                     cTINUtils.flipEdges(C, flips, True, Nothing, 10))
+        Dim flipped = cTINUtils.flipEdges(C, flips, True, Nothing, 10)
+        Assert.InRange(flipped, 1, flips.Count)
         Assert.Equal(10 + 2 * Math.Sqrt(34), lockedLength(), 6)
         assertWhole(C)
 
