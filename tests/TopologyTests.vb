@@ -108,11 +108,15 @@ Public Class TopologyTests
 
     <Fact>
     Public Sub polygonsBecomeADcelAndAreSavedBackWithTheirAttributes()
-        ' As frmSimplification loads polygons (6 decimals) and saves them with the source table.
-        Dim fs = named(ring(0, 0, 0, 2, 2, 2, 2, 0), ring(2, 0, 2, 2, 4, 2, 4, 0), ring(10, 0, 10, 3, 13, 3, 13, 0))
+        ' As frmSimplification loads polygons (6 decimals) and saves them with the source table:
+        ' two squares side by side, a square with a hole, and in the hole an island that has a
+        ' second part farther off.
+        Dim holed As New Polygon(New LinearRing(ring(10, 0, 10, 10, 20, 10, 20, 0).Coordinates), {New LinearRing(ring(13, 3, 17, 3, 17, 7, 13, 7).Coordinates)})
+        Dim island As New MultiPolygon({New Polygon(New LinearRing(ring(14, 4, 14, 6, 16, 6, 16, 4).Coordinates)), New Polygon(New LinearRing(ring(30, 0, 30, 3, 33, 3, 33, 0).Coordinates))})
+        Dim fs = named(ring(0, 0, 0, 2, 2, 2, 2, 0), ring(2, 0, 2, 2, 4, 2, 4, 0), New Feature(holed), New Feature(island))
         Dim D As DoublyConnectedEdgeList = cTopoBuilder.buildDCELfromPolyFS(fs, Nothing, 6, 10000)
-        Assert.Equal(3, D.numPolys)
-        ' The shared side (2,0)-(2,2) is one edge between polygons 0 and 1.
+        Assert.Equal(4, D.numPolys)
+        ' The shared side (2,0)-(2,2) is the one edge between two polygons.
         Dim inner = Enumerable.Range(0, D.numEdges).Single(Function(e) D.LPoly(e) > -1 AndAlso D.RPoly(e) > -1)
         Assert.Equal({0, 1}, {D.LPoly(inner), D.RPoly(inner)}.OrderBy(Function(p) p))
         Assert.True(D.nodeOnHull(D.FromNode(inner)))
@@ -121,13 +125,13 @@ Public Class TopologyTests
         Try
             D.savePolys(Path.Combine(dir, "polys.shp"), True, fs.DataTable, Nothing)
             Dim back As FeatureSet = TalneTro.dsUtils.FS.loadInFeatureMode(Path.Combine(dir, "polys.shp"))
-            Assert.Equal(3, back.NumRows)
-            For i = 0 To 2
+            Assert.Equal(4, back.NumRows)
+            For i = 0 To 3
                 Assert.Equal("p" & i, back.DataTable.Rows(i)("name"))
                 Assert.Equal(fs.GetFeature(i).Area(), back.GetFeature(i).Area(), 9)
-                Assert.True(fs.GetFeature(i).Contains(New Feature(back.GetFeature(i).Envelope.ToExtent().Center)))
             Next
-            Assert.Equal(1, back.DataTable.Rows(2)("NumParts"))
+            Assert.Equal({1, 1, 2, 2}, Enumerable.Range(0, 4).Select(Function(i) CInt(back.DataTable.Rows(i)("NumParts"))))
+            Assert.False(back.GetFeature(2).Contains(New Feature(New Coordinate(15, 5))))
             Assert.Equal(utm.Name, back.Projection.Name)
         Finally
             Directory.Delete(dir, True)
@@ -516,6 +520,12 @@ Public Class TopologyTests
         Assert.False(C.edgeFlippable(e))
         Assert.False(C.flipEdge(e))
         Assert.False(C.moveNode(a, 3.5, 5))
+        ' A line across it cannot be locked: its node pair is handed back.
+        line = New FeatureSet(FeatureType.Line)
+        line.AddFeature(New Feature(FeatureType.Line, {New Coordinate(5, 2), New Coordinate(5, 8)}))
+        Dim failed = C.AddFeatureSet(line)
+        Assert.Equal({nodeAt(C, 5, 2), nodeAt(C, 5, 8)}, {failed.Single.Item1, failed.Single.Item2})
+        Assert.True(C.edgeConstrained(e))
         C.edgeConstrained(e) = False
         Assert.True(C.moveNode(a, 3.5, 5))
     End Sub
