@@ -88,6 +88,9 @@ Public Class TopologyTests
             Assert.Equal(3, TIN.polyNodeIDs(t).Distinct().Count())
         Next
         Assert.Same(utm, TIN.prj)
+        ' Rows of height 8.66 from y = -1 reach past the top of a 20-high extent.
+        Dim small As Extent = cTopoBuilder.EquilateralTriangleGrid(New Extent(0, 0, 20, 20), 10, utm).Extent
+        Assert.True(small.MinX <= 0 And small.MinY <= 0 And small.MaxX >= 20 And small.MaxY >= 20, small.MaxY.ToString)
     End Sub
 
     <Fact>

@@ -188,7 +188,9 @@ Public Class cTopoBuilder
         Dim vSpacing As Double = vertSpacing(sideLength, sqrt3)
         Dim hSpacing As Double = horizSpacing(sideLength)
 
-        Dim nRows As Integer = CInt((xt.MaxY - xt.MinY) / vSpacing + 1)
+        ' The rows, from one tenth of a side below the extent, reach at least its top: the last
+        ' row is nRows - 1 (odd nRows) or nRows (even).
+        Dim nRows As Integer = CInt(Math.Ceiling((xt.MaxY - xt.MinY + sideLength * 0.1) / vSpacing)) + 1
         Dim nCols As Integer = CInt((xt.MaxX - xt.MinX) / hSpacing + 1)
 
         ' An odd count makes nCols - 2 the last odd column, so the loop ends on a centre column.
