@@ -155,6 +155,13 @@ Public Class TopologyTests
         ' The triangles tile the hull: their areas add up to its area, 125.
         Dim area = Enumerable.Range(0, T.numPolys).Sum(Function(p) Math.Abs(BKGeom.polygonArea(T.nodeGeos(T.polyNodeIDs(p)))))
         Assert.Equal(125, area, 9)
+        ' Delaunay: across every inner edge the two opposite angles add up to 180 degrees or less.
+        For e = 0 To T.numEdges - 1
+            If T.LPoly(e) > -1 And T.RPoly(e) > -1 Then
+                Dim a = T.nodeGeo(T.FromNode(e)), b = T.nodeGeo(T.ToNode(e))
+                Assert.True(BKGeom.angle(T.nodeGeo(T.leftNode(e)), a, b, True, True) + BKGeom.angle(T.nodeGeo(T.rightNode(e)), a, b, True, True) <= 180.01, e.ToString)
+            End If
+        Next
 
         Dim dir = tempDir()
         Try
