@@ -379,7 +379,6 @@ Public Class TopologyTests
         assertWhole(C)
     End Sub
 
-
     ' ==== faults on the jobs' paths ===============================================================
 
     <Fact>
@@ -441,7 +440,6 @@ Public Class TopologyTests
         Next
         Dim funcs = {eSmoothFunc.kernelCenter, eSmoothFunc.spring, eSmoothFunc.angleWeightedSpring}
         Dim targets = centres.Select(Function(n) funcs.Select(Function(f) T.smoothNodeLoc(n, 1, f)).ToList).ToList
-        Dim used As New HashSet(Of Integer)
         For Each f In funcs
             Dim S = T.copyTIN()
             cTINUtils.smoothNodes(S, centres, f, Nothing, 10)
@@ -454,6 +452,7 @@ Public Class TopologyTests
         Rnd(-1)
         Randomize(5)
         cTINUtils.smoothNodes(T, centres, eSmoothFunc.random, Nothing, 10)
+        Dim used As New HashSet(Of Integer)
         For i = 0 To centres.Count - 1
             Dim at = T.nodeCoordinate(centres(i))
             used.Add(targets(i).FindIndex(Function(g) Math.Abs(g.X - at.X) < 0.000000001 AndAlso Math.Abs(g.Y - at.Y) < 0.000000001))
