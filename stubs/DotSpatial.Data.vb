@@ -453,7 +453,13 @@ Namespace DotSpatial.Data
         Public Sub SuspendEvents() Implements IFeatureList.SuspendEvents
         End Sub
 
+        ''' <summary>
+        ''' Callers resume events after editing coordinates in place (FS.editMoveCoordinate), so the
+        ''' set's vertex array is rebuilt from the features on its next read, unless it is in index
+        ''' mode, where the vertex array itself holds the edits.
+        ''' </summary>
         Public Sub ResumeEvents() Implements IFeatureList.ResumeEvents
+            If Not Owner.IndexMode Then Owner.InvalidateVertices()
         End Sub
 
         Protected Overrides Sub InsertItem(index As Integer, item As IFeature)

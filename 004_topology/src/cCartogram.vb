@@ -1455,6 +1455,7 @@ Public Class cCartogram
             trgNodeFL.IsVisible = False
             PT.finishTask("Symbolizing nodes...")
         End If
+        Return True
 
     End Function
     ''' <summary>
@@ -3508,7 +3509,7 @@ Public Class cCartogram
             catResult.FilterExpression = filterExpression
             ' Labels use whichever bound lies farther from zero.
             Dim ratio As Double = Math.Max(Math.Abs(catMin), Math.Abs(catMax))
-            Dim ratioText As String = (2 ^ ratio).ToString(fmtString) & "x"
+            Dim ratioText As String = Math.Exp(ratio).ToString(fmtString) & "x"
             If c > mid Then
                 ratioText = "< " & ratioText & " too large"
             End If
@@ -3724,9 +3725,9 @@ Public Class cCartogram
             If cartogramTIN.nodeFS.DataTable.Columns.IndexOf(poly1FieldName) < 0 Then Return output
             Dim poly1 As Integer = CInt(cartogramTIN.nodeFS.DataTable.Rows(nodeID).Item(poly1FieldName))
             Dim poly2 As Integer = CInt(cartogramTIN.nodeFS.DataTable.Rows(nodeID).Item(poly2FieldName))
-            ' Only positive IDs are returned; -1 means no polygon.
-            If poly1 > 0 Then output.Add(poly1)
-            If poly2 > 0 Then output.Add(poly2)
+            ' -1 means no polygon.
+            If poly1 >= 0 Then output.Add(poly1)
+            If poly2 >= 0 Then output.Add(poly2)
 
             Return output
 
@@ -3749,6 +3750,8 @@ Public Class cCartogram
         If nodeID > activeTIN.numNodes Then Return Nothing
         If activeTIN.nodeOnHull(nodeID) Then Return Nothing
         Dim nbrs As List(Of Integer) = activeTIN.surroundingNodes(nodeID)
+        ' The ring is turned clockwise, as polygonKernel takes it and the tests below assume.
+        If BKGeom.polygonArea(activeTIN.nodeGeos(nbrs)) < 0 Then nbrs.Reverse()
         Dim bndNodes As New List(Of Integer)
         For Each n In nbrs
             If Me.nodeOnPolyBoundary(n) Then bndNodes.Add(n)
@@ -3757,7 +3760,7 @@ Public Class cCartogram
         'first try the centroid of the kernel of the bound neighbors
         Dim bndGeos As List(Of geoPoint) = activeTIN.nodeGeos(bndNodes)
 
-        ' Only a positive area is accepted, and a centroid outside the ring is rejected.
+        ' A ring of no area is skipped, and a centroid outside the ring is rejected.
         If BKGeom.polygonArea(bndGeos) > 0 Then
             Dim kernel As List(Of geoPoint) = BKGeom.polygonKernel(bndGeos)
             If kernel.Count > 0 Then

@@ -448,7 +448,7 @@ Public Module cCartogramUtils
 
                         ' With the default tolerance of 0, only points lying exactly on an edge
                         ' are recorded.
-                        If odist <= tolerance Then ptsByFeature(nID).Add(sI)
+                        If odist <= tolerance Then ptsByFeature(nodeC.UserIndex).Add(sI)
 
                     Next
 
