@@ -193,6 +193,19 @@ Public Class TopologyCartogramTests
         Directory.Delete(dir, True)
     End Sub
 
+    ''' <summary>
+    ''' A cage round (58,Y4) whose middle is nudged by (3, 2), as a nudge tool hands it on.
+    ''' </summary>
+    Private Shared Function nudge(C As cCartogram, method As cCageTransform.eTransformMethod, Optional actionStart As Date = Nothing) As cCageTransform
+        Dim src As New cTriangularNetwork
+        For Each p In {New Coordinate(36, 52), New Coordinate(80, 52), New Coordinate(80, 84), New Coordinate(36, 84), New Coordinate(58, Y(4))}
+            src.addPoint(p)
+        Next
+        Dim trg As cTriangularNetwork = src.copyTIN
+        trg.moveNode(nodeAt(src, 58, Y(4)), 61, Y(4) + 2, False, False, True)
+        Return New cCageTransform(src, trg, C, method, actionStart:=actionStart)
+    End Function
+
     <Theory>
     <InlineData(cCageTransform.eTransformMethod.simpleOnMap, True, False)>
     <InlineData(cCageTransform.eTransformMethod.simpleOnMapB, True, False)>
@@ -203,16 +216,7 @@ Public Class TopologyCartogramTests
     Public Sub cageTransformMovesTheChosenSideAndUndoes(method As cCageTransform.eTransformMethod, mapMoves As Boolean, cartMoves As Boolean)
         Dim C As cCartogram = gridCartogram()
         Dim n As Integer = nodeAt(C.mapTIN, 58, Y(4))
-        ' A cage round (58,Y4) whose middle is nudged by (3, 2).
-        Dim src As New cTriangularNetwork
-        For Each p In {New Coordinate(36, 52), New Coordinate(80, 52), New Coordinate(80, 84), New Coordinate(36, 84), New Coordinate(58, Y(4))}
-            src.addPoint(p)
-        Next
-        Dim trg As cTriangularNetwork = src.copyTIN
-        Dim mid As Integer = nodeAt(src, 58, Y(4))
-        trg.moveNode(mid, 61, Y(4) + 2, False, False, True)
-
-        Dim cage As New cCageTransform(src, trg, C, method)
+        Dim cage As cCageTransform = nudge(C, method)
         Assert.Empty(cage.solve())
         Assert.Empty(cage.apply())
         Dim dm As Coordinate = C.mapTIN.nodeCoordinate(n), dc As Coordinate = C.cartogramTIN.nodeCoordinate(n)
@@ -308,6 +312,135 @@ Public Class TopologyCartogramTests
         Assert.True(File.Exists(Path.Combine(dir, "FeatureEdges.shp")))
         Assert.False(MA.saveToFolder(Path.Combine(dir, "missing")))
         Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub refusedMovesLeaveNoTraceAndGroupsUndoTogetherAfterAReload()
+        Dim C As cCartogram = gridCartogram()
+        Dim n As Integer = nodeAt(C.mapTIN, 58, Y(4)), m As Integer = nodeAt(C.mapTIN, 68, Y(3))
+        Assert.Null(C.Undo(PT))
+        ' Unpaired positions, or a move that folds triangles over, move nothing and record nothing.
+        Assert.Empty(C.moveNodes({n, m}, New List(Of Coordinate) From {New Coordinate(60, 70)}, False))
+        Assert.NotEmpty(C.moveNodes({n}, New List(Of Coordinate) From {New Coordinate(58, Y(2))}, False))
+        near(New Coordinate(58, Y(4)), C.cartogramTIN.nodeCoordinate(n))
+        Assert.False(C.undoAvailable())
+
+        ' A map move with a cartogram move grouped onto it, then a move of its own.
+        C.moveNodes({n}, New List(Of Coordinate) From {New Coordinate(59, Y(4))}, True)
+        C.moveNodes({m}, New List(Of Coordinate) From {New Coordinate(69, Y(3))}, False, True)
+        C.moveNodes({n}, New List(Of Coordinate) From {New Coordinate(57, Y(4))}, False)
+        Dim dir As String = newFolder()
+        C.saveTransformation(Path.Combine(dir, "t.cbf"))
+        Dim C2 As New cCartogram(Path.Combine(dir, "t.cbf"), PT)
+        Assert.Equal(2, C2.numActions())
+        Assert.Equal(3, C2.numActions(True))
+        C2.Undo(PT)
+        near(New Coordinate(58, Y(4)), C2.cartogramTIN.nodeCoordinate(n))
+        near(New Coordinate(59, Y(4)), C2.mapTIN.nodeCoordinate(n))
+        near(New Coordinate(69, Y(3)), C2.cartogramTIN.nodeCoordinate(m))
+        C2.Undo(PT)
+        near(New Coordinate(58, Y(4)), C2.mapTIN.nodeCoordinate(n))
+        near(New Coordinate(68, Y(3)), C2.cartogramTIN.nodeCoordinate(m))
+        Assert.False(C2.undoAvailable())
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub savingWithoutOverwriteKeepsTheFileAndLeavesNothingBehind()
+        Dim dir As String = newFolder()
+        Dim f As String = Path.Combine(dir, "t.cbf")
+        File.WriteAllText(f, "keep")
+        Assert.False(gridCartogram().saveTransformation(f, False))
+        Assert.Equal("keep", File.ReadAllText(f))
+        Assert.Equal({f}, Directory.GetFileSystemEntries(dir))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub actionHistoriesAreCountedAndMatchedByUserAction()
+        Dim C As cCartogram = gridCartogram()
+        For Each x In {57.0, 59.0, 60.0}
+            C.moveNodes({nodeAt(C.mapTIN, 58, Y(4))}, New List(Of Coordinate) From {New Coordinate(x, Y(4))}, False, x = 60)
+        Next
+        Dim A As List(Of cCartogram.IAction) = C.actionStack.ToList
+        Assert.Equal(2, cCartogramUtils.countUserActions(A))
+        ' A run shorter than what follows its start in A.
+        Assert.Equal(1, cCartogramUtils.actionMatchIndex(A, A.Skip(1).Take(1)))
+        Assert.Equal(0, cCartogramUtils.actionMatchIndex(A, A.Take(2)))
+        Assert.Equal(-1, cCartogramUtils.actionMatchIndex(A, {A(1), A(0)}))
+    End Sub
+
+    <Fact>
+    Public Sub cageMovesCarryTheirTimeAndAnUnsolvedMethodMovesNothing()
+        Dim C As cCartogram = gridCartogram()
+        Dim cage As cCageTransform = nudge(C, cCageTransform.eTransformMethod.simpleOnCartogram, Now.AddSeconds(-75))
+        cage.solve()
+        Assert.Empty(cage.apply())
+        Dim fields() As String = C.actionStack.Peek.Description.Split(","c)
+        Assert.InRange(Val(fields(8)), 75, 600)
+        Assert.Equal("cage", fields(9).Trim)
+
+        Dim mixed As cCageTransform = nudge(C, cCageTransform.eTransformMethod.optimalMixed)
+        Assert.Null(mixed.solve())
+        Assert.Empty(mixed.apply())
+        Assert.Equal(1, C.numActions())
+    End Sub
+
+    <Fact>
+    Public Sub pointsOffTheMeshOrInExcludedTrianglesStayPut()
+        Dim C As cCartogram = gridCartogram()
+        ' Exclude the hull triangle (-2,Y2), (-2,Y3), (18,Y2), then move its inner corner.
+        Dim hullEdge As Integer = C.mapTIN.sharedEdge_nodes(nodeAt(C.mapTIN, -2, Y(2)), nodeAt(C.mapTIN, -2, Y(3)))
+        C.edgeExcluded(hullEdge) = True
+        Assert.True(C.edgeExcluded(hullEdge))
+        C.moveNodes({nodeAt(C.mapTIN, 18, Y(2))}, New List(Of Coordinate) From {New Coordinate(22, Y(2))}, False)
+        Dim guess As Integer = -1
+        Dim inside As New Coordinate(4, Y(2) + 5)
+        near(inside, C.transformCoordinate(inside, guess))
+        near(New Coordinate(200, 50), C.transformCoordinate(New Coordinate(200, 50), guess))
+        ' Next door, the move shows; a set with any vertex off the mesh or excluded gives Nothing.
+        Assert.NotEqual(18.0, C.transformCoordinate(New Coordinate(18, Y(2) + 7), guess).X)
+        For Each off In {New Coordinate(200, 50), inside}
+            Dim fs As New FeatureSet(FeatureType.Line)
+            fs.AddFeature(New Feature(FeatureType.Line, {New Coordinate(50, 50), off}))
+            Assert.Null(C.transformFeatureSet(fs))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub pathsKeepOffBoundariesAndKernelCentresNeedANode()
+        Dim C As cCartogram = gridCartogram()
+        C.markNodesOnPolygonBoundaries(districts(), 0.01)
+        Dim at = Function(x As Double, k As Integer) nodeAt(C.mapTIN, x, Y(k))
+        ' From A to B every way crosses the zigzag; a path may still end on it, or cross when allowed.
+        Assert.Empty(cCartogramUtils.shortestPath(C, at(28, 1), at(68, 1)))
+        Assert.Equal({at(28, 1), at(48, 1)}, cCartogramUtils.shortestPath(C, at(28, 1), at(48, 1)))
+        Assert.Equal({at(28, 1), at(48, 1), at(68, 1)}, cCartogramUtils.shortestPath(C, at(28, 1), at(68, 1), True, False))
+        For Each bad In {-1, C.cartogramTIN.numNodes}
+            Assert.True(C.boundKernelCenter(bad) = Nothing)
+            Assert.Equal(cCartogram.eNodeType.invalid, C.nodeType(bad))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub densifyingAgainProposesTheSamePointsAfresh()
+        Dim MA As New cMedialAxis(New List(Of FeatureSet) From {districts()})
+        MA.densifyFeatures(30)
+        Dim first As Integer = MA.insertPtFS.NumRows
+        MA.densifyFeatures(30)
+        Assert.Equal(first, MA.insertPtFS.NumRows)
+        Assert.Equal(6, MA.insertPtFS.DataTable.Columns.Count)
+    End Sub
+
+    <Fact>
+    Public Sub areaColoursNeedTheRatioFieldAndRatioOneIsOneClass()
+        Dim C As cCartogram = gridCartogram()
+        Dim cart As FeatureSet = C.transformFeatureSet(districts())
+        Assert.Null(C.areaSymbology(cart, legendRatio:=2))
+        Dim total, err As Double
+        cCartogram.updateLogSizeRatios(districts(), cart, "POP", C.logRatioField, total, err)
+        Dim scheme As DotSpatial.Symbology.PolygonScheme = C.areaSymbology(cart, legendRatio:=1)
+        Assert.Equal("no error", scheme.Categories.Single.LegendText)
     End Sub
 
 End Class

@@ -161,11 +161,11 @@ Public Class cCageTransform
         Dim subResult2 As New SortedSet(Of Integer)
 
         If pMapNodesChanged = True Then
-            subResult1 = pBaseTransform.moveNodes(pNodeIDs, pMapNodeLocs, True, False, chkTopo, Now.Subtract(pActionStart).Seconds, "cage")
+            subResult1 = pBaseTransform.moveNodes(pNodeIDs, pMapNodeLocs, True, False, chkTopo, Now.Subtract(pActionStart).TotalSeconds, "cage")
         End If
         If pCartNodesChanged = True Then
             Dim dontMoveMap As Boolean = pMapNodesChanged
-            subResult2 = pBaseTransform.moveNodes(pNodeIDs, pCartNodeLocs, False, dontMoveMap, chkTopo, Now.Subtract(pActionStart).Seconds, "cage")
+            subResult2 = pBaseTransform.moveNodes(pNodeIDs, pCartNodeLocs, False, dontMoveMap, chkTopo, Now.Subtract(pActionStart).TotalSeconds, "cage")
         End If
 
         ' fullResult is subResult1 itself, so subResult2 is merged into that set.

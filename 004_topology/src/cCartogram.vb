@@ -689,6 +689,7 @@ Public Class cCartogram
         'check for and delete existing zip.
         If System.IO.File.Exists(filename) Then
             If overwriteIfExists = False Then
+                TalneTro.bkFiles.deleteFolderAndContents(fname)
                 Return False
             Else
                 System.IO.File.Delete(filename)
@@ -3747,7 +3748,7 @@ Public Class cCartogram
             activeTIN = mapTIN
         End If
         If nodeID < 0 Then Return Nothing
-        If nodeID > activeTIN.numNodes Then Return Nothing
+        If nodeID >= activeTIN.numNodes Then Return Nothing
         If activeTIN.nodeOnHull(nodeID) Then Return Nothing
         Dim nbrs As List(Of Integer) = activeTIN.surroundingNodes(nodeID)
         ' The ring is turned clockwise, as polygonKernel takes it and the tests below assume.

@@ -295,7 +295,7 @@ Public Module cCartogramUtils
 
             'Check each match from beginning to end for B phases
             Dim allPresent As Boolean = True
-            For j = 0 To A.Count - I - 1
+            For j = 0 To Math.Min(B.Count, A.Count - I) - 1
                 If A(I + j).Description <> B(j).Description Then allPresent = False
             Next
             If allPresent Then Return I 'This is the index of the first action in B

@@ -374,6 +374,7 @@ Public Class cMedialAxis
 
     Private Sub createInsertionFS(ByVal insertTab As DataTable)
         'Set up a featureset structure to hold insertion Points
+        insertPtFS = New FeatureSet(FeatureType.Point)
 
         With insertPtFS
             insertPtFS.Projection = TIN.prj
