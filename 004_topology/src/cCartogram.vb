@@ -3751,7 +3751,7 @@ Public Class cCartogram
         If nodeID >= activeTIN.numNodes Then Return Nothing
         If activeTIN.nodeOnHull(nodeID) Then Return Nothing
         Dim nbrs As List(Of Integer) = activeTIN.surroundingNodes(nodeID)
-        ' The ring is turned clockwise, as polygonKernel takes it and the tests below assume.
+        ' The ring is turned clockwise, as polygonKernel takes it and the area checks below expect.
         If BKGeom.polygonArea(activeTIN.nodeGeos(nbrs)) < 0 Then nbrs.Reverse()
         Dim bndNodes As New List(Of Integer)
         For Each n In nbrs
