@@ -8,6 +8,10 @@ Imports TalneTro.dsUtils
 Imports Xunit
 Imports geometry = TalneTro.dsUtils.geometry
 
+' The program runs on one thread (its forms and the shapefile writer behind the stand-in), and so
+' do the tests: run in parallel, shapefiles saved by one class now and then read back short.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' One test per TalneTro job, through TalneTro's own code, on data the tests make.
 ''' </summary>
