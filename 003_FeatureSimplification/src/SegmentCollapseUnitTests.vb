@@ -34,7 +34,7 @@ Module SegmentCollapseUnitTests
         Dim dx As Double = 0, dy As Double = 5 'D = (0,5)
         'Intersection Should be (2.5,2.5)
         getABCD(a, b, c, d, ax, ay, bx, by, cx, cy, dx, dy)
-        Dim i As geoPoint = scGeomUtils.intersection(a, b, c, d)
+        Dim i = scGeomUtils.intersection(a, b, c, d)
 
         dy = 0 : dx = 0
         cy = 5 : cx = 0
@@ -96,7 +96,7 @@ Module SegmentCollapseUnitTests
 
     End Function
     Public Sub testSegmentCollapse()
-        Dim t As sctreenode = SimplificationTree(tenPointLine, AddressOf placement_AP_EAmin, AddressOf semiDisplacement)
+        Dim t As List(Of simpleTreeNode) = SimplificationTree(tenPointLine, AddressOf placement_AP_EAmin, AddressOf semiDisplacement)
 
         SimplifiedLine(t, -1, 8)
     End Sub

@@ -528,7 +528,7 @@ Partial Public Class frmSimplification
 
     Private Sub mapMain_Paint(sender As Object, e As PaintEventArgs) Handles mapMain.Paint
         ' Edit graphics draw only in an active mouse mode. The reference circle draws in any mode.
-        If mouseMode <> eMouseMode.inactive Then
+        If mouseMode <> eMouseMode.none Then
 
             Dim pointGraphicsList As New List(Of PointGraphic)
             pointGraphicsList.AddRange(expandableNodeGraphics)

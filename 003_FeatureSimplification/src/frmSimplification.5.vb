@@ -238,10 +238,10 @@ Partial Public Class frmSimplification
 
         For i As Integer = 0 To origFeatTINs.Count - 1
             Dim ndInfo = nearestConstrainedEdge(geo(nodeLoc), origFeatTINs(i), -1)
-            If haveNearPoints = False Or ndInfo.dist < minNearPoints.dist Then
-                Dim frmNode As geoPoint = origFeatTINs(i).nodeGeo(origFeatTINs(i).fromNode(ndInfo.edge))
-                Dim toNode As geoPoint = origFeatTINs(i).nodeGeo(origFeatTINs(i).toNode(ndInfo.edge))
-                minNearPoints = (frmNode, toNode, ndInfo.dist)
+            If haveNearPoints = False Or ndInfo.distance < minNearPoints.dist Then
+                Dim frmNode As geoPoint = origFeatTINs(i).nodeGeo(origFeatTINs(i).fromNode(ndInfo.edgeID))
+                Dim toNode As geoPoint = origFeatTINs(i).nodeGeo(origFeatTINs(i).toNode(ndInfo.edgeID))
+                minNearPoints = (frmNode, toNode, ndInfo.distance)
                 haveNearPoints = True
             End If
         Next
