@@ -625,9 +625,9 @@ Partial Public Class frmSimplification
 
             Dim stream As IO.Stream = New IO.FileStream(fileNM, IO.FileMode.Create)
             Dim BF As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            ' The file holds the nodeIDList array serialized with BinaryFormatter, so reading it
-            ' back requires the same element types.
-            BF.Serialize(stream, nodeIDList)
+            ' The file holds theSlice serialized with BinaryFormatter, the form in which
+            ' loadSimplificationSlice reads it back.
+            BF.Serialize(stream, theSlice)
             stream.Close()
             progTrack.finishTask("")
         End If

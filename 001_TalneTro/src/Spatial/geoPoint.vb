@@ -4,6 +4,7 @@ Namespace Spatial
 ''' Represents a simple geometric point in 2D space, as a struct for performance.
 ''' </summary>
 <DebuggerDisplay("{X},{Y}")>
+<Serializable>
 Public Structure geoPoint
 
     Public X As Double
