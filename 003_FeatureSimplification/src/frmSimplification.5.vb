@@ -212,7 +212,7 @@ Partial Public Class frmSimplification
     End Sub
 
     Private Sub txtCircleSize_Validating(sender As Object, e As CancelEventArgs) Handles txtCircleSize.Validating
-        If Not IsNumeric(txtTargetScale.Text) Then
+        If Not IsNumeric(txtCircleSize.Text) Then
             e.Cancel = True
         End If
     End Sub
