@@ -48,7 +48,7 @@ Partial Public Class frmSimplification
                 ' padded edges.
                 ensureMinimumVertices(polyDCEL.edgeFS, 4)
 
-                origEdgeLayer = mapMain.Layers.Add(polyDCEL.edgeFS)
+                origEdgeLayer = mapMain.Layers.Add(TalneTro.dsUtils.FS.DuplicateFeatureSet(polyDCEL.edgeFS, True))
                 origEdgeLayer.SelectionEnabled = False
 
                 ' The simplified layer is a duplicate, so edits to it leave the original edges
