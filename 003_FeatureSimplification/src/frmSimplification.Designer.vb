@@ -195,6 +195,7 @@ Partial Class frmSimplification
         Me.panelControl.Controls.Add(Me.btnRestore)
         Me.panelControl.Controls.Add(Me.tabGroupLeft)
         Me.panelControl.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.panelControl.Enabled = False
         Me.panelControl.Location = New System.Drawing.Point(0, 0)
         Me.panelControl.Name = "panelControl"
         Me.panelControl.Size = New System.Drawing.Size(315, 657)
@@ -701,6 +702,7 @@ Partial Class frmSimplification
         'dgvErrorMetrics
         '
         Me.dgvErrorMetrics.AllowUserToAddRows = False
+        Me.dgvErrorMetrics.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
         Me.dgvErrorMetrics.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.dgvErrorMetrics.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.colFID, Me.colState})
         Me.dgvErrorMetrics.Dock = System.Windows.Forms.DockStyle.Fill
