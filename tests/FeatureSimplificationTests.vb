@@ -17,8 +17,18 @@ Imports DsFS = TalneTro.dsUtils.FS
 ''' scGeomUtils that they rest on.
 ''' </summary>
 Public Class FeatureSimplificationTests
+    Implements IDisposable
 
 #Region "data and driving"
+
+    Private Shared ReadOnly dirs As New List(Of String)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each folder In dirs
+            Directory.Delete(folder, True)
+        Next
+        dirs.Clear()
+    End Sub
 
     ''' <summary>
     ''' A side from p to q with n inner points pushed off the straight line by a wave. It is made
@@ -40,6 +50,7 @@ Public Class FeatureSimplificationTests
     Private Shared Function newDir() As String
         Dim dir = Path.Combine(Path.GetTempPath(), "simp_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
+        dirs.Add(dir)
         Return dir
     End Function
 
@@ -90,8 +101,8 @@ Public Class FeatureSimplificationTests
     End Function
 
     ''' <summary>
-    ''' Answers the next file or folder dialog with a path, as a user types it and presses OK in
-    ''' Mono's managed dialogs.
+    ''' Answers the next file or folder dialog with a path and OK. Mono's dialogs are forms whose
+    ''' "owner" is the dialog; a file dialog closed by its form reads as Cancel unless told not to.
     ''' </summary>
     Private Shared Sub answerDialog(pathText As String)
         Dim t As New Timer With {.Interval = 50}
@@ -104,11 +115,11 @@ Public Class FeatureSimplificationTests
                     t.Stop()
                     If TypeOf owner Is FolderBrowserDialog Then
                         CType(owner, FolderBrowserDialog).SelectedPath = pathText
-                        f.DialogResult = DialogResult.OK
                     Else
-                        CType(GetType(FileDialog).GetField("fileNameComboBox", nf).GetValue(owner), ComboBox).Text = pathText
-                        CType(GetType(FileDialog).GetField("openSaveButton", nf).GetValue(owner), Button).PerformClick()
+                        CType(owner, FileDialog).FileName = pathText
+                        GetType(FileDialog).GetField("disable_form_closed_event", nf).SetValue(owner, True)
                     End If
+                    f.DialogResult = DialogResult.OK
                 Next
             End Sub
         t.Start()
