@@ -222,7 +222,7 @@ Public Class frmMeshMaker
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         Dim nIDs As List(Of Integer) = sequenceVector(TIN.numNodes).ToList
         nIDs = cTINUtils.filterNodesByConstraint(TIN, False, nIDs, PT, 100)
-        Dim edgesChanged As Integer = cTINUtils.smoothNodes(TIN, nIDs, eSmoothFunc.both, PT, 10)
+        Dim edgesChanged As Integer = cTINUtils.smoothNodes(TIN, nIDs, eSmoothFunc.random, PT, 10)
         CType(mapCreate.MapFrame, IGroup).ResumeEvents()
         updateNodeEdgeTriangleCounts()
         lblLastActionReport.Text = Str(edgesChanged) & " nodes smoothed."
@@ -306,7 +306,7 @@ Public Class frmMeshMaker
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
         Dim T As New cCartogram(TIN, TIN)
         Dim sdlg As New SaveFileDialog With {.Title = "Save Cartogram Mesh to:", _
-                                             .Filter = "Cartogram Transformation Files (*.cbf)|*.cbf"}
+                                             .Filter = "Cartogram Transformation Files (*.ctf)|*.ctf"}
         If sdlg.ShowDialog = DialogResult.OK Then
             Call T.saveTransformation(sdlg.FileName, True)
         End If
@@ -627,7 +627,7 @@ Public Class frmMeshMaker
         ' Hull nodes are never moved.
         If Not TIN.nodeOnHull(nID) Then
             CType(mapCreate.MapFrame, IGroup).SuspendEvents()
-            Dim newLoc As geoPoint = TIN.smoothNodeLoc(nID, 1, eSmoothFunc.medial_axis)
+            Dim newLoc As geoPoint = TIN.smoothNodeLoc(nID, 1, eSmoothFunc.kernelCenter)
             If TIN.moveNode(nID, newLoc.X, newLoc.Y, False, False, False, False) Then
                 TIN.edgeFS.InitializeVertices()
                 TIN.edgeFS.InvalidateEnvelope()

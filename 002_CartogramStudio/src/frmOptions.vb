@@ -20,19 +20,19 @@ Public Class frmOptions
             Select Case Me.cmbAdjTarget.SelectedIndex
                 Case 0 ' source map
                     If cmbSolveMethod.SelectedIndex = 0 Then
-                        retVal = cCageTransform.eTransformMethod.fastSource
+                        retVal = cCageTransform.eTransformMethod.simpleOnMap
                     Else
-                        retVal = cCageTransform.eTransformMethod.accurateSource
+                        retVal = cCageTransform.eTransformMethod.optimalOnMap
                     End If
                 Case 1 ' mouse map only
                     If cmbSolveMethod.SelectedIndex = 0 Then
-                        retVal = cCageTransform.eTransformMethod.fastMouse
+                        retVal = cCageTransform.eTransformMethod.simpleOnCartogram
                     Else
-                        retVal = cCageTransform.eTransformMethod.accurateMouse
+                        retVal = cCageTransform.eTransformMethod.optimalOnCartogram
                     End If
                 ' The both-maps target ignores the solve method and is always fast.
                 Case 2 ' both maps
-                    retVal = cCageTransform.eTransformMethod.fastBoth
+                    retVal = cCageTransform.eTransformMethod.simpleOnBoth
             End Select
             Return retVal
         End Get
@@ -40,19 +40,19 @@ Public Class frmOptions
             ' Setting cmbAdjTarget.SelectedIndex raises SelectedIndexChanged, which also updates
             ' adjTarget. The Shown handler then reselects the same index.
             Select Case value
-                Case cCageTransform.eTransformMethod.accurateMouse
+                Case cCageTransform.eTransformMethod.optimalOnCartogram
                     Me.cmbAdjTarget.SelectedIndex = 1
                     Me.cmbSolveMethod.SelectedIndex = 1
-                Case cCageTransform.eTransformMethod.accurateSource
+                Case cCageTransform.eTransformMethod.optimalOnMap
                     Me.cmbAdjTarget.SelectedIndex = 0
                     Me.cmbSolveMethod.SelectedIndex = 1
-                Case cCageTransform.eTransformMethod.fastMouse
+                Case cCageTransform.eTransformMethod.simpleOnCartogram
                     Me.cmbAdjTarget.SelectedIndex = 1
                     Me.cmbSolveMethod.SelectedIndex = 0
-                Case cCageTransform.eTransformMethod.fastSource
+                Case cCageTransform.eTransformMethod.simpleOnMap
                     Me.cmbAdjTarget.SelectedIndex = 0
                     Me.cmbSolveMethod.SelectedIndex = 0
-                Case cCageTransform.eTransformMethod.fastBoth
+                Case cCageTransform.eTransformMethod.simpleOnBoth
                     Me.cmbAdjTarget.SelectedIndex = 2
                     Me.cmbSolveMethod.SelectedIndex = 0
                 ' Any other method selects the source map with the accurate solver.
