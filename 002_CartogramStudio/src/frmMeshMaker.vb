@@ -144,6 +144,7 @@ Public Class frmMeshMaker
 
             mapCreate.Layers.Remove(edgeLyr)
             TIN = newTIN
+            failedConstraints = New List(Of Tuple(Of Integer, Integer))
             edgeLyr = mapCreate.Layers.Add(TIN.edgeFS)
             assignSymbology(edgeLyr)
             mapCreate.ResumeLayout()
@@ -193,6 +194,16 @@ Public Class frmMeshMaker
         eIDs = cTINUtils.filterEdgesByConstraint(TIN, False, eIDs, PT, 100)
         eIDs = cTINUtils.filterEdgesByNodeConstraint(TIN, True, True, eIDs, PT, 100)
         cTINUtils.splitEdges(TIN, eIDs, PT, 100)
+        updateInfo()
+    End Sub
+    ''' <summary>
+    ''' "Flip Connected": flips the edges that btnSplitConnected splits.
+    ''' </summary>
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        Dim eIDs As List(Of Integer) = sequenceVector(TIN.numEdges).ToList
+        eIDs = cTINUtils.filterEdgesByConstraint(TIN, False, eIDs, PT, 100)
+        eIDs = cTINUtils.filterEdgesByNodeConstraint(TIN, True, True, eIDs, PT, 100)
+        cTINUtils.flipEdges(TIN, eIDs, True, PT, 100)
         updateInfo()
     End Sub
     ''' <summary>
