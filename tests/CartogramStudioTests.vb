@@ -57,25 +57,32 @@ Public Class CartogramStudioTests
     End Function
 
     ''' <summary>
-    ''' Runs an action that opens a file dialog; once the dialog shows, types fileName into it and
-    ''' presses its Open or Save button. Any other window that opens instead is closed.
+    ''' Runs an action that opens a file dialog; once the dialog shows, types fileName into its file
+    ''' name box and presses its Open or Save button. Any other window, or the dialog still open
+    ''' after that, is closed, so that the test fails instead of waiting.
     ''' </summary>
     Private Shared Sub inFileDialog(fileName As String, act As Action)
         Dim tmr As New Timer With {.Interval = 50}
+        Dim answered As Boolean = False
         AddHandler tmr.Tick,
             Sub()
                 Dim dlg As Form = Application.OpenForms.Cast(Of Form).Last()
-                If TypeOf dlg Is frmMeshMaker Then Return
-                tmr.Stop()
-                If dlg.GetType().Name <> "DialogForm" Then dlg.Close() : Return
-                dlg.ActiveControl.Text = fileName
-                Dim buttons As New List(Of Button)
+                If TypeOf dlg Is frmMeshMaker OrElse Not dlg.Visible Then Return
+                If answered OrElse dlg.GetType().Name <> "DialogForm" Then
+                    tmr.Stop()
+                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) Not TypeOf x Is frmMeshMaker).Reverse().ToList() : f.Close() : Next
+                    Return
+                End If
+                answered = True
+                Dim all As New List(Of Control)
                 Dim walk As Action(Of Control) = Sub(c)
-                                                     If TypeOf c Is Button Then buttons.Add(CType(c, Button))
+                                                     all.Add(c)
                                                      For Each k As Control In c.Controls : walk(k) : Next
                                                  End Sub
                 walk(dlg)
-                buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                all.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                Dim ok = all.OfType(Of Button).First(Function(x) x.Text = "Open" OrElse x.Text = "Save")
+                dlg.BeginInvoke(New Action(AddressOf ok.PerformClick))
             End Sub
         tmr.Start()
         act()
