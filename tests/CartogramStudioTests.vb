@@ -9,6 +9,10 @@ Imports TalneTro.Spatial
 Imports topology
 Imports Xunit
 
+' Windows Forms and GDI+ under Mono are not safe to use from two threads at once, so the test
+' classes that make forms and drawings run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Mesh Maker's jobs, each driven through the running form as a user would: groups expanded,
 ''' buttons clicked, map clicks and moves raised on the map. A file dialog gets its file name typed
@@ -58,21 +62,23 @@ Public Class CartogramStudioTests
 
     ''' <summary>
     ''' Runs an action that opens a file dialog; once the dialog shows, types fileName into its file
-    ''' name box and presses its Open or Save button. Any other window, or the dialog still open
-    ''' after that, is closed, so that the test fails instead of waiting.
+    ''' name box and presses its Open or Save button. A message box, over the dialog or instead of
+    ''' it, is closed with the dialog, so that the test fails instead of waiting.
     ''' </summary>
     Private Shared Sub inFileDialog(fileName As String, act As Action)
+        ' Mono's dialog opens in the folder it showed last and fails when that folder is gone.
+        GetType(Form).Assembly.GetType("System.Windows.Forms.MWFConfig")?.GetMethod("SetValue").Invoke(Nothing, {"FileDialog", "LastFolder", Path.GetTempPath()})
         Dim tmr As New Timer With {.Interval = 50}
         Dim answered As Boolean = False
         AddHandler tmr.Tick,
             Sub()
                 Dim dlg As Form = Application.OpenForms.Cast(Of Form).Last()
                 If TypeOf dlg Is frmMeshMaker OrElse Not dlg.Visible Then Return
-                If answered OrElse dlg.GetType().Name <> "DialogForm" Then
-                    tmr.Stop()
+                If dlg.GetType().Name <> "DialogForm" Then
                     For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) Not TypeOf x Is frmMeshMaker).Reverse().ToList() : f.Close() : Next
                     Return
                 End If
+                If answered Then Return
                 answered = True
                 Dim all As New List(Of Control)
                 Dim walk As Action(Of Control) = Sub(c)
