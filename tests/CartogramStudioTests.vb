@@ -9,10 +9,6 @@ Imports TalneTro.Spatial
 Imports topology
 Imports Xunit
 
-' Windows Forms and GDI+ under Mono are not safe to use from two threads at once, so the test
-' classes that make forms and drawings run one after another.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Mesh Maker's jobs, each driven through the running form as a user would: groups expanded,
 ''' buttons clicked, map clicks and moves raised on the map. A file dialog gets its file name typed
