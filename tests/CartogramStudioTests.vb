@@ -433,6 +433,9 @@ Public Class CartogramStudioTests
             Dim T = TINof(frm)
             Dim free As Integer = T.nearestNodeID(54.2, 54.37)
             Dim at = T.nodeCoordinate(free)
+            ' From another node first: the readout changes only with the nearest node or edge, and the
+            ' X pointer may already have moved it.
+            mouse(frm, "OnMouseMove", 190, 0)
             mouse(frm, "OnMouseMove", at.X + 1, at.Y)
             Dim p = frm.mapCreate.PixelToProj(frm.mapCreate.ProjToPixel(New Coordinate(at.X + 1, at.Y)))
             Dim tID As Integer = T.TriangleContainingPoint(p.X, p.Y, 0.00000001, -1)
