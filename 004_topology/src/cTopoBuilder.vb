@@ -113,8 +113,10 @@ Public Class cTopoBuilder
         Dim sqrArrayHeight As Double = xt.MaxY - xt.MinY - nRows * squareSideLength
         Dim sqrArrayWidth As Double = xt.MaxX - xt.MinX - nCols * squareSideLength
 
-        Dim origX As Double = xt.MinX - sqrArrayWidth / 2
-        Dim origY As Double = xt.MinY - sqrArrayHeight / 2
+        ' Both differences are negative (the grid is larger), so half of each overhang goes
+        ' before the extent: the grid is centred on it.
+        Dim origX As Double = xt.MinX + sqrArrayWidth / 2
+        Dim origY As Double = xt.MinY + sqrArrayHeight / 2
 
 
         'code is simple and brute-force
@@ -186,7 +188,9 @@ Public Class cTopoBuilder
         Dim vSpacing As Double = vertSpacing(sideLength, sqrt3)
         Dim hSpacing As Double = horizSpacing(sideLength)
 
-        Dim nRows As Integer = CInt((xt.MaxY - xt.MinY) / vSpacing + 1)
+        ' The rows, from one tenth of a side below the extent, reach at least its top: the last
+        ' row is nRows - 1 (odd nRows) or nRows (even).
+        Dim nRows As Integer = CInt(Math.Ceiling((xt.MaxY - xt.MinY + sideLength * 0.1) / vSpacing)) + 1
         Dim nCols As Integer = CInt((xt.MaxX - xt.MinX) / hSpacing + 1)
 
         ' An odd count makes nCols - 2 the last odd column, so the loop ends on a centre column.
