@@ -10,9 +10,9 @@ Imports topology
 Imports Xunit
 
 ''' <summary>
-''' Mesh Maker's jobs, each driven through the running form as a user would: groups expanded,
-''' buttons clicked, map clicks and moves raised on the map. A file dialog gets its file name typed
-''' in and its Open or Save button pressed.
+''' The program's start and the jobs of Mesh Maker and Cartogram Studio, each driven through the
+''' running form as a user would: groups expanded, buttons clicked, map clicks and moves raised on
+''' the map. A file dialog gets its file name typed in and its Open or Save button pressed.
 ''' </summary>
 Public Class CartogramStudioTests
     Implements IDisposable
@@ -66,12 +66,13 @@ Public Class CartogramStudioTests
         GetType(Form).Assembly.GetType("System.Windows.Forms.MWFConfig")?.GetMethod("SetValue").Invoke(Nothing, {"FileDialog", "LastFolder", Path.GetTempPath()})
         Dim tmr As New Timer With {.Interval = 50}
         Dim answered As Boolean = False
+        Dim before = Application.OpenForms.Cast(Of Form).ToList()
         AddHandler tmr.Tick,
             Sub()
-                Dim dlg As Form = Application.OpenForms.Cast(Of Form).Last()
-                If TypeOf dlg Is frmMeshMaker OrElse Not dlg.Visible Then Return
+                Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) Not before.Contains(x))
+                If dlg Is Nothing OrElse Not dlg.Visible Then Return
                 If dlg.GetType().Name <> "DialogForm" Then
-                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) Not TypeOf x Is frmMeshMaker).Reverse().ToList() : f.Close() : Next
+                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) Not before.Contains(x)).Reverse().ToList() : f.Close() : Next
                     Return
                 End If
                 If answered Then Return
@@ -102,11 +103,11 @@ Public Class CartogramStudioTests
     ''' <summary>
     ''' Clicks a tool strip item with the mouse.
     ''' </summary>
-    Private Shared Sub tool(frm As frmMeshMaker, item As ToolStripItem)
+    Private Shared Sub tool(item As ToolStripItem)
         Dim c As Point = item.Bounds.Location + New Size(item.Width \ 2, item.Height \ 2)
         For Each onEvent In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
             GetType(ToolStrip).GetMethod(onEvent, BindingFlags.NonPublic Or BindingFlags.Instance).
-                Invoke(frm.toolStrip, {New MouseEventArgs(MouseButtons.Left, 1, c.X, c.Y, 0)})
+                Invoke(item.Owner, {New MouseEventArgs(MouseButtons.Left, 1, c.X, c.Y, 0)})
         Next
     End Sub
 
@@ -115,12 +116,13 @@ Public Class CartogramStudioTests
     End Function
 
     ''' <summary>
-    ''' Raises a map mouse event (OnMouseClick, OnMouseMove) at the pixel of a map location.
+    ''' Raises a map mouse event (OnMouseClick, OnMouseMove, OnMouseDown, OnMouseUp) at the pixel
+    ''' of a map location.
     ''' </summary>
-    Private Shared Sub mouse(frm As frmMeshMaker, onEvent As String, x As Double, y As Double)
-        Dim px As Point = frm.mapCreate.ProjToPixel(New Coordinate(x, y))
+    Private Shared Sub mouse(map As DotSpatial.Controls.Map, onEvent As String, x As Double, y As Double)
+        Dim px As Point = map.ProjToPixel(New Coordinate(x, y))
         GetType(Control).GetMethod(onEvent, BindingFlags.NonPublic Or BindingFlags.Instance).
-            Invoke(frm.mapCreate, {New MouseEventArgs(MouseButtons.Left, 1, px.X, px.Y, 0)})
+            Invoke(map, {New MouseEventArgs(MouseButtons.Left, 1, px.X, px.Y, 0)})
     End Sub
 
     Private Shared Function midpoint(T As cConstrainedTIN, eID As Integer) As Coordinate
@@ -151,14 +153,66 @@ Public Class CartogramStudioTests
     ''' True when the map, drawn with the form's overlay, has the colour at the pixel of a location
     ''' or next to it.
     ''' </summary>
-    Private Shared Function mapShows(frm As frmMeshMaker, c As Coordinate, col As Color) As Boolean
-        Using bmp As New Bitmap(frm.mapCreate.Width, frm.mapCreate.Height)
-            frm.mapCreate.DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
-            Dim px As Point = frm.mapCreate.ProjToPixel(c)
+    Private Shared Function mapShows(map As DotSpatial.Controls.Map, c As Coordinate, col As Color) As Boolean
+        Using bmp As New Bitmap(map.Width, map.Height)
+            map.DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+            Dim px As Point = map.ProjToPixel(c)
             Return Enumerable.Range(-1, 3).Any(Function(dx) Enumerable.Range(-1, 3).Any(
                 Function(dy) bmp.GetPixel(Math.Min(Math.Max(px.X + dx, 0), bmp.Width - 1), Math.Min(Math.Max(px.Y + dy, 0), bmp.Height - 1)).ToArgb() = col.ToArgb()))
         End Using
     End Function
+
+    ''' <summary>
+    ''' Mesh Maker's export of the base features, opened in a new studio through File > Open
+    ''' Transformation.
+    ''' </summary>
+    Private Function studio(Optional baseFile As String = Nothing) As frmCartogramStudio
+        Dim fileName As String = Path.Combine(dir, "mesh.ctf")
+        Using frm = meshMaker(baseFile)
+            inFileDialog(fileName, Sub() press(frm.cgData, frm.btnSave))
+        End Using
+        Dim st As New frmCartogramStudio
+        st.Show()
+        Application.DoEvents()
+        inFileDialog(fileName, Sub() st.mnuOpen.PerformClick())
+        Return st
+    End Function
+
+    ''' <summary>
+    ''' Four squares meeting at (100,100).
+    ''' </summary>
+    Private Function fourSquares() As String
+        Dim fs As New FeatureSet(FeatureType.Polygon)
+        For Each o In {New Coordinate(0, 0), New Coordinate(100, 0), New Coordinate(0, 100), New Coordinate(100, 100)}
+            fs.AddFeature(New Feature(FeatureType.Polygon, {o, New Coordinate(o.X, o.Y + 100), New Coordinate(o.X + 100, o.Y + 100), New Coordinate(o.X + 100, o.Y), o}))
+        Next
+        fs.Projection = DotSpatial.Projections.KnownCoordinateSystems.Projected.UtmNad1983.NAD1983UTMZone10N
+        Return saved(fs, "squares.shp")
+    End Function
+
+    Private Shared Function nodes(T As cTriangularNetwork) As List(Of (Double, Double))
+        Return Enumerable.Range(0, T.numNodes).Select(Function(n) (T.nodeCoordinate(n).X, T.nodeCoordinate(n).Y)).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Where the cartogram has a node against the map.
+    ''' </summary>
+    Private Shared Function shift(C As cCartogram, n As Integer) As Coordinate
+        Dim m = C.mapTIN.nodeCoordinate(n), t = C.cartogramTIN.nodeCoordinate(n)
+        Return New Coordinate(t.X - m.X, t.Y - m.Y)
+    End Function
+
+    ''' <summary>
+    ''' The Nudge tool's moves on the target map: From follows the mouse up to the first release,
+    ''' then To up to the second.
+    ''' </summary>
+    Private Shared Sub nudge(st As frmCartogramStudio, from As Coordinate, [to] As Coordinate)
+        For Each p In {from, [to]}
+            mouse(st.mapTarget, "OnMouseMove", p.X, p.Y)
+            mouse(st.mapTarget, "OnMouseDown", p.X, p.Y)
+            mouse(st.mapTarget, "OnMouseUp", p.X, p.Y)
+        Next
+    End Sub
 #End Region
 
 
@@ -184,7 +238,7 @@ Public Class CartogramStudioTests
             Dim b = T.nodeCoordinate(CInt(frm.dgvFailedConstraints.Rows(0).Cells(1).Value))
             Assert.Equal({0.0, 100.0, 100.0, 0.0}, {a.X, a.Y, b.X, b.Y})
 
-            Assert.True(mapShows(frm, a, Color.Red))
+            Assert.True(mapShows(frm.mapCreate, a, Color.Red))
             ' Selecting the row zooms the map to its two nodes.
             frm.dgvFailedConstraints.ClearSelection()
             frm.dgvFailedConstraints.Rows(0).Selected = True
@@ -237,8 +291,8 @@ Public Class CartogramStudioTests
     Public Sub SaveAddedPointsWritesConstrainedNodesThatAreNotBaseVertices()
         Using frm = meshMaker()
             Dim T = TINof(frm)
-            tool(frm, frm.btnSplit)
-            mouse(frm, "OnMouseClick", 105, 60)
+            tool(frm.btnSplit)
+            mouse(frm.mapCreate, "OnMouseClick", 105, 60)
             inFileDialog(Path.Combine(dir, "added.shp"), Sub() press(frm.cgData, frm.btnSaveAddedPoints))
             Dim pts = FeatureSet.OpenFile(Path.Combine(dir, "added.shp"))
             Assert.Equal(1, pts.NumRows)
@@ -279,20 +333,20 @@ Public Class CartogramStudioTests
             frm.cgDisconnectEdges.toggle()
             Assert.Equal(Str(0) & " connected edges", frm.lblConnectedCount.Text)
 
-            tool(frm, frm.btnConstrain)
-            mouse(frm, "OnMouseClick", 105, 60)
+            tool(frm.btnConstrain)
+            mouse(frm.mapCreate, "OnMouseClick", 105, 60)
             Dim sharedID As Integer = T.sharedEdge_nodes(T.nearestNodeID(110, 0), T.nearestNodeID(100, 120))
             Assert.Equal({sharedID}, connectedEdges(T))
             frm.cgDisconnectEdges.toggle() : frm.cgDisconnectEdges.toggle()
             Assert.Equal({CObj(sharedID)}, frm.cmbConnectedEdges.Items.Cast(Of Object))
             Assert.Equal(Str(1) & " connected edges", frm.lblConnectedCount.Text)
-            Assert.True(mapShows(frm, midpoint(T, sharedID), Color.Red))
+            Assert.True(mapShows(frm.mapCreate, midpoint(T, sharedID), Color.Red))
 
             press(frm.cgDisconnectEdges, frm.Button1)
             Assert.Empty(connectedEdges(T))
             Assert.Equal(Str(0) & " connected edges", frm.lblConnectedCount.Text)
 
-            mouse(frm, "OnMouseClick", 55, 0)
+            mouse(frm.mapCreate, "OnMouseClick", 55, 0)
             Assert.Single(connectedEdges(T))
             Dim n0 As Integer = T.numNodes
             press(frm.cgDisconnectEdges, frm.btnSplitConnected)
@@ -362,43 +416,43 @@ Public Class CartogramStudioTests
             Dim across = {T.leftNode(eID), T.rightNode(eID)}
             Dim m = midpoint(T, eID)
 
-            tool(frm, frm.btnFlip)
-            mouse(frm, "OnMouseClick", m.X, m.Y)
+            tool(frm.btnFlip)
+            mouse(frm.mapCreate, "OnMouseClick", m.X, m.Y)
             Assert.Equal("successfully flipped edge " & Str(eID), frm.lblLastActionReport.Text)
             Assert.Equal(across.OrderBy(Function(n) n), {T.fromNode(eID), T.toNode(eID)}.OrderBy(Function(n) n))
 
             Dim target As geoPoint = T.kernelCenter(free)
             Dim at = T.nodeCoordinate(free)
-            tool(frm, frm.btnIron)
-            mouse(frm, "OnMouseClick", at.X, at.Y)
+            tool(frm.btnIron)
+            mouse(frm.mapCreate, "OnMouseClick", at.X, at.Y)
             Assert.Equal("successfully smoothed node " & Str(free), frm.lblLastActionReport.Text)
             Assert.Equal(target.X, T.nodeCoordinate(free).X, 6)
             Assert.Equal(target.Y, T.nodeCoordinate(free).Y, 6)
 
             m = midpoint(T, eID)
             Dim n0 As Integer = T.numNodes, e0 As Integer = T.numEdges
-            tool(frm, frm.btnSplit)
-            mouse(frm, "OnMouseClick", m.X, m.Y)
+            tool(frm.btnSplit)
+            mouse(frm.mapCreate, "OnMouseClick", m.X, m.Y)
             Assert.Equal("successfully split edge " & Str(eID), frm.lblLastActionReport.Text)
             Assert.Equal({n0 + 1, e0 + 3}, {T.numNodes, T.numEdges})
             Assert.Equal(m.X, T.nodeCoordinate(n0).X, 6)
 
-            tool(frm, frm.btnConstrain)
-            mouse(frm, "OnMouseClick", 0, 50)
+            tool(frm.btnConstrain)
+            mouse(frm.mapCreate, "OnMouseClick", 0, 50)
             Dim side As Integer = T.sharedEdge_nodes(T.nearestNodeID(0, 0), T.nearestNodeID(0, 100))
             Assert.False(T.edgeConstrained(side))
             Assert.Equal("Edge " & Str(side) & " unconstrained", frm.lblLastActionReport.Text)
-            mouse(frm, "OnMouseClick", 0, 50)
+            mouse(frm.mapCreate, "OnMouseClick", 0, 50)
             Assert.True(T.edgeConstrained(side))
             Dim hullEdge As Integer = Enumerable.Range(0, T.numEdges).First(Function(e) T.LPoly(e) = -1 OrElse T.RPoly(e) = -1)
             m = midpoint(T, hullEdge)
-            mouse(frm, "OnMouseClick", m.X, m.Y)
+            mouse(frm.mapCreate, "OnMouseClick", m.X, m.Y)
             Assert.Equal("unable to constrain edge " & Str(hullEdge), frm.lblLastActionReport.Text)
 
             ' Any other tool strip item ends the click tool.
-            tool(frm, frm.btnSmoothAll)
+            tool(frm.btnSmoothAll)
             Dim report As String = frm.lblLastActionReport.Text
-            mouse(frm, "OnMouseClick", 0, 50)
+            mouse(frm.mapCreate, "OnMouseClick", 0, 50)
             Assert.True(T.edgeConstrained(side))
             Assert.Equal(report, frm.lblLastActionReport.Text)
         End Using
@@ -409,7 +463,7 @@ Public Class CartogramStudioTests
         Using frm = meshMaker()
             Dim T = TINof(frm)
             Dim before = Enumerable.Range(0, T.numNodes).Select(Function(n) T.nodeGeo(n)).ToList()
-            tool(frm, frm.btnSmoothAll)
+            tool(frm.btnSmoothAll)
             Dim moved = Enumerable.Range(0, T.numNodes).Where(Function(n) T.nodeGeo(n).X <> before(n).X OrElse T.nodeGeo(n).Y <> before(n).Y).ToList()
             Assert.NotEmpty(moved)
             ' A node counts as smoothed when its move is allowed, even if it lands where it was.
@@ -435,8 +489,8 @@ Public Class CartogramStudioTests
             Dim at = T.nodeCoordinate(free)
             ' From another node first: the readout changes only with the nearest node or edge, and the
             ' X pointer may already have moved it.
-            mouse(frm, "OnMouseMove", 190, 0)
-            mouse(frm, "OnMouseMove", at.X + 1, at.Y)
+            mouse(frm.mapCreate, "OnMouseMove", 190, 0)
+            mouse(frm.mapCreate, "OnMouseMove", at.X + 1, at.Y)
             Dim p = frm.mapCreate.PixelToProj(frm.mapCreate.ProjToPixel(New Coordinate(at.X + 1, at.Y)))
             Dim tID As Integer = T.TriangleContainingPoint(p.X, p.Y, 0.00000001, -1)
             Dim eID As Integer = T.nearestEdgeID(p.X, p.Y, tID)
@@ -446,15 +500,157 @@ Public Class CartogramStudioTests
             Assert.Equal(If(T.edgeConstrained(eID), "constrained", "unconstrained"), frm.statusConstrained.Text)
             Assert.Equal(TalneTro.Data.Numbers.numToText(p.X, 4), frm.statusX.Text)
 
-            tool(frm, frm.btnIron)
-            Assert.True(mapShows(frm, at, Color.DarkBlue))
+            tool(frm.btnIron)
+            Assert.True(mapShows(frm.mapCreate, at, Color.DarkBlue))
 
-            mouse(frm, "OnMouseMove", 0, 0)
+            mouse(frm.mapCreate, "OnMouseMove", 0, 0)
             frm.cgFixLowDegreeNodes.toggle()
             Assert.Equal(4, T.degree(free))
-            Assert.True(mapShows(frm, at, Color.Magenta))
+            Assert.True(mapShows(frm.mapCreate, at, Color.Magenta))
             frm.cgFixLowDegreeNodes.toggle()
-            Assert.False(mapShows(frm, at, Color.Magenta))
+            Assert.False(mapShows(frm.mapCreate, at, Color.Magenta))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The program starts with the picker as its main form and runs on until the last form
+    ''' closes: each button opens its tool and the picker closes itself.
+    ''' </summary>
+    <Fact>
+    Public Sub StartShowsThePickerWhoseButtonsOpenEachTool()
+        Dim app As New Global.CartogramStudio.My.MyApplication
+        Dim base = GetType(ApplicationServices.WindowsFormsApplicationBase)
+        Assert.Equal(ApplicationServices.ShutdownMode.AfterAllFormsClose, base.GetProperty("ShutdownStyle", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(app))
+        base.GetMethod("OnCreateMainForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(app, Nothing)
+        Dim picker = CType(base.GetProperty("MainForm", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(app), AppPicker)
+        Dim opened As New List(Of Type)
+        For Each launch In New Func(Of AppPicker, Button)() {Function(p) p.btnLaunchCartogramStudio, Function(p) p.btnLaunchMeshMaker, Function(p) p.btnLaunchSimplifier}
+            If picker Is Nothing Then picker = New AppPicker
+            picker.Show()
+            Dim before = Application.OpenForms.Cast(Of Form).ToList()
+            launch(picker).PerformClick()
+            Assert.True(picker.IsDisposed)
+            Dim shown As Form = Application.OpenForms.Cast(Of Form).Single(Function(f) Not before.Contains(f))
+            Assert.True(shown.Visible)
+            opened.Add(shown.GetType())
+            shown.Close()
+            picker = Nothing
+        Next
+        Assert.Equal({GetType(frmCartogramStudio), GetType(frmMeshMaker), GetType(FeatureSimplification.frmSimplification)}, opened)
+    End Sub
+
+    ''' <summary>
+    ''' File > Open Transformation shows Mesh Maker's export on both maps with its polygon
+    ''' boundaries marked for Node Drag; File > Save Transformation writes what the studio holds.
+    ''' </summary>
+    <Fact>
+    Public Sub OpenShowsMeshMakersExportAndSaveWritesIt()
+        Using st = studio()
+            Dim C = st.cartogram
+            For Each shown In {(st.mapSource, C.mapTIN), (st.mapTarget, C.cartogramTIN)}
+                Dim edges = shown.Item1.Layers.OfType(Of DotSpatial.Controls.MapLineLayer).Single()
+                Assert.Same(shown.Item2.edgeFS, edges.DataSet)
+                Assert.True(edges.IsVisible)
+                Dim xt = shown.Item2.edgeFS.Extent
+                Assert.True(shown.Item1.ViewExtents.Contains(New Coordinate(xt.MinX, xt.MinY)) AndAlso shown.Item1.ViewExtents.Contains(New Coordinate(xt.MaxX, xt.MaxY)))
+            Next
+            Assert.True(C.nodeIsJunction(C.mapTIN.nearestNodeID(100, 120)))
+            Assert.True(st.btnNodeDrag.Enabled)
+            Assert.False(st.mnuUndo.Enabled)
+
+            inFileDialog(Path.Combine(dir, "saved"), Sub() st.mnuSave.PerformClick())
+            Dim saved As New cCartogram(Path.Combine(dir, "saved.ctf"), New TalneTro.Feedback.ProgressTracker(New Label, Nothing))
+            Assert.Equal(nodes(C.mapTIN), nodes(saved.mapTIN))
+            Assert.Equal(nodes(C.cartogramTIN), nodes(saved.cartogramTIN))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A nudge on the target map from a mesh node. With the options as they start (the source map
+    ''' adjusts), the map's nodes move back so that the cartogram stands moved towards To against
+    ''' them, inside the nudge's circle only.
+    ''' </summary>
+    <Fact>
+    Public Sub NudgeOnTheTargetMapMovesTheMeshInItsCircle()
+        Using st = studio()
+            Dim C = st.cartogram
+            Dim before = nodes(C.mapTIN)
+            Dim n As Integer = C.cartogramTIN.nearestNodeID(54.2, 54.37)
+            Dim from = C.cartogramTIN.nodeCoordinate(n)
+            tool(st.btnNudge)
+            Assert.Equal("Shift space in a circle of radius = 5 times distance moved.", st.lblStatus.Text)
+            nudge(st, from, New Coordinate(from.X + 8, from.Y + 6))
+            Dim d = shift(C, n)
+            Assert.InRange(d.X, 4, 8)
+            Assert.InRange(d.Y / d.X, 0.6, 0.9)
+            ' Farther nodes keep their place (the solver passes them through single precision).
+            Dim after = nodes(C.mapTIN)
+            For k = 0 To C.mapTIN.numNodes - 1
+                If Math.Abs(before(k).Item1 - from.X) + Math.Abs(before(k).Item2 - from.Y) > 100 Then
+                    Assert.True(Math.Abs(before(k).Item1 - after(k).Item1) + Math.Abs(before(k).Item2 - after(k).Item2) < 0.0001)
+                End If
+            Next
+            Assert.True(st.mnuUndo.Enabled)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Node Drag on the target map: hovering marks the nearest junction on both maps; dragging it
+    ''' moves it against the map the way it was dragged, and each spoke to the next junction bends
+    ''' about its fixed far end.
+    ''' </summary>
+    <Fact>
+    Public Sub NodeDragMovesABoundaryNodeAndBendsItsSpokes()
+        Using st = studio(fourSquares())
+            Dim C = st.cartogram
+            Dim at = Function(x As Double, y As Double) C.cartogramTIN.nearestNodeID(x, y)
+            Dim junction As New Coordinate(0, 100)
+            tool(st.btnNodeDrag)
+            Assert.Equal("Click to drag on any node or vertex.", st.lblStatus.Text)
+            mouse(st.mapTarget, "OnMouseMove", 1, 101)
+            Assert.True(mapShows(st.mapTarget, junction, Color.Yellow))
+            Assert.True(mapShows(st.mapSource, junction, Color.Yellow))
+            mouse(st.mapTarget, "OnMouseDown", 1, 101)
+            mouse(st.mapTarget, "OnMouseMove", 11, 106)
+            mouse(st.mapTarget, "OnMouseUp", 11, 106)
+            Dim d = shift(C, at(0, 100))
+            Assert.InRange(d.X, 5, 10)
+            Assert.InRange(d.Y / d.X, 0.3, 0.7)
+            ' The spokes (0,100)-(0,200)-(100,200) and (0,100)-(0,0)-(100,0) turn about their far ends.
+            Dim up = shift(C, at(0, 200)), down = shift(C, at(0, 0))
+            Assert.True(up.X > 0 AndAlso up.Y < 0)
+            Assert.True(down.X > 0 AndAlso down.Y > 0)
+            Assert.Equal(0, shift(C, at(100, 200)).X)
+            Assert.Equal(0, shift(C, at(100, 0)).Y)
+            ' The tool starts over: a press before the next hover drags nothing.
+            Assert.False(mapShows(st.mapTarget, junction, Color.Yellow))
+            mouse(st.mapTarget, "OnMouseDown", 11, 106)
+            mouse(st.mapTarget, "OnMouseMove", 21, 111)
+            mouse(st.mapTarget, "OnMouseUp", 21, 111)
+            Assert.Equal(1, C.numActions())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Edit > Undo takes back one nudge at a time and is enabled while there is one to take back.
+    ''' </summary>
+    <Fact>
+    Public Sub UndoTakesBackEachNudgeWhileAnyIsLeft()
+        Using st = studio()
+            Dim C = st.cartogram
+            Dim from = C.cartogramTIN.nodeCoordinate(C.cartogramTIN.nearestNodeID(54.2, 54.37))
+            Dim start = nodes(C.mapTIN)
+            tool(st.btnNudge)
+            nudge(st, from, New Coordinate(from.X + 8, from.Y + 6))
+            Dim first = nodes(C.mapTIN)
+            nudge(st, from, New Coordinate(from.X - 6, from.Y + 8))
+            Assert.NotEqual(first, nodes(C.mapTIN))
+            st.mnuUndo.PerformClick()
+            Assert.Equal(first, nodes(C.mapTIN))
+            Assert.True(st.mnuUndo.Enabled)
+            st.mnuUndo.PerformClick()
+            Assert.Equal(start, nodes(C.mapTIN))
+            Assert.False(st.mnuUndo.Enabled)
         End Using
     End Sub
 

@@ -385,7 +385,7 @@ Public Class cNodeDragTransformation
 
     Public Sub HandleMouseDown(onMap As DotSpatial.Controls.Map, loc As TalneTro.Spatial.geoPoint) Implements ITransformation.HandleMouseDown
         ' A press before any node is hovered does nothing.
-        If spokes Is Nothing Then Return
+        If centerNodeID = -1 Then Return
         drawState = eDrawState.draggingNode
         dragOrigin = loc
         newspokes = copySpokes(spokes)
