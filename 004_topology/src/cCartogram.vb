@@ -3470,6 +3470,9 @@ Public Class cCartogram
         Dim catColorList As List(Of Color) = logRatioColors()
         Dim newPS As IPolygonScheme = New PolygonScheme
         Dim srcPop As Double() = TalneTro.Data.Table.getDblColVals(areaFS.DataTable, logRatioField)
+        ' A legendRatio of 0 is worked out from the data: the outermost break falls on the largest
+        ' log ratio, so the classes span the values there are.
+        If legendRatio = 0 Then legendRatio = Math.Exp(srcPop.Max(Function(v) Math.Abs(v)) / 6)
         Dim breakVals As Double() = breakValues(legendRatio)
         Dim minBreak As Double = breakVals(0)
         Dim maxBreak As Double = breakVals.Last

@@ -58,7 +58,8 @@ Public Class cTriangularNetwork
         For iTri As Integer = 0 To triangleFS.NumRows - 1
             Dim geoCoords As List(Of geoPoint) = dsUtils.conversion.geoList(triangleFS.GetFeature(iTri).Coordinates)
             Dim triArea As Double = triangleArea(geoCoords(0), geoCoords(1), geoCoords(2))
-            Dim e As Double = distance(geoCoords)
+            ' The perimeter: the closing side adds nothing when the ring repeats its first point.
+            Dim e As Double = distance(geoCoords) + distance(geoCoords.Last, geoCoords(0))
             ' e * e * SQRT3 / 36 is the area of an equilateral triangle with perimeter e: its side
             ' is e / 3, and its area is that side squared times SQRT3 / 4. Example: e = 3 gives
             ' about 0.433.
