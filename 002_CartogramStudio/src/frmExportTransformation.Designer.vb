@@ -23,6 +23,7 @@ Partial Class frmExportTransformation
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.tvFolder = New System.Windows.Forms.TreeView()
+        Me.btnOK = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
         'tvFolder
@@ -32,11 +33,23 @@ Partial Class frmExportTransformation
         Me.tvFolder.Size = New System.Drawing.Size(227, 263)
         Me.tvFolder.TabIndex = 0
         '
+        'btnOK
+        '
+        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.btnOK.Location = New System.Drawing.Point(266, 269)
+        Me.btnOK.Name = "btnOK"
+        Me.btnOK.Size = New System.Drawing.Size(75, 23)
+        Me.btnOK.TabIndex = 1
+        Me.btnOK.Text = "OK"
+        Me.btnOK.UseVisualStyleBackColor = True
+        '
         'frmExportTransformation
         '
+        Me.AcceptButton = Me.btnOK
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(562, 315)
+        Me.Controls.Add(Me.btnOK)
         Me.Controls.Add(Me.tvFolder)
         Me.Name = "frmExportTransformation"
         Me.Text = "Export Transformation"
@@ -45,4 +58,5 @@ Partial Class frmExportTransformation
     End Sub
 
     Friend WithEvents tvFolder As TreeView
+    Friend WithEvents btnOK As Button
 End Class

@@ -2,6 +2,11 @@ Imports System.IO
 
 Public Class frmExportTransformation
 
+    ''' <summary>
+    ''' The full path of the folder selected last, or "" before one is.
+    ''' </summary>
+    Public selectedFolder As String = ""
+
     Private Sub frmExportTransformation_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         For i As Integer = 0 To DriveInfo.GetDrives().Count() - 1
             Dim drive As DriveInfo = IO.DriveInfo.GetDrives()(i)
@@ -14,6 +19,9 @@ Public Class frmExportTransformation
             node.Nodes.Add("*DUMMY*")
             tvFolder.Nodes.Add(node)
         Next
+    End Sub
+    Private Sub tvFolder_AfterSelect(sender As Object, e As TreeViewEventArgs) Handles tvFolder.AfterSelect
+        selectedFolder = If(e.Node.Tag?.ToString, "")
     End Sub
     Private Sub tvFolder_BeforeCollapse(sender As Object, e As TreeViewCancelEventArgs) Handles tvFolder.BeforeCollapse
         e.Node.Nodes.Clear()
