@@ -58,25 +58,31 @@ Public Class CartogramStudioTests
 
     ''' <summary>
     ''' Runs an action that opens a file dialog; once the dialog shows, types fileName into its file
-    ''' name box and presses its Open or Save button. A message box, over the dialog or instead of
-    ''' it, is closed with the dialog, so that the test fails instead of waiting.
+    ''' name box and presses its Open or Save button. Any other dialog but a message box, before or
+    ''' after the file dialog, is handed to answer. A message box, over the dialog or instead of it,
+    ''' is closed with the dialog, so that the test fails instead of waiting.
     ''' </summary>
-    Private Shared Sub inFileDialog(fileName As String, act As Action)
-        ' Mono's dialog opens in the folder it showed last and fails when that folder is gone.
-        GetType(Form).Assembly.GetType("System.Windows.Forms.MWFConfig")?.GetMethod("SetValue").Invoke(Nothing, {"FileDialog", "LastFolder", Path.GetTempPath()})
+    Private Shared Sub inFileDialog(fileName As String, act As Action, Optional answer As Action(Of Form) = Nothing)
+        ' Mono's dialog opens in the folder it showed last and fails when that folder is gone; it
+        ' may hang making thumbnails of the pictures in it, so it opens where the answer goes.
+        GetType(Form).Assembly.GetType("System.Windows.Forms.MWFConfig")?.GetMethod("SetValue").Invoke(Nothing, {"FileDialog", "LastFolder", If(Path.GetDirectoryName(fileName), Path.GetTempPath())})
         Dim tmr As New Timer With {.Interval = 50}
-        Dim answered As Boolean = False
+        Dim answered As New List(Of Form)
         Dim before = Application.OpenForms.Cast(Of Form).ToList()
         AddHandler tmr.Tick,
             Sub()
                 Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) Not before.Contains(x))
-                If dlg Is Nothing OrElse Not dlg.Visible Then Return
+                If dlg Is Nothing OrElse Not dlg.Visible OrElse Not dlg.IsHandleCreated OrElse answered.Contains(dlg) Then Return
                 If dlg.GetType().Name <> "DialogForm" Then
+                    If answer IsNot Nothing AndAlso dlg.GetType().Name <> "MessageBoxForm" Then
+                        answered.Add(dlg)
+                        dlg.BeginInvoke(answer, dlg)
+                        Return
+                    End If
                     For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) Not before.Contains(x)).Reverse().ToList() : f.Close() : Next
                     Return
                 End If
-                If answered Then Return
-                answered = True
+                answered.Add(dlg)
                 Dim all As New List(Of Control)
                 Dim walk As Action(Of Control) = Sub(c)
                                                      all.Add(c)
@@ -213,6 +219,36 @@ Public Class CartogramStudioTests
             mouse(st.mapTarget, "OnMouseUp", p.X, p.Y)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The base polygons with 100 and 300 people, added through File > Add Data Layer.
+    ''' </summary>
+    Private Sub addPeople(st As frmCartogramStudio)
+        Dim fs As FeatureSet = TalneTro.dsUtils.FS.loadInFeatureMode(Path.Combine(dir, "base.shp"))
+        fs.DataTable.Columns.Add("POP", GetType(Double))
+        fs.DataTable.Rows(0)("POP") = 100
+        fs.DataTable.Rows(1)("POP") = 300
+        inFileDialog(saved(fs, "people.shp"), Sub() st.mnuAddDataLayer.PerformClick(),
+            Sub(box)
+                box.Controls.OfType(Of TextBox)().Single().Text = "POP"
+                CType(box.AcceptButton, Button).PerformClick()
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Edit > Options, with the dialog's values chosen before OK is pressed.
+    ''' </summary>
+    Private Shared Sub setOptions(st As frmCartogramStudio, choose As Action(Of frmOptions))
+        inFileDialog(Nothing, Sub() st.mnuOptions.PerformClick(),
+            Sub(o)
+                choose(CType(o, frmOptions))
+                CType(o, frmOptions).btnOK.PerformClick()
+            End Sub)
+    End Sub
+
+    Private Shared Function polygonLayer(map As DotSpatial.Controls.Map) As DotSpatial.Controls.MapPolygonLayer
+        Return map.Layers.OfType(Of DotSpatial.Controls.MapPolygonLayer)().Single()
+    End Function
 #End Region
 
 
@@ -651,6 +687,192 @@ Public Class CartogramStudioTests
             st.mnuUndo.PerformClick()
             Assert.Equal(start, nodes(C.mapTIN))
             Assert.False(st.mnuUndo.Enabled)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' File > Add Data Layer with the base polygons and their people: the source map shows them as
+    ''' they are and the target map as the cartogram carries them, coloured by size ratio in
+    ''' classes worked out from the data; a nudge of their shared vertex carries and colours them
+    ''' anew.
+    ''' </summary>
+    <Fact>
+    Public Sub PolygonDataLayerFollowsTheCartogramColouredBySizeRatio()
+        Using st = studio()
+            addPeople(st)
+            Dim C = st.cartogram
+            Assert.Equal(2, polygonLayer(st.mapSource).DataSet.NumRows)
+            Dim trg = polygonLayer(st.mapTarget)
+            Dim ratio = Function(i As Integer) CDbl(polygonLayer(st.mapTarget).DataSet.DataTable.Rows(i)(C.logRatioField))
+            ' A has a quarter of the people in half the area: the largest ratio, in the last class.
+            Dim A As Double = ratio(0)
+            Assert.Equal(Math.Log(0.5 / 0.25), A, 1)
+            Dim scheme = CType(trg.Symbology, DotSpatial.Symbology.PolygonScheme)
+            Assert.Equal(11, scheme.Categories.Count)
+            Assert.Equal(1, trg.DataSet.DataTable.Select(scheme.Categories(10).FilterExpression).Length)
+            Assert.True(mapShows(st.mapTarget, New Coordinate(50, 55), C.logRatioColors()(10)))
+
+            tool(st.btnNudge)
+            nudge(st, New Coordinate(110, 0), New Coordinate(118, 6))
+            Assert.NotSame(trg, polygonLayer(st.mapTarget))
+            Assert.True(ratio(0) > A)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Edit > Options: the shape metric goes into both TINs, the outline and the class ratio into
+    ''' the data layer's colours; with auto-update off, a nudge leaves the data layer as it was
+    ''' until Edit > Update Data Layers.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsSetTheMeshTheColoursAndWhenDataLayersFollow()
+        Using st = studio()
+            addPeople(st)
+            setOptions(st, Sub(o)
+                               o.minShapeMetric = 0.05
+                               o.outlineColor = Color.Red
+                               o.udOutlineWidth.Value = 3
+                               o.radLegendDefinedRatio.Checked = True
+                               o.txtLegClassRatio.Text = "1.5"
+                               o.chkAutoUpdateCartogram.Checked = False
+                           End Sub)
+            Assert.Equal({0.05, 0.05}, {st.cartogram.mapTIN.minShapeMetric, st.cartogram.cartogramTIN.minShapeMetric})
+            Dim trg = polygonLayer(st.mapTarget)
+            Assert.Equal("within 1.50x correct size", CType(trg.Symbology, DotSpatial.Symbology.PolygonScheme).Categories(5).LegendText)
+            Assert.True(mapShows(st.mapTarget, New Coordinate(105, 60), Color.Red))
+
+            tool(st.btnNudge)
+            nudge(st, New Coordinate(110, 0), New Coordinate(118, 6))
+            Assert.Same(trg, polygonLayer(st.mapTarget))
+            st.mnuUpdateDataLayers.PerformClick()
+            Assert.NotSame(trg, polygonLayer(st.mapTarget))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' File > Save Image writes the target map as a PNG of the map's size, or of the options'
+    ''' image size where it is not 0.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveImageWritesTheTargetMapAtTheOptionsSize()
+        Using st = studio()
+            For Each size In {st.mapTarget.Size, New Size(300, st.mapTarget.Height)}
+                setOptions(st, Sub(o) o.udImgWidth.Value = If(size = st.mapTarget.Size, 0, size.Width))
+                ' Each picture in a folder of its own, which the next dialog does not show.
+                Dim pngFile As String = Path.Combine(Directory.CreateDirectory(Path.Combine(dir, CStr(size.Width))).FullName, "map.png")
+                inFileDialog(pngFile, Sub() st.mnuSaveImage.PerformClick())
+                Using png As New Bitmap(pngFile)
+                    Assert.Equal(size, png.Size)
+                    ' The mesh's edges are drawn on white.
+                    Assert.Contains(Enumerable.Range(0, size.Width).Select(Function(x) png.GetPixel(x, size.Height \ 2).ToArgb()), Function(argb) argb <> Color.White.ToArgb())
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The transformation is saved to the file it was opened from every autosave interval of
+    ''' minutes; an interval of 0 stops it.
+    ''' </summary>
+    <Fact>
+    Public Sub AutosaveWritesTheOpenedFileEveryIntervalOfMinutes()
+        Using st = studio()
+            setOptions(st, Sub(o) o.udAutoSaveInterval.Value = 2)
+            Assert.True(st.tmrAutoSave.Enabled)
+            Assert.Equal(120000, st.tmrAutoSave.Interval)
+            Dim C = st.cartogram
+            tool(st.btnNudge)
+            nudge(st, New Coordinate(110, 0), New Coordinate(118, 6))
+            GetType(Timer).GetMethod("OnTick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(st.tmrAutoSave, {EventArgs.Empty})
+            Dim saved As New cCartogram(Path.Combine(dir, "mesh.ctf"), New TalneTro.Feedback.ProgressTracker(New Label, Nothing))
+            Assert.Equal(nodes(C.mapTIN), nodes(saved.mapTIN))
+            setOptions(st, Sub(o) o.udAutoSaveInterval.Value = 0)
+            Assert.False(st.tmrAutoSave.Enabled)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' File > Export Transformation writes the transformation and a point data layer, carried
+    ''' through the cartogram with its attributes, into the folder chosen in the dialog.
+    ''' </summary>
+    <Fact>
+    Public Sub ExportWritesTheTransformationAndEachDataLayerCarriedThroughIt()
+        Using st = studio()
+            tool(st.btnNudge)
+            nudge(st, New Coordinate(110, 0), New Coordinate(118, 6))
+            Dim pts As New FeatureSet(FeatureType.Point)
+            pts.DataTable.Columns.Add("ID", GetType(Integer))
+            For Each c In {New Coordinate(100, 10), New Coordinate(60, 50)}
+                pts.AddFeature(New Feature(FeatureType.Point, {c}))
+                pts.DataTable.Rows(pts.NumRows - 1)("ID") = CInt(c.X)
+            Next
+            inFileDialog(saved(pts, "pts.shp"), Sub() st.mnuAddDataLayer.PerformClick())
+            Dim shown = st.mapTarget.Layers.OfType(Of DotSpatial.Controls.MapPointLayer)().Last().DataSet
+            Dim out As String = Path.Combine(dir, "out")
+            Directory.CreateDirectory(out)
+            inFileDialog(Nothing, Sub() st.mnuExport.PerformClick(),
+                Sub(f)
+                    Dim ex = CType(f, frmExportTransformation)
+                    Dim node = ex.tvFolder.Nodes.Add(out)
+                    node.Tag = out
+                    ex.tvFolder.SelectedNode = node
+                    ex.btnOK.PerformClick()
+                End Sub)
+            Dim written As New cCartogram(Path.Combine(out, "mesh.ctf"), New TalneTro.Feedback.ProgressTracker(New Label, Nothing))
+            Assert.Equal(nodes(st.cartogram.mapTIN), nodes(written.mapTIN))
+            Dim exported = TalneTro.dsUtils.FS.loadInFeatureMode(Path.Combine(out, "pts_cartogram.shp"))
+            Assert.NotEqual(100.0, shown.GetFeature(0).Coordinates(0).X)
+            For i = 0 To 1
+                Assert.Equal(shown.GetFeature(i).Coordinates(0).X, exported.GetFeature(i).Coordinates(0).X, 9)
+                Assert.Equal(shown.GetFeature(i).Coordinates(0).Y, exported.GetFeature(i).Coordinates(0).Y, 9)
+            Next
+            Assert.Equal({100, 60}, exported.DataTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Tools > Test_FeatureClassEdit shows its demo mesh coloured by distortion. Dragging a node
+    ''' moves it and the distortion of its triangles; the mode buttons set the map's mode, zoom out
+    ''' and zoom to the mesh set the view, and Load TIN shows another mesh.
+    ''' </summary>
+    <Fact>
+    Public Sub FeatureClassEditTestDragsANodeOfItsDemoMesh()
+        Using st = studio()
+            Dim before = Application.OpenForms.Cast(Of Form).ToList()
+            st.mnuTestFeatureClassEdit.PerformClick()
+            Using frm = CType(Application.OpenForms.Cast(Of Form).Single(Function(f) Not before.Contains(f)), Test_FeatureClassEdit)
+                Application.DoEvents()
+                Dim map = frm.mapMain
+                Dim triangles = polygonLayer(map).DataSet
+                Dim warp = Function() triangles.DataTable.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("warp"))).ToList()
+                Dim start = warp()
+                Assert.All(start, Sub(w) Assert.InRange(w, 0, 1))
+                Dim nodeFS = map.Layers.OfType(Of DotSpatial.Controls.MapPointLayer)().Single().DataSet
+                Dim mid = nodeFS.Extent.Center, c = nodeFS.Features.Select(Function(f) f.Coordinates(0)).OrderBy(Function(p) Math.Abs(p.X - mid.X) + Math.Abs(p.Y - mid.Y)).First()
+                Dim n As New Coordinate(c.X, c.Y)
+                frm.radMoveNode.Checked = True
+                Assert.Equal(DotSpatial.Controls.FunctionMode.None, map.FunctionMode)
+                mouse(map, "OnMouseDown", n.X, n.Y)
+                mouse(map, "OnMouseMove", n.X + 10, n.Y + 5)
+                mouse(map, "OnMouseUp", n.X + 10, n.Y + 5)
+                Assert.Contains(nodeFS.Features, Function(f) Math.Abs(f.Coordinates(0).X - n.X - 10) < 1 AndAlso Math.Abs(f.Coordinates(0).Y - n.Y - 5) < 1)
+                Assert.True(Enumerable.Range(0, start.Count).Count(Function(i) Math.Abs(warp()(i) - start(i)) > 0.01) >= 4)
+
+                frm.radZoom.Checked = True
+                Assert.Equal(DotSpatial.Controls.FunctionMode.ZoomIn, map.FunctionMode)
+                frm.radPan.Checked = True
+                Assert.Equal(DotSpatial.Controls.FunctionMode.Pan, map.FunctionMode)
+                Dim width As Double = map.ViewExtents.Width
+                frm.btnZoomOut.PerformClick()
+                Assert.True(map.ViewExtents.Width > width)
+                frm.btnZoomAll.PerformClick()
+                Assert.Equal(width, map.ViewExtents.Width, 6)
+
+                Dim tinFile As String = Path.Combine(dir, "tin.shp")
+                st.cartogram.mapTIN.saveEdges(tinFile, True)
+                inFileDialog(tinFile, Sub() frm.btnLoadTIN.PerformClick())
+                Assert.Equal(st.cartogram.mapTIN.numNodes, map.Layers.OfType(Of DotSpatial.Controls.MapPointLayer)().Single().DataSet.NumRows)
+            End Using
         End Using
     End Sub
 

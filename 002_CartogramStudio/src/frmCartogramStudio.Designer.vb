@@ -22,12 +22,21 @@ Partial Class frmCartogramStudio
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
         Me.mnuMain = New System.Windows.Forms.MenuStrip()
         Me.mnuFile = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuOpen = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuSave = New System.Windows.Forms.ToolStripMenuItem()
+        Me.ToolStripSeparator2 = New System.Windows.Forms.ToolStripSeparator()
+        Me.mnuAddDataLayer = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuExport = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuSaveImage = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuEdit = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuUndo = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuUpdateDataLayers = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuOptions = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuTestFeatureClassEdit = New System.Windows.Forms.ToolStripMenuItem()
         Me.tsTools = New System.Windows.Forms.ToolStrip()
         Me.btnPan = New System.Windows.Forms.ToolStripButton()
         Me.btnZoom = New System.Windows.Forms.ToolStripButton()
@@ -38,6 +47,7 @@ Partial Class frmCartogramStudio
         Me.mapSource = New DotSpatial.Controls.Map()
         Me.mapTarget = New DotSpatial.Controls.Map()
         Me.lblStatus = New System.Windows.Forms.Label()
+        Me.tmrAutoSave = New System.Windows.Forms.Timer(Me.components)
         Me.mnuMain.SuspendLayout()
         Me.tsTools.SuspendLayout()
         Me.tlpMaps.SuspendLayout()
@@ -45,7 +55,7 @@ Partial Class frmCartogramStudio
         '
         'mnuMain
         '
-        Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuEdit})
+        Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuEdit, Me.mnuTools})
         Me.mnuMain.Location = New System.Drawing.Point(0, 0)
         Me.mnuMain.Name = "mnuMain"
         Me.mnuMain.Size = New System.Drawing.Size(1000, 24)
@@ -54,7 +64,7 @@ Partial Class frmCartogramStudio
         '
         'mnuFile
         '
-        Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuOpen, Me.mnuSave})
+        Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuOpen, Me.mnuSave, Me.ToolStripSeparator2, Me.mnuAddDataLayer, Me.mnuExport, Me.mnuSaveImage})
         Me.mnuFile.Name = "mnuFile"
         Me.mnuFile.Size = New System.Drawing.Size(37, 20)
         Me.mnuFile.Text = "&File"
@@ -74,9 +84,36 @@ Partial Class frmCartogramStudio
         Me.mnuSave.Size = New System.Drawing.Size(231, 22)
         Me.mnuSave.Text = "&Save Transformation..."
         '
+        'ToolStripSeparator2
+        '
+        Me.ToolStripSeparator2.Name = "ToolStripSeparator2"
+        Me.ToolStripSeparator2.Size = New System.Drawing.Size(228, 6)
+        '
+        'mnuAddDataLayer
+        '
+        Me.mnuAddDataLayer.Enabled = False
+        Me.mnuAddDataLayer.Image = My.Resources.Resources.addLayer
+        Me.mnuAddDataLayer.Name = "mnuAddDataLayer"
+        Me.mnuAddDataLayer.Size = New System.Drawing.Size(231, 22)
+        Me.mnuAddDataLayer.Text = "&Add Data Layer..."
+        '
+        'mnuExport
+        '
+        Me.mnuExport.Enabled = False
+        Me.mnuExport.Name = "mnuExport"
+        Me.mnuExport.Size = New System.Drawing.Size(231, 22)
+        Me.mnuExport.Text = "&Export Transformation..."
+        '
+        'mnuSaveImage
+        '
+        Me.mnuSaveImage.Enabled = False
+        Me.mnuSaveImage.Name = "mnuSaveImage"
+        Me.mnuSaveImage.Size = New System.Drawing.Size(231, 22)
+        Me.mnuSaveImage.Text = "Save &Image..."
+        '
         'mnuEdit
         '
-        Me.mnuEdit.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuUndo})
+        Me.mnuEdit.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuUndo, Me.mnuUpdateDataLayers, Me.mnuOptions})
         Me.mnuEdit.Name = "mnuEdit"
         Me.mnuEdit.Size = New System.Drawing.Size(39, 20)
         Me.mnuEdit.Text = "&Edit"
@@ -89,6 +126,34 @@ Partial Class frmCartogramStudio
         Me.mnuUndo.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.Z), System.Windows.Forms.Keys)
         Me.mnuUndo.Size = New System.Drawing.Size(144, 22)
         Me.mnuUndo.Text = "&Undo"
+        '
+        'mnuUpdateDataLayers
+        '
+        Me.mnuUpdateDataLayers.Enabled = False
+        Me.mnuUpdateDataLayers.Image = My.Resources.Resources.update
+        Me.mnuUpdateDataLayers.Name = "mnuUpdateDataLayers"
+        Me.mnuUpdateDataLayers.ShortcutKeys = System.Windows.Forms.Keys.F5
+        Me.mnuUpdateDataLayers.Size = New System.Drawing.Size(144, 22)
+        Me.mnuUpdateDataLayers.Text = "Up&date Data Layers"
+        '
+        'mnuOptions
+        '
+        Me.mnuOptions.Name = "mnuOptions"
+        Me.mnuOptions.Size = New System.Drawing.Size(144, 22)
+        Me.mnuOptions.Text = "&Options..."
+        '
+        'mnuTools
+        '
+        Me.mnuTools.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuTestFeatureClassEdit})
+        Me.mnuTools.Name = "mnuTools"
+        Me.mnuTools.Size = New System.Drawing.Size(46, 20)
+        Me.mnuTools.Text = "&Tools"
+        '
+        'mnuTestFeatureClassEdit
+        '
+        Me.mnuTestFeatureClassEdit.Name = "mnuTestFeatureClassEdit"
+        Me.mnuTestFeatureClassEdit.Size = New System.Drawing.Size(180, 22)
+        Me.mnuTestFeatureClassEdit.Text = "Test_FeatureClassEdit"
         '
         'tsTools
         '
@@ -228,4 +293,13 @@ Partial Class frmCartogramStudio
     Friend WithEvents mapSource As DotSpatial.Controls.Map
     Friend WithEvents mapTarget As DotSpatial.Controls.Map
     Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuAddDataLayer As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuExport As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSaveImage As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuUpdateDataLayers As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuOptions As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuTestFeatureClassEdit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tmrAutoSave As System.Windows.Forms.Timer
 End Class

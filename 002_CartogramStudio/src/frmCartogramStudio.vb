@@ -27,6 +27,28 @@ Public Class frmCartogramStudio
     ''' </summary>
     Private tool As ITransformation
     Private options As New frmOptions
+    ''' <summary>
+    ''' The file the transformation was opened from or last saved to; autosave writes to it.
+    ''' </summary>
+    Private transformationFile As String = ""
+    Private dataLayers As New List(Of cDataLayer)
+
+    ''' <summary>
+    ''' A shapefile drawn as it is on the source map and, carried through the cartogram, on the
+    ''' target map. A polygon layer's population field gives the size ratios that colour it on
+    ''' the target map; points and lines have none.
+    ''' </summary>
+    Private Class cDataLayer
+        Public fileName As String
+        Public sourceFS As FeatureSet
+        Public popField As String = ""
+        Public sourceLayer As IMapLayer
+        Public targetLayer As IMapLayer
+        ''' <summary>
+        ''' Nothing while the layer lies partly off the mesh.
+        ''' </summary>
+        Public targetFS As FeatureSet
+    End Class
 
     ''' <summary>
     ''' One overlay shape of a transformation tool, drawn on its own map over the map's layers.
@@ -103,8 +125,8 @@ Public Class frmCartogramStudio
 
     ''' <summary>
     ''' Loads a transformation file (such as Mesh Maker's export) and shows its mesh edges on both
-    ''' maps. The boundary nodes that Node Drag needs come from the constrained-edge field, so
-    ''' Node Drag is offered only when the mesh has that field.
+    ''' maps, with the data layers over them. The boundary nodes that Node Drag needs come from
+    ''' the constrained-edge field, so Node Drag is offered only when the mesh has that field.
     ''' </summary>
     Friend Sub openTransformation(fileName As String)
         mapSource.Layers.Clear()
@@ -118,16 +140,134 @@ Public Class frmCartogramStudio
         For Each edgeLayer In mapSource.Layers.Concat(mapTarget.Layers).OfType(Of MapLineLayer)()
             edgeLayer.IsVisible = True
         Next
-        mnuSave.Enabled = True
+        For Each d In dataLayers
+            mapSource.Layers.Add(d.sourceLayer)
+        Next
+        transformationFile = fileName
+        setAutoSave()
+        For Each item In {mnuSave, mnuAddDataLayer, mnuExport, mnuSaveImage, mnuUpdateDataLayers}
+            item.Enabled = True
+        Next
         btnNudge.Enabled = True
         btnNodeDrag.Enabled = hasBoundaries
         If Not hasBoundaries AndAlso TypeOf tool Is cNodeDragTransformation Then useMapMode(btnPan, FunctionMode.Pan)
-        cartogramChanged()
+        cartogramChanged(True)
     End Sub
 
     Private Sub mnuSave_Click(sender As Object, e As EventArgs) Handles mnuSave.Click
         Dim fileName As String = cCartogramUtils.getTransformationFile(False, "Save Transformation")
-        If fileName <> "" Then cartogram.saveTransformation(fileName)
+        If fileName = "" Then Return
+        cartogram.saveTransformation(fileName)
+        transformationFile = fileName
+        setAutoSave()
+    End Sub
+
+    ''' <summary>
+    ''' Saves every options.autoSaveInterval minutes to the file last opened or saved; an interval
+    ''' of 0 turns autosave off.
+    ''' </summary>
+    Private Sub setAutoSave()
+        tmrAutoSave.Interval = Math.Max(options.autoSaveInterval, 1) * 60000
+        tmrAutoSave.Enabled = transformationFile <> "" AndAlso options.autoSaveInterval > 0
+    End Sub
+
+    Private Sub tmrAutoSave_Tick(sender As Object, e As EventArgs) Handles tmrAutoSave.Tick
+        cartogram.saveTransformation(transformationFile)
+    End Sub
+
+    ''' <summary>
+    ''' A polygon layer needs the numeric field that holds each polygon's population.
+    ''' </summary>
+    Private Sub mnuAddDataLayer_Click(sender As Object, e As EventArgs) Handles mnuAddDataLayer.Click
+        Dim fileName As String = TalneTro.Data.sfUtils.getShapefile(True, "Add Data Layer")
+        If fileName = "" Then Return
+        Dim d As New cDataLayer With {.fileName = fileName, .sourceFS = loadInFeatureMode(fileName)}
+        If d.sourceFS.FeatureType = FeatureType.Polygon Then
+            Dim numeric As List(Of String) = d.sourceFS.DataTable.Columns.Cast(Of DataColumn).Where(AddressOf TalneTro.Data.Table.columnIsNumeric).Select(Function(c) c.ColumnName).ToList
+            d.popField = InputBox("Population field (" & String.Join(", ", numeric) & "):", "Add Data Layer", numeric.FirstOrDefault)
+            If Not numeric.Contains(d.popField) Then Return
+        End If
+        dataLayers.Add(d)
+        d.sourceLayer = mapSource.Layers.Add(d.sourceFS)
+        updateDataLayers()
+        redrawMaps()
+    End Sub
+
+    ''' <summary>
+    ''' Carries every data layer through the cartogram anew onto the target map, each polygon
+    ''' coloured by how far its share of the cartogram's area is from its share of the population.
+    ''' A layer with a vertex off the mesh cannot be carried and is left off the target map.
+    ''' </summary>
+    Private Sub updateDataLayers()
+        For Each d In dataLayers
+            mapTarget.Layers.Remove(d.targetLayer)
+            d.targetFS = cartogram.transformFeatureSet(d.sourceFS)
+            If d.targetFS Is Nothing Then
+                lblStatus.Text = IO.Path.GetFileName(d.fileName) & " lies partly off the mesh and is not shown on the cartogram."
+                Continue For
+            End If
+            d.targetLayer = mapTarget.Layers.Add(d.targetFS)
+            If d.popField = "" Then Continue For
+            Dim totalPop, apportionmentError As Double
+            cCartogram.updateLogSizeRatios(d.sourceFS, d.targetFS, d.popField, cartogram.logRatioField, totalPop, apportionmentError)
+            With options
+                CType(d.targetLayer, MapPolygonLayer).Symbology = cartogram.areaSymbology(d.targetFS, .outlineColor.R, .outlineColor.G, .outlineColor.B, .outlineWidth, .legendClassRatio)
+            End With
+        Next
+    End Sub
+
+    Private Sub mnuUpdateDataLayers_Click(sender As Object, e As EventArgs) Handles mnuUpdateDataLayers.Click
+        updateDataLayers()
+        redrawMaps()
+    End Sub
+
+    ''' <summary>
+    ''' Writes the transformation, under its file's name, and each data layer carried through it,
+    ''' as name_cartogram.shp, into the chosen folder.
+    ''' </summary>
+    Private Sub mnuExport_Click(sender As Object, e As EventArgs) Handles mnuExport.Click
+        Using dlg As New frmExportTransformation
+            If dlg.ShowDialog(Me) <> DialogResult.OK OrElse dlg.selectedFolder = "" Then Return
+            cartogram.saveTransformation(IO.Path.Combine(dlg.selectedFolder, IO.Path.GetFileName(transformationFile)))
+            For Each d In dataLayers.Where(Function(x) x.targetFS IsNot Nothing)
+                cartogram.transformShapefile(d.fileName, IO.Path.Combine(dlg.selectedFolder, IO.Path.GetFileNameWithoutExtension(d.fileName) & "_cartogram.shp"))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Saves the target map as a PNG drawn afresh at the options' image size; a width or height
+    ''' of 0 takes the map's own.
+    ''' </summary>
+    Private Sub mnuSaveImage_Click(sender As Object, e As EventArgs) Handles mnuSaveImage.Click
+        Using dlg As New SaveFileDialog With {.Title = "Save Image", .Filter = "PNG images (*.png)|*.png"}
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+            Dim size As New Size(If(options.imageSize.Width > 0, options.imageSize.Width, mapTarget.Width),
+                                 If(options.imageSize.Height > 0, options.imageSize.Height, mapTarget.Height))
+            Using image As New Map With {.Size = size, .BackColor = mapTarget.BackColor}, bmp As New Bitmap(size.Width, size.Height)
+                For Each layer In mapTarget.Layers
+                    image.Layers.Add(layer)
+                Next
+                image.ViewExtents = mapTarget.ViewExtents
+                image.DrawToBitmap(bmp, New Rectangle(Point.Empty, size))
+                bmp.Save(dlg.FileName, Imaging.ImageFormat.Png)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The options dialog is the one kept instance, so its values stay between showings; they
+    ''' apply at once.
+    ''' </summary>
+    Private Sub mnuOptions_Click(sender As Object, e As EventArgs) Handles mnuOptions.Click
+        options.ShowDialog(Me)
+        setAutoSave()
+        If cartogram IsNot Nothing Then cartogramChanged(True)
+    End Sub
+
+    Private Sub mnuTestFeatureClassEdit_Click(sender As Object, e As EventArgs) Handles mnuTestFeatureClassEdit.Click
+        Dim frm As New Test_FeatureClassEdit
+        frm.Show()
     End Sub
 
     Private Sub mnuUndo_Click(sender As Object, e As EventArgs) Handles mnuUndo.Click
@@ -209,15 +349,19 @@ Public Class frmCartogramStudio
     End Sub
 
     ''' <summary>
-    ''' After the cartogram's nodes moved: renews the layers' vertices and the node indexes, and
-    ''' the tool starts over.
+    ''' After the cartogram's nodes moved: renews the layers' vertices and the node indexes, gives
+    ''' both TINs the options' minimum shape metric, and the tool starts over. The data layers
+    ''' follow when the options update them automatically, or when asked to.
     ''' </summary>
-    Private Sub cartogramChanged()
+    Private Sub cartogramChanged(Optional updateLayers As Boolean = False)
         cartogram.invalidateVertices(cartogram.mapTIN)
         cartogram.invalidateVertices(cartogram.cartogramTIN)
+        cartogram.mapTIN.minShapeMetric = options.minShapeMetric
+        cartogram.cartogramTIN.minShapeMetric = options.minShapeMetric
         mnuUndo.Enabled = cartogram.undoAvailable()
         startToolOver()
         showHelp()
+        If updateLayers OrElse options.autoUpdateCartogram Then updateDataLayers()
         redrawMaps()
     End Sub
 
