@@ -16,13 +16,9 @@ Namespace DotSpatial.Controls
     ''' </summary>
     Public Enum FunctionMode
         Info = 0
-        Label = 1
-        Measure = 2
         Pan = 3
         [Select] = 4
         ZoomIn = 5
-        ZoomOut = 6
-        ZoomPan = 7
         None = 8
     End Enum
 
@@ -149,7 +145,7 @@ Namespace DotSpatial.Controls
 
     ''' <summary>
     ''' Shows its layers inside ViewExtents, widened to the control's shape, with Y up. Pan drags
-    ''' the view; ZoomIn zooms in on a left click and out on a right click, ZoomOut zooms out;
+    ''' the view; ZoomIn zooms in on a left click and out on a right click;
     ''' the wheel zooms in every mode but None; Select selects the features under a click in the
     ''' layers that allow it (adding to the selection with Shift or Control held) and raises
     ''' SelectionChanged. Mouse events reach the form in every mode.
@@ -300,8 +296,6 @@ Namespace DotSpatial.Controls
             Select Case FunctionMode
                 Case FunctionMode.ZoomIn
                     zoomAt(e.Location, If(e.Button = MouseButtons.Right, 2, 0.5))
-                Case FunctionMode.ZoomOut
-                    zoomAt(e.Location, 2)
                 Case FunctionMode.Select
                     If SelectionEnabled AndAlso e.Button = MouseButtons.Left Then selectAt(e.Location)
             End Select
