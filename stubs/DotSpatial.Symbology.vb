@@ -11,7 +11,6 @@ Imports DotSpatial.Topology
 Namespace DotSpatial.Symbology
 
     Public Enum PointShape
-        Undefined = 0
         Ellipse = 1
     End Enum
 
