@@ -703,10 +703,8 @@ Namespace DotSpatial.Data
         ''' </summary>
         Public Sub SaveAs(fileName As String, overwrite As Boolean) Implements IFeatureSet.SaveAs
             Dim feats = pFeatures.Cast(Of Feature)().ToList()
-            Dim kind = pType
-            If kind = FeatureType.Unspecified AndAlso feats.Count > 0 Then kind = feats(0).FeatureType
-            Dim shpType = If(kind = FeatureType.Point, ShapeType.Point, If(kind = FeatureType.MultiPoint, ShapeType.MultiPoint,
-                          If(kind = FeatureType.Line, ShapeType.PolyLine, ShapeType.Polygon)))
+            Dim shpType = If(pType = FeatureType.Point, ShapeType.Point, If(pType = FeatureType.MultiPoint, ShapeType.MultiPoint,
+                          If(pType = FeatureType.Line, ShapeType.PolyLine, ShapeType.Polygon)))
             Dim types = pTable.Columns.Cast(Of DataColumn).Select(Function(c) dbfType(c.DataType)).ToList()
             Dim fields = pTable.Columns.Cast(Of DataColumn).Select(Function(c, i) DbfField.Create(Left(c.ColumnName, 10), types(i))).ToArray()
             Dim options As New ShapefileWriterOptions(shpType, fields)

@@ -6,7 +6,6 @@ Imports NTS = NetTopologySuite.Geometries
 Namespace DotSpatial.Topology
 
     Public Enum FeatureType
-        Unspecified = 0
         Point = 1
         Line = 2
         Polygon = 3
