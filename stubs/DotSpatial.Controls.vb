@@ -215,7 +215,7 @@ Namespace DotSpatial.Controls
             Set(value As Extent)
                 pView = New Extent(value.MinX, value.MinY, value.MaxX, value.MaxY)
                 Invalidate()
-                RaiseEvent ViewExtentsChanged(Me, New ExtentArgs(ViewExtents))
+                RaiseEvent ViewExtentsChanged(Me, New ExtentArgs())
             End Set
         End Property
 

@@ -167,14 +167,11 @@ Namespace DotSpatial.Data
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The arguments of Map.ViewExtentsChanged; its handlers read nothing from them.
+    ''' </summary>
     Public Class ExtentArgs
         Inherits EventArgs
-
-        Public Sub New(value As Extent)
-            Extent = value
-        End Sub
-
-        Public ReadOnly Property Extent As Extent
     End Class
 
     Public Module EnvelopeExt
