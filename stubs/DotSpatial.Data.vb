@@ -473,18 +473,6 @@ Namespace DotSpatial.Data
             If index < Owner.DataTable.Rows.Count Then Owner.DataTable.Rows.RemoveAt(index)
             Owner.renumber(index)
         End Sub
-
-        Protected Overrides Sub SetItem(index As Integer, item As IFeature)
-            DirectCast(Items(index), Feature).pParent = Nothing
-            MyBase.SetItem(index, item)
-            Owner.renumber(index)
-        End Sub
-
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems()
-            Owner.DataTable.Rows.Clear()
-            Owner.renumber(0)
-        End Sub
     End Class
 
     Public Interface IFeatureSet
