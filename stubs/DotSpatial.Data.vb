@@ -192,15 +192,12 @@ Namespace DotSpatial.Data
         ReadOnly Property NumPoints As Integer
         ReadOnly Property DataRow As DataRow
         ReadOnly Property ShapeIndex As ShapeRange
-        ReadOnly Property Envelope As IEnvelope
-        ReadOnly Property BasicGeometry As IBasicGeometry
         Function GetBasicGeometryN(index As Integer) As IBasicGeometry
         Sub UpdateEnvelope()
         Function Area() As Double
         Function Distance(other As IFeature) As Double
         Function Contains(other As IFeature) As Boolean
         Function Copy() As IFeature
-        Sub CopyAttributes(source As IFeature)
         Function ToShape() As Shape
     End Interface
 
@@ -328,7 +325,7 @@ Namespace DotSpatial.Data
             End Get
         End Property
 
-        Public ReadOnly Property Envelope As IEnvelope Implements IFeature.Envelope
+        Public ReadOnly Property Envelope As IEnvelope
             Get
                 If pCoords.Count = 0 Then Return New Envelope(0, 0, 0, 0)
                 Return New Envelope(pCoords.Min(Function(c) c.X), pCoords.Min(Function(c) c.Y), pCoords.Max(Function(c) c.X), pCoords.Max(Function(c) c.Y))
@@ -363,7 +360,7 @@ Namespace DotSpatial.Data
             End Select
         End Function
 
-        Public ReadOnly Property BasicGeometry As IBasicGeometry Implements IFeature.BasicGeometry
+        Public ReadOnly Property BasicGeometry As IBasicGeometry
             Get
                 Dim n = NumGeometries
                 If n = 1 Then Return GetBasicGeometryN(0)
@@ -405,7 +402,7 @@ Namespace DotSpatial.Data
         ''' Keeps a copy of the source's attributes; the set this feature is then added to takes
         ''' them into its new row.
         ''' </summary>
-        Public Sub CopyAttributes(source As IFeature) Implements IFeature.CopyAttributes
+        Public Sub CopyAttributes(source As IFeature)
             Dim row = source.DataRow
             If row Is Nothing Then Return
             pOwnRow = row.Table.Clone().NewRow()
@@ -479,7 +476,6 @@ Namespace DotSpatial.Data
         Property DataTable As DataTable
         Property Features As IFeatureList
         ReadOnly Property FeatureType As FeatureType
-        Property Name As String
         Property Projection As ProjectionInfo
         ReadOnly Property Extent As Extent
         Function GetFeature(index As Integer) As IFeature
@@ -508,7 +504,7 @@ Namespace DotSpatial.Data
             End Get
         End Property
 
-        Public Property Name As String Implements IFeatureSet.Name
+        Public Property Name As String
 
         ''' <summary>
         ''' Nothing when the set has no projection.

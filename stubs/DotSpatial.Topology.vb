@@ -86,7 +86,6 @@ Namespace DotSpatial.Topology
     Public Interface IGeometry
         Inherits IBasicGeometry
         ReadOnly Property Area As Double
-        Function Intersects(other As IGeometry) As Boolean
     End Interface
 
     Public Interface ILinearRing
@@ -113,7 +112,7 @@ Namespace DotSpatial.Topology
             End Get
         End Property
 
-        Public Function Intersects(other As IGeometry) As Boolean Implements IGeometry.Intersects
+        Public Function Intersects(other As IGeometry) As Boolean
             Return ToNts().Intersects(DirectCast(other, Geometry).ToNts())
         End Function
 
