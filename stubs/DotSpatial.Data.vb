@@ -582,13 +582,11 @@ Namespace DotSpatial.Data
         End Sub
 
         ''' <summary>
-        ''' The extent of all features, measured on each read.
+        ''' The extent of all features, measured on each read as the envelope of their points.
         ''' </summary>
         Public ReadOnly Property Extent As Extent Implements IFeatureSet.Extent
             Get
-                Dim all = pFeatures.SelectMany(Function(f) f.Coordinates).ToList()
-                If all.Count = 0 Then Return New Extent()
-                Return New Extent(all.Min(Function(c) c.X), all.Min(Function(c) c.Y), all.Max(Function(c) c.X), all.Max(Function(c) c.Y))
+                Return New Feature(FeatureType.MultiPoint, pFeatures.SelectMany(Function(f) f.Coordinates)).Envelope.ToExtent()
             End Get
         End Property
 
