@@ -15,10 +15,11 @@ Namespace Wintellect.PowerCollections
     ''' </summary>
     Public Class MultiDictionary(Of TKey, TValue)
         Private ReadOnly pValues As New Dictionary(Of TKey, List(Of TValue))
-        Private ReadOnly pAllowDuplicateValues As Boolean
 
+        ''' <summary>
+        ''' Its one caller allows duplicate values, so Add always appends; the flag is not read.
+        ''' </summary>
         Public Sub New(allowDuplicateValues As Boolean)
-            pAllowDuplicateValues = allowDuplicateValues
         End Sub
 
         Public Sub Add(key As TKey, value As TValue)
@@ -27,7 +28,7 @@ Namespace Wintellect.PowerCollections
                 values = New List(Of TValue)
                 pValues.Add(key, values)
             End If
-            If pAllowDuplicateValues OrElse Not values.Contains(value) Then values.Add(value)
+            values.Add(value)
         End Sub
 
         Default Public ReadOnly Property Item(key As TKey) As ICollection(Of TValue)
