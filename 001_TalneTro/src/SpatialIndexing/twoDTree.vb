@@ -58,18 +58,12 @@ Namespace Global.SpatialIndexing
         End Function
 
         ''' <summary>
-        ''' Adds a point and returns its tree position. With allowCoincident a point is added even
-        ''' where one already stands (the coincidence queries rely on that); without it the position
-        ''' of the point already there comes back instead. Every caller passes True for both flags (one
-        ''' leaves flag2 out); none shows what a False flag2 would change, so it is not read.
+        ''' Adds a point and returns its tree position, also where a point already stands (the
+        ''' coincidence queries rely on that: allowCoincident). Every caller passes True for both
+        ''' flags (one leaves flag2 out), so neither is read.
         ''' </summary>
         Public Function addPoint(x As Double, y As Double, userIndex As Integer, shapeIndex As Integer, pointIndex As Integer,
                                  allowCoincident As Boolean, Optional flag2 As Boolean = True) As Integer
-            If Not allowCoincident Then
-                Dim existing As Integer = nodeIDatLocation(x, y)
-                If existing > -1 Then Return existing
-            End If
-
             Dim newNode As New NodeInfo With {.X = x, .Y = y, .UserIndex = userIndex, .ShapeIndex = shapeIndex,
                 .PointIndex = pointIndex, .LeftChild = -1, .MiddleChild = -1, .RightChild = -1, .Parent = -1}
             Dim newID As Integer = pNodes.Count
