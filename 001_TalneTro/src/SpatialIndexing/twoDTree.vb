@@ -1,3 +1,5 @@
+Imports TalneTro.Spatial
+
 Namespace Global.SpatialIndexing
 
     ''' <summary>
@@ -125,7 +127,7 @@ Namespace Global.SpatialIndexing
                 Dim item = todo.Pop()
                 If best.Count = count AndAlso item.bound >= best.Last.distance Then Continue While
                 Dim N As NodeInfo = pNodes(item.pos)
-                Dim d As Double = Math.Sqrt((N.X - x) ^ 2 + (N.Y - y) ^ 2)
+                Dim d As Double = BKGeom.distance(x, y, N.X, N.Y)
                 If best.Count < count OrElse d < best.Last.distance Then
                     Dim at As Integer = best.FindIndex(Function(b) b.distance > d)
                     best.Insert(If(at < 0, best.Count, at), New Neighbor(item.pos, d))
@@ -154,7 +156,7 @@ Namespace Global.SpatialIndexing
             While todo.Count > 0
                 Dim item = todo.Pop()
                 Dim N As NodeInfo = pNodes(item.pos)
-                If N.X >= B.Left AndAlso N.X <= B.Right AndAlso N.Y >= B.Bottom AndAlso N.Y <= B.Top Then
+                If BKGeom.pointInRectangle(N.X, N.Y, B.Left, B.Bottom, B.Right, B.Top) Then
                     found.Add(If(returnUserIndex, N.UserIndex, item.pos))
                 End If
                 Dim v As Double = splitValue(N.X, N.Y, item.depth)
@@ -186,7 +188,7 @@ Namespace Global.SpatialIndexing
             Dim near As List(Of Integer) = nodesInBox(New Box With {.Left = N.X - precision, .Bottom = N.Y - precision,
                                                                      .Right = N.X + precision, .Top = N.Y + precision}, False)
             Return near.Where(Function(i) (includeSelf OrElse i <> treeNodeID) AndAlso
-                                  Math.Sqrt((pNodes(i).X - N.X) ^ 2 + (pNodes(i).Y - N.Y) ^ 2) <= precision).ToArray
+                                  BKGeom.distance(N.X, N.Y, pNodes(i).X, pNodes(i).Y) <= precision).ToArray
         End Function
 
         Public Function numCoincident(treeNodeID As Integer, includeSelf As Boolean, precision As Double) As Integer
