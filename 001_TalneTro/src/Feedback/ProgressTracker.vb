@@ -3,18 +3,16 @@ Imports System.Windows.Forms
 Namespace Feedback
 
     ''' <summary>
-    ''' Shows the progress of a long task in a Label (and a ProgressBar if one is given) while the
-    ''' task runs on the UI thread. Either control may be Nothing; the label can be attached later
-    ''' with setLabel.
+    ''' Shows the progress of a long task in a Label while the task runs on the UI thread. The label
+    ''' may be Nothing and can be attached later with setLabel. Every caller passes Nothing for the
+    ''' ProgressBar, so it is not read.
     ''' </summary>
     Public Class ProgressTracker
 
         Private pLabel As Label
-        Private ReadOnly pBar As ProgressBar
         Private pTask As String = ""
         Private pSubText As String = ""
         Private pTotal As Integer
-        Private pCompleted As Integer
         Private pShownAt As Integer
 
         ''' <summary>
@@ -24,7 +22,6 @@ Namespace Feedback
 
         Public Sub New(label As Label, bar As ProgressBar)
             pLabel = label
-            pBar = bar
         End Sub
 
         Public Sub setLabel(label As Label)
@@ -38,9 +35,8 @@ Namespace Feedback
             pTask = taskText
             pSubText = ""
             pTotal = 0
-            pCompleted = 0
             pShownAt = 0
-            show(taskText, 0)
+            show(taskText)
         End Sub
 
         Public Sub setTotal(total As Integer)
@@ -55,25 +51,19 @@ Namespace Feedback
         End Sub
 
         Public Sub setCompleted(done As Integer)
-            pCompleted = done
             If done - pShownAt < displayInterval AndAlso done < pTotal Then Return
             pShownAt = done
-            show(pTask & " " & pSubText & done & " of " & pTotal, done)
+            show(pTask & " " & pSubText & done & " of " & pTotal)
         End Sub
 
         Public Sub finishTask(taskText As String)
-            show(taskText, pTotal)
+            show(taskText)
         End Sub
 
-        Private Sub show(text As String, done As Integer)
+        Private Sub show(text As String)
             If pLabel IsNot Nothing Then
                 pLabel.Text = text
                 pLabel.Refresh()
-            End If
-            If pBar IsNot Nothing Then
-                pBar.Maximum = Math.Max(pTotal, 1)
-                pBar.Value = Math.Min(Math.Max(done, 0), pBar.Maximum)
-                pBar.Refresh()
             End If
         End Sub
 
