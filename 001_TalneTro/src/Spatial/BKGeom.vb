@@ -47,12 +47,7 @@ Namespace Spatial
         ''' when its first point is repeated at the end.
         ''' </summary>
         Public Function distance(pts As IEnumerable(Of geoPoint)) As Double
-            Dim P() As geoPoint = pts.ToArray
-            Dim sum As Double = 0
-            For i As Integer = 1 To P.Length - 1
-                sum += distance(P(i - 1), P(i))
-            Next
-            Return sum
+            Return distance(pts.Select(Function(p) p.X).ToArray, pts.Select(Function(p) p.Y).ToArray, False)
         End Function
         ''' <summary>
         ''' Length of the line through the x/y pairs; closeRing adds the side from the last pair back
