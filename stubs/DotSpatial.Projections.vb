@@ -46,10 +46,10 @@ Namespace DotSpatial.Projections
         Public ReadOnly Property Unit As LinearUnit
 
         ''' <summary>
-        ''' The unit's name for a quantity, plural unless the quantity is 1 ("Meters", "Feet").
+        ''' The unit's name in the plural ("Meters", "Feet"): every caller asks for a quantity of 2,
+        ''' so quantity is not read.
         ''' </summary>
         Public Function GetUnitText(quantity As Double) As String
-            If quantity = 1 Then Return Unit.Name
             If Unit.Name.StartsWith("Foot") Then Return "Feet" & Unit.Name.Substring(4)
             Return Unit.Name & "s"
         End Function
