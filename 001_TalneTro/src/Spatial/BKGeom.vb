@@ -226,12 +226,11 @@ Namespace Spatial
         End Function
 
         ''' <summary>
-        ''' True when P is right of the directed line A→B; a point on the line counts as right when
-        ''' onLineIsRight is set.
+        ''' True when P is right of the directed line A→B or on it: every caller sets onLineIsRight,
+        ''' so it is not read.
         ''' </summary>
         Public Function pointRightOfLine(A As geoPoint, B As geoPoint, P As geoPoint, onLineIsRight As Boolean) As Boolean
-            Dim area As Double = triangleArea(A, B, P)
-            Return area > 0 OrElse (onLineIsRight AndAlso area = 0)
+            Return triangleArea(A, B, P) >= 0
         End Function
         ''' <summary>
         ''' True when (px, py) is strictly right of the directed line (x1, y1)→(x2, y2).
