@@ -167,14 +167,11 @@ Namespace DotSpatial.Data
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The arguments of Map.ViewExtentsChanged; its handlers read nothing from them.
+    ''' </summary>
     Public Class ExtentArgs
         Inherits EventArgs
-
-        Public Sub New(value As Extent)
-            Extent = value
-        End Sub
-
-        Public ReadOnly Property Extent As Extent
     End Class
 
     Public Module EnvelopeExt
@@ -195,15 +192,12 @@ Namespace DotSpatial.Data
         ReadOnly Property NumPoints As Integer
         ReadOnly Property DataRow As DataRow
         ReadOnly Property ShapeIndex As ShapeRange
-        ReadOnly Property Envelope As IEnvelope
-        ReadOnly Property BasicGeometry As IBasicGeometry
         Function GetBasicGeometryN(index As Integer) As IBasicGeometry
         Sub UpdateEnvelope()
         Function Area() As Double
         Function Distance(other As IFeature) As Double
         Function Contains(other As IFeature) As Boolean
         Function Copy() As IFeature
-        Sub CopyAttributes(source As IFeature)
         Function ToShape() As Shape
     End Interface
 
@@ -331,7 +325,7 @@ Namespace DotSpatial.Data
             End Get
         End Property
 
-        Public ReadOnly Property Envelope As IEnvelope Implements IFeature.Envelope
+        Public ReadOnly Property Envelope As IEnvelope
             Get
                 If pCoords.Count = 0 Then Return New Envelope(0, 0, 0, 0)
                 Return New Envelope(pCoords.Min(Function(c) c.X), pCoords.Min(Function(c) c.Y), pCoords.Max(Function(c) c.X), pCoords.Max(Function(c) c.Y))
@@ -366,7 +360,7 @@ Namespace DotSpatial.Data
             End Select
         End Function
 
-        Public ReadOnly Property BasicGeometry As IBasicGeometry Implements IFeature.BasicGeometry
+        Public ReadOnly Property BasicGeometry As IBasicGeometry
             Get
                 Dim n = NumGeometries
                 If n = 1 Then Return GetBasicGeometryN(0)
@@ -408,7 +402,7 @@ Namespace DotSpatial.Data
         ''' Keeps a copy of the source's attributes; the set this feature is then added to takes
         ''' them into its new row.
         ''' </summary>
-        Public Sub CopyAttributes(source As IFeature) Implements IFeature.CopyAttributes
+        Public Sub CopyAttributes(source As IFeature)
             Dim row = source.DataRow
             If row Is Nothing Then Return
             pOwnRow = row.Table.Clone().NewRow()
@@ -476,25 +470,12 @@ Namespace DotSpatial.Data
             If index < Owner.DataTable.Rows.Count Then Owner.DataTable.Rows.RemoveAt(index)
             Owner.renumber(index)
         End Sub
-
-        Protected Overrides Sub SetItem(index As Integer, item As IFeature)
-            DirectCast(Items(index), Feature).pParent = Nothing
-            MyBase.SetItem(index, item)
-            Owner.renumber(index)
-        End Sub
-
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems()
-            Owner.DataTable.Rows.Clear()
-            Owner.renumber(0)
-        End Sub
     End Class
 
     Public Interface IFeatureSet
         Property DataTable As DataTable
         Property Features As IFeatureList
         ReadOnly Property FeatureType As FeatureType
-        Property Name As String
         Property Projection As ProjectionInfo
         ReadOnly Property Extent As Extent
         Function GetFeature(index As Integer) As IFeature
@@ -523,7 +504,7 @@ Namespace DotSpatial.Data
             End Get
         End Property
 
-        Public Property Name As String Implements IFeatureSet.Name
+        Public Property Name As String
 
         ''' <summary>
         ''' Nothing when the set has no projection.
@@ -601,13 +582,11 @@ Namespace DotSpatial.Data
         End Sub
 
         ''' <summary>
-        ''' The extent of all features, measured on each read.
+        ''' The extent of all features, measured on each read as the envelope of their points.
         ''' </summary>
         Public ReadOnly Property Extent As Extent Implements IFeatureSet.Extent
             Get
-                Dim all = pFeatures.SelectMany(Function(f) f.Coordinates).ToList()
-                If all.Count = 0 Then Return New Extent()
-                Return New Extent(all.Min(Function(c) c.X), all.Min(Function(c) c.Y), all.Max(Function(c) c.X), all.Max(Function(c) c.Y))
+                Return New Feature(FeatureType.MultiPoint, pFeatures.SelectMany(Function(f) f.Coordinates)).Envelope.ToExtent()
             End Get
         End Property
 
@@ -703,10 +682,8 @@ Namespace DotSpatial.Data
         ''' </summary>
         Public Sub SaveAs(fileName As String, overwrite As Boolean) Implements IFeatureSet.SaveAs
             Dim feats = pFeatures.Cast(Of Feature)().ToList()
-            Dim kind = pType
-            If kind = FeatureType.Unspecified AndAlso feats.Count > 0 Then kind = feats(0).FeatureType
-            Dim shpType = If(kind = FeatureType.Point, ShapeType.Point, If(kind = FeatureType.MultiPoint, ShapeType.MultiPoint,
-                          If(kind = FeatureType.Line, ShapeType.PolyLine, ShapeType.Polygon)))
+            Dim shpType = If(pType = FeatureType.Point, ShapeType.Point, If(pType = FeatureType.MultiPoint, ShapeType.MultiPoint,
+                          If(pType = FeatureType.Line, ShapeType.PolyLine, ShapeType.Polygon)))
             Dim types = pTable.Columns.Cast(Of DataColumn).Select(Function(c) dbfType(c.DataType)).ToList()
             Dim fields = pTable.Columns.Cast(Of DataColumn).Select(Function(c, i) DbfField.Create(Left(c.ColumnName, 10), types(i))).ToArray()
             Dim options As New ShapefileWriterOptions(shpType, fields)

@@ -1,3 +1,5 @@
+Imports TalneTro.Spatial
+
 Namespace Global.SpatialIndexing
 
     ''' <summary>
@@ -58,18 +60,12 @@ Namespace Global.SpatialIndexing
         End Function
 
         ''' <summary>
-        ''' Adds a point and returns its tree position. With allowCoincident a point is added even
-        ''' where one already stands (the coincidence queries rely on that); without it the position
-        ''' of the point already there comes back instead. Every caller passes True for both flags (one
-        ''' leaves flag2 out); none shows what a False flag2 would change, so it is not read.
+        ''' Adds a point and returns its tree position, also where a point already stands (the
+        ''' coincidence queries rely on that: allowCoincident). Every caller passes True for both
+        ''' flags (one leaves flag2 out), so neither is read.
         ''' </summary>
         Public Function addPoint(x As Double, y As Double, userIndex As Integer, shapeIndex As Integer, pointIndex As Integer,
                                  allowCoincident As Boolean, Optional flag2 As Boolean = True) As Integer
-            If Not allowCoincident Then
-                Dim existing As Integer = nodeIDatLocation(x, y)
-                If existing > -1 Then Return existing
-            End If
-
             Dim newNode As New NodeInfo With {.X = x, .Y = y, .UserIndex = userIndex, .ShapeIndex = shapeIndex,
                 .PointIndex = pointIndex, .LeftChild = -1, .MiddleChild = -1, .RightChild = -1, .Parent = -1}
             Dim newID As Integer = pNodes.Count
@@ -131,7 +127,7 @@ Namespace Global.SpatialIndexing
                 Dim item = todo.Pop()
                 If best.Count = count AndAlso item.bound >= best.Last.distance Then Continue While
                 Dim N As NodeInfo = pNodes(item.pos)
-                Dim d As Double = Math.Sqrt((N.X - x) ^ 2 + (N.Y - y) ^ 2)
+                Dim d As Double = BKGeom.distance(x, y, N.X, N.Y)
                 If best.Count < count OrElse d < best.Last.distance Then
                     Dim at As Integer = best.FindIndex(Function(b) b.distance > d)
                     best.Insert(If(at < 0, best.Count, at), New Neighbor(item.pos, d))
@@ -160,7 +156,7 @@ Namespace Global.SpatialIndexing
             While todo.Count > 0
                 Dim item = todo.Pop()
                 Dim N As NodeInfo = pNodes(item.pos)
-                If N.X >= B.Left AndAlso N.X <= B.Right AndAlso N.Y >= B.Bottom AndAlso N.Y <= B.Top Then
+                If BKGeom.pointInRectangle(N.X, N.Y, B.Left, B.Bottom, B.Right, B.Top) Then
                     found.Add(If(returnUserIndex, N.UserIndex, item.pos))
                 End If
                 Dim v As Double = splitValue(N.X, N.Y, item.depth)
@@ -192,7 +188,7 @@ Namespace Global.SpatialIndexing
             Dim near As List(Of Integer) = nodesInBox(New Box With {.Left = N.X - precision, .Bottom = N.Y - precision,
                                                                      .Right = N.X + precision, .Top = N.Y + precision}, False)
             Return near.Where(Function(i) (includeSelf OrElse i <> treeNodeID) AndAlso
-                                  Math.Sqrt((pNodes(i).X - N.X) ^ 2 + (pNodes(i).Y - N.Y) ^ 2) <= precision).ToArray
+                                  BKGeom.distance(N.X, N.Y, pNodes(i).X, pNodes(i).Y) <= precision).ToArray
         End Function
 
         Public Function numCoincident(treeNodeID As Integer, includeSelf As Boolean, precision As Double) As Integer
