@@ -494,6 +494,37 @@ Public Class CartogramStudioTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A smaller mesh loaded while the Flip tool marks an edge of the larger one is drawn without it.
+    ''' </summary>
+    <Fact>
+    Public Sub LoadWithAClickToolActiveDrawsTheNewMesh()
+        Dim fs As New FeatureSet(FeatureType.Polygon)
+        fs.AddFeature(New Feature(FeatureType.Polygon, {New Coordinate(0, 0), New Coordinate(0, 100), New Coordinate(100, 0), New Coordinate(0, 0)}))
+        Using frm = meshMaker()
+            Dim T = TINof(frm)
+            tool(frm.btnFlip)
+            Dim m = midpoint(T, T.numEdges - 1)
+            mouse(frm.mapCreate, "OnMouseMove", m.X, m.Y)
+            ' The pointer rests on the Load button, off the map.
+            Cursor.Position = frm.btnLoad.PointToScreen(New Point(2, 2))
+            inFileDialog(saved(fs, "triangle.shp"), Sub() press(frm.cgData, frm.btnLoad))
+            Assert.True(TINof(frm).numEdges < T.numEdges)
+            Assert.False(mapShows(frm.mapCreate, m, Color.MediumSeaGreen))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExpandedGroupsShowEveryControlPlacedInThem()
+        Using frm As New frmMeshMaker
+            frm.Show()
+            For Each cg In frm.flowGroups.Controls.OfType(Of TalneTro.CollapsableGroup)()
+                cg.toggle()
+                Assert.All(cg.Controls.Cast(Of Control), Sub(c) Assert.True(cg.ClientRectangle.Contains(c.Bounds), c.Name))
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SmoothAllMovesOnlyFreeInteriorNodes()
         Using frm = meshMaker()

@@ -3,7 +3,8 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' A box with a coloured header. Clicking the header, or calling toggle, hides the controls placed
-''' in the box and shrinks it to its header, or shows them again at the height it had before.
+''' in the box and shrinks it to its header, or shows them again at the height it had before, or
+''' taller where a control placed in it reaches lower.
 ''' </summary>
 Public Class CollapsableGroup
 
@@ -46,12 +47,21 @@ Public Class CollapsableGroup
         Next
         If pExpanded Then
             Height = expandedHeight
+            fitControls()
         Else
             expandedHeight = Height
             ' The border takes the difference between the outer and the client height.
             Height = lblHeader.Height + Height - ClientSize.Height
         End If
         RaiseEvent toggled()
+    End Sub
+
+    ''' <summary>
+    ''' Grows the box, as it expands, so that it shows every control placed in it.
+    ''' </summary>
+    Private Sub fitControls()
+        Dim bottom As Integer = Controls.Cast(Of Control).Max(Function(c) c.Bottom + c.Margin.Bottom)
+        Height = Math.Max(Height, bottom + Height - ClientSize.Height)
     End Sub
 
     Private Sub lblHeader_Click(sender As Object, e As EventArgs) Handles lblHeader.Click

@@ -112,6 +112,7 @@ Public Class frmMeshMaker
             assignSymbology(featLayer)
 
             TIN = New cConstrainedTIN
+            nearNodeID = -1 : nearEdgeID = -1
             ' failedConstraints must be set before updateInfo runs, because
             ' updatedFailedConstraints iterates it.
             failedConstraints = TIN.AddFeatureSet(featFS, PT, 10)
@@ -144,6 +145,7 @@ Public Class frmMeshMaker
 
             mapCreate.Layers.Remove(edgeLyr)
             TIN = newTIN
+            nearNodeID = -1 : nearEdgeID = -1
             failedConstraints = New List(Of Tuple(Of Integer, Integer))
             edgeLyr = mapCreate.Layers.Add(TIN.edgeFS)
             assignSymbology(edgeLyr)
@@ -732,12 +734,12 @@ Public Class frmMeshMaker
             Case eMouseAction.constrain
                 highlightEdge = True
         End Select
-        If iron Then
+        If iron AndAlso nearNodeID > -1 Then
             Dim c As Coordinate = TIN.nodeCoordinate(nearNodeID)
             drawPoint(mapCreate, e.Graphics, c, 5, Color.Black, Color.DarkBlue)
         End If
 
-        If highlightEdge Then
+        If highlightEdge AndAlso nearEdgeID > -1 Then
             'nearest edge
             Dim ecFrom As Coordinate = TIN.nodeCoordinate(TIN.fromNode(nearEdgeID))
             Dim ecTo As Coordinate = TIN.nodeCoordinate(TIN.toNode(nearEdgeID))
