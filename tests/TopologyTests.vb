@@ -503,8 +503,10 @@ Public Class TopologyTests
     Public Sub editsThatWouldBreakTheMeshOrALockAreRefused()
         Dim T = gridTIN()
         Assert.False(T.flipEdge(T.polyEdgeIDs(-1)(0)))
-        ' With the centre (10,10) pulled to (7,7), the quad round its spoke to (5,5) is not convex.
+        ' The spoke from the centre (10,10) to (5,5) would flip to a diagonal through the centre.
         Dim n = nodeAt(T, 10, 10)
+        Assert.False(T.flipEdge(T.sharedEdge_nodes(n, nodeAt(T, 5, 5))))
+        ' With the centre pulled to (7,7), the quad round that spoke is not convex.
         Assert.True(T.moveNode(n, 7, 7))
         Assert.False(T.flipEdge(T.sharedEdge_nodes(n, nodeAt(T, 5, 5))))
         ' Past its ring the node would turn triangles over.

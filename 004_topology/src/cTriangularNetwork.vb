@@ -1102,10 +1102,10 @@ Public Class cTriangularNetwork
             leftTriangleCoords(i) = nodeCoordinate(leftTriangleNodes(i))
         Next
 
-        ' Either test rejects the flip before any topology other than the node references above
-        ' has changed.
-        If pointRightOfLine(rightTriangleCoords(2).X, rightTriangleCoords(2).Y, rightTriangleCoords(1).X, rightTriangleCoords(1).Y, leftTriangleCoords(2).X, leftTriangleCoords(2).Y) = True Then Return False
-        If pointRightOfLine(leftTriangleCoords(2).X, leftTriangleCoords(2).Y, leftTriangleCoords(1).X, leftTriangleCoords(1).Y, rightTriangleCoords(2).X, rightTriangleCoords(2).Y) = True Then Return False
+        ' Either test rejects the flip, also where the new edge would run through a node, before any
+        ' topology other than the node references above has changed.
+        If pointRightOfLine(geo(rightTriangleCoords(2)), geo(rightTriangleCoords(1)), geo(leftTriangleCoords(2)), True) = True Then Return False
+        If pointRightOfLine(geo(leftTriangleCoords(2)), geo(leftTriangleCoords(1)), geo(rightTriangleCoords(2)), True) = True Then Return False
 
 
         '=========================== If we've made it this far, we can get down to business =========================================
