@@ -176,6 +176,17 @@ Public Class FeatureSimplificationTests
         click(f, c)
     End Sub
 
+    ''' <summary>
+    ''' Presses Shift, or lets it go, in the key state that Mono's X11 keyboard keeps for
+    ''' Control.ModifierKeys.
+    ''' </summary>
+    Private Shared Sub holdShift(down As Boolean)
+        Dim x11 = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim keyboard = x11.GetField("Keyboard", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        Dim state = CType(keyboard.GetType().GetField("key_state_table", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(keyboard), Byte())
+        state(Keys.ShiftKey) = If(down, &H80, 0)
+    End Sub
+
     Private Shared Sub scrollTo(f As frmSimplification, value As Integer)
         f.trackTolerance.Value = value
         raise(f.trackTolerance, "OnScroll", EventArgs.Empty)
@@ -256,6 +267,29 @@ Public Class FeatureSimplificationTests
             For i = 0 To 2
                 Assert.InRange(coords(smpl(f), i).Count, 3, coords(orig(f), i).Count - 1)
                 Assert.Equal("segments_collapsed", cell(f, i, "colState"))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A Shift-click adds a line to the selection; the slider then runs over the tolerances of
+    ''' both, and Simplify simplifies both at once.
+    ''' </summary>
+    <Fact>
+    Public Sub ShiftClickAddsToTheSelectionAndSimplifiesBoth()
+        Using f = openForm(lineFile(newDir()))
+            selectAt(f, coords(smpl(f), 0)(1))
+            holdShift(True)
+            Try
+                click(f, coords(smpl(f), 2)(1))
+            Finally
+                holdShift(False)
+            End Try
+            Assert.Equal(2, f.dgvErrorMetrics.RowCount)
+            f.trackTolerance.Value = f.trackTolerance.Maximum \ 2
+            f.btnSimplify.PerformClick()
+            For Each fid In {0, 2}
+                Assert.InRange(coords(smpl(f), fid).Count, 3, coords(orig(f), fid).Count - 1)
             Next
         End Using
     End Sub
@@ -463,11 +497,15 @@ Public Class FeatureSimplificationTests
                 Assert.Contains(Enumerable.Range(r.X - 2, 5), Function(x) bmp.GetPixel(x, r.Y).ToArgb() = Drawing.Color.Red.ToArgb())
                 Assert.NotEqual(Drawing.Color.Red.ToArgb(), bmp.GetPixel(p.X, p.Y).ToArgb())
             End Using
-            ' A diameter that is no number is refused.
+            ' A diameter that is no number is refused, and meanwhile the map draws no circle.
             f.txtCircleSize.Text = "wide"
             Dim e As New CancelEventArgs
             raise(f.txtCircleSize, "OnValidating", e)
             Assert.True(e.Cancel)
+            Using bmp As New Drawing.Bitmap(m.Width, m.Height)
+                m.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, m.Width, m.Height))
+                Assert.DoesNotContain(Enumerable.Range(r.X - 2, 5), Function(x) bmp.GetPixel(x, r.Y).ToArgb() = Drawing.Color.Red.ToArgb())
+            End Using
         End Using
     End Sub
 

@@ -168,6 +168,7 @@ Partial Public Class frmSimplification
         '   Deselect all if click on the background (Not shift-click or control-Click)
         If Not (mapMain.FunctionMode = CType(4, FunctionMode)) Then Return
         If smplEdgeLayer Is Nothing Then Return
+        If (ModifierKeys And (Keys.Shift Or Keys.Control)) <> Keys.None Then Return
 
         smplEdgeLayer.Selection.Clear()
 

@@ -550,8 +550,8 @@ Partial Public Class frmSimplification
                 drawLine(mapMain, e.Graphics, segm.XY1, segm.XY2, segm.size, segm.lineColor)
             Next
         End If
-        'draw the reference circle
-        If chkShowReferenceCircle.Checked Then
+        'draw the reference circle, while the box holds a number
+        If chkShowReferenceCircle.Checked AndAlso IsNumeric(txtCircleSize.Text) Then
             ' The text box holds the circle's diameter in map units, and half of it is the radius.
             Dim rad = txtCircleSize.Text / 2
             Dim n As Integer = 25
