@@ -662,6 +662,24 @@ Public Class CartogramStudioTests
     End Sub
 
     ''' <summary>
+    ''' A nudge under a minimum shape metric above 0.5, which the Options dialog takes: the mesh's
+    ''' triangles already fall below it, so the nudge leaves the mesh as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub NudgeUnderAHighShapeMetricLeavesTheMeshWhole()
+        Using st = studio()
+            setOptions(st, Sub(o) o.minShapeMetric = 0.9)
+            Dim C = st.cartogram
+            Dim from = C.cartogramTIN.nodeCoordinate(C.cartogramTIN.nearestNodeID(54.2, 54.37))
+            Dim before = nodes(C.mapTIN)
+            tool(st.btnNudge)
+            nudge(st, from, New Coordinate(from.X + 8, from.Y + 6))
+            Assert.Equal(before, nodes(C.mapTIN))
+            Assert.Equal(0, C.numActions())
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Node Drag on the target map: hovering marks the nearest junction on both maps; dragging it
     ''' moves it against the map the way it was dragged, and each spoke to the next junction bends
     ''' about its fixed far end.

@@ -650,6 +650,19 @@ Public Class TopologyCartogramTests
         Assert.Equal("", C.topologyErrorReport())
     End Sub
 
+    ''' <summary>
+    ''' Flipping an inner edge of the grid reports success and recounts the four nodes round it:
+    ''' the old ends lose an edge, the new ends gain one.
+    ''' </summary>
+    <Fact>
+    Public Sub flippedCartogramEdgeRecountsTheSurplusOfItsNodes()
+        Dim C As cCartogram = gridCartogram()
+        Dim E As Integer = C.mapTIN.sharedEdge_nodes(nodeAt(C.mapTIN, 38, Y(2)), nodeAt(C.mapTIN, 58, Y(2)))
+        Dim ends = {C.mapTIN.FromNode(E), C.mapTIN.ToNode(E)}
+        Assert.Equal("success", C.flipCartogramEdge(E))
+        Assert.Equal({-1, -1, 1, 1}, ends.Concat({C.mapTIN.FromNode(E), C.mapTIN.ToNode(E)}).Select(Function(n) C.nodeSurplus(n)))
+    End Sub
+
     <Fact>
     Public Sub meshMakerExportOpensInTheStudioAndKeepsItsMoves()
         ' Mesh Maker: a constrained mesh of the districts, exported as New cCartogram(TIN, TIN).

@@ -9,6 +9,7 @@ Partial Class frmCartogramStudio
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing Then options.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -935,9 +935,9 @@ Public Class cCageTransform
         '    The moving line is shifted parallel to the original segment P1P2,
         '    and the moving point of the pair P1P2 which results in the most
         '    regular triangle shape must be selected.
-        Dim NewShapeMetric As Double = 2 * sm
-        ' Apex angle in degrees from the doubled shape metric: 1 gives 60°, 0.5 gives 120°, 0
-        ' gives 180°. It is then turned into radians.
+        Dim NewShapeMetric As Double = Math.Min(2 * sm, 1)
+        ' Apex angle in degrees from the doubled shape metric, at most 1: 1 gives 60°, 0.5 gives
+        ' 120°, 0 gives 180°. It is then turned into radians.
         Dim alpha As Double = (1 - NewShapeMetric) * 120 + 60
         alpha = (alpha * Math.PI) / 180
         Dim A As Double = TalneTro.Spatial.BKGeom.distance(P1, P2)

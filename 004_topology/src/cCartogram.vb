@@ -2138,7 +2138,7 @@ Public Class cCartogram
     Public Function flipCartogramEdge(EdgeID As Integer) As String
 
         ' Flips the edge in mapTIN only. Refused when any edge of either adjacent triangle is
-        ' excluded; otherwise returns the network's own result text.
+        ' excluded; otherwise returns "success", or "unable to flip edge" when the network refuses.
         Dim rTriID As Integer = mapTIN.RPoly(EdgeID)
         Dim lTriID As Integer = mapTIN.LPoly(EdgeID)
         Dim startStr As String = ""
@@ -2161,7 +2161,7 @@ Public Class cCartogram
         End If
 
         If startStr = "" Then
-            startStr = mapTIN.flipEdge(EdgeID)
+            startStr = If(mapTIN.flipEdge(EdgeID), "success", "unable to flip edge")
             If startStr = "success" Then
                 'When edge is flipped, recalculate surplus on nodes
                 Dim revNodes() As Integer = mapTIN.getParallelogramNodes(EdgeID)
