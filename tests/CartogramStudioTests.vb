@@ -663,7 +663,8 @@ Public Class CartogramStudioTests
 
     ''' <summary>
     ''' A nudge under a minimum shape metric above 0.5, which the Options dialog takes: the mesh's
-    ''' triangles already fall below it, so the nudge leaves the mesh as it was.
+    ''' triangles already fall below it, so the nudge leaves the mesh as it was. The nudge is long
+    ''' enough that the repair passes push the working nodes past Single's range.
     ''' </summary>
     <Fact>
     Public Sub NudgeUnderAHighShapeMetricLeavesTheMeshWhole()
@@ -673,7 +674,7 @@ Public Class CartogramStudioTests
             Dim from = C.cartogramTIN.nodeCoordinate(C.cartogramTIN.nearestNodeID(54.2, 54.37))
             Dim before = nodes(C.mapTIN)
             tool(st.btnNudge)
-            nudge(st, from, New Coordinate(from.X + 8, from.Y + 6))
+            nudge(st, from, New Coordinate(from.X + 24, from.Y + 18))
             Assert.Equal(before, nodes(C.mapTIN))
             Assert.Equal(0, C.numActions())
         End Using

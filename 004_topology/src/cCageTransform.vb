@@ -915,6 +915,8 @@ Public Class cCageTransform
                 maxI = i
             End If
         Next
+        ' No edge has a length when the proposed nodes have overflowed Single: the triangle stays.
+        If maxI = -1 Then Return
 
         'We will find P2', P2'' :
         Dim I1 As Integer = maxI - 1
