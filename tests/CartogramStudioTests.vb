@@ -664,12 +664,18 @@ Public Class CartogramStudioTests
     ''' <summary>
     ''' A nudge under a minimum shape metric above 0.5, which the Options dialog takes: the mesh's
     ''' triangles already fall below it, so the nudge leaves the mesh as it was. The nudge is long
-    ''' enough that the repair passes push the working nodes past Single's range.
+    ''' enough that the repair passes push the working nodes past Single's range. Under "both maps"
+    ''' the cartogram step breaks, so no map locations are proposed to repair.
     ''' </summary>
-    <Fact>
-    Public Sub NudgeUnderAHighShapeMetricLeavesTheMeshWhole()
+    <Theory>
+    <InlineData(cCageTransform.eTransformMethod.simpleOnMap)>
+    <InlineData(cCageTransform.eTransformMethod.simpleOnBoth)>
+    Public Sub NudgeUnderAHighShapeMetricLeavesTheMeshWhole(method As cCageTransform.eTransformMethod)
         Using st = studio()
-            setOptions(st, Sub(o) o.minShapeMetric = 0.9)
+            setOptions(st, Sub(o)
+                               o.minShapeMetric = 0.9
+                               o.transferMethod = method
+                           End Sub)
             Dim C = st.cartogram
             Dim from = C.cartogramTIN.nodeCoordinate(C.cartogramTIN.nearestNodeID(54.2, 54.37))
             Dim before = nodes(C.mapTIN)

@@ -223,7 +223,8 @@ Public Class cCageTransform
                 onCartogram = True
             Case eTransformMethod.simpleOnBoth
                 broken = solveSimpleBoth()
-                onMap = True
+                ' The map is repaired and checked only when solveSimpleBoth proposed map locations.
+                onMap = pMapNodeLocs IsNot Nothing
                 onCartogram = True
         End Select
 
