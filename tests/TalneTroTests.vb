@@ -382,23 +382,37 @@ Partial Public Class TalneTroTests
     <Fact>
     Public Sub GeoJSONOfAFeatureSet()
         Dim polys = squaresFS()
-        polys.DataTable.Columns.Remove("flag")
+        polys.AddFeature(holedSquare())
+        polys.DataTable.Rows(0)("name") = "a ""b"" \ c" & vbCrLf & "d"
+        polys.DataTable.Rows(1)("share") = -0.5
         Dim json = DsFS.featureSetToGeoJSON(polys)
         Dim doc = CType(New JavaScriptSerializer().DeserializeObject(json), Dictionary(Of String, Object))
         Assert.Equal("FeatureCollection", doc("type"))
         Assert.Equal("squares", doc("name"))
         Dim feats = CType(doc("features"), Object())
-        Assert.Equal(2, feats.Length)
-        Dim first = CType(feats(0), Dictionary(Of String, Object))
-        Dim props = CType(first("properties"), Dictionary(Of String, Object))
-        Assert.Equal("a", props("name"))
-        Assert.Equal(7, props("id"))
-        Assert.Equal(0.25D, props("share"))
+        Assert.Equal(3, feats.Length)
+        Assert.Equal(New Object() {"a ""b"" \ c" & vbCrLf & "d", 7, 0.25D, True}, feats(0)("properties").Values)
+        Assert.Equal(New Object() {"b", 8, -0.5D, False}, feats(1)("properties").Values)
+        Assert.Equal(New Object() {"", Nothing, Nothing, Nothing}, feats(2)("properties").Values)
         Dim geom = CType(CType(feats(1), Dictionary(Of String, Object))("geometry"), Dictionary(Of String, Object))
         Assert.Equal("MultiPolygon", geom("type"))
         Dim parts = CType(geom("coordinates"), Object())
         Assert.Equal(2, parts.Length)
         Assert.Equal(New Object() {20, 1}, CType(CType(CType(parts(1), Object())(0), Object())(0), Object()))
+        ' One polygon, whose shell and hole are rings of their own.
+        Assert.Equal({5, 5}, CType(feats(2)("geometry")("coordinates")(0), Object()).Select(Function(ring) CType(ring, Object()).Length))
+
+        ' A line and a point, with coordinates between -1 and 1.
+        Dim lines = DsFS.moveVecFS({New PointF(0, 0)}, {New PointF(0.5, -0.5)})
+        Dim pts = DsFS.pointFS({New PointF(0.5, 2)})
+        DsFS.addField(lines, "id", 0)
+        DsFS.addField(pts, "id", 0)
+        Dim line = New JavaScriptSerializer().DeserializeObject(DsFS.featureSetToGeoJSON(lines))("features")(0)("geometry")
+        Assert.Equal("MultiLineString", line("type"))
+        Assert.Equal(New Object() {0.5D, -0.5D}, line("coordinates")(0)(1))
+        Dim point = New JavaScriptSerializer().DeserializeObject(DsFS.featureSetToGeoJSON(pts))("features")(0)("geometry")
+        Assert.Equal("MultiPoint", point("type"))
+        Assert.Equal(New Object() {0.5D, 2}, point("coordinates")(0))
     End Sub
 
     <Fact>

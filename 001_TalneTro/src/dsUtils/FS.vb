@@ -36,11 +36,12 @@ Namespace dsUtils
                     ' String columns are quoted and other values are written as text without
                     ' quotes.
                     If TalneTro.Data.Table.columnIsStringInJSON(col) Then
-                        'add quotes for a String
-                        geoJSON &= """" & feat.DataRow(col) & """"
+                        'add quotes for a String, escaping what JSON does not take as it is
+                        geoJSON &= """" & (feat.DataRow(col) & "").Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t") & """"
                     Else
-                        Dim s As String = Str(feat.DataRow(col)).Trim
-                        If IsNumeric(feat.DataRow(col)) And s.Substring(0, 1) = "." Then s = "0" & s
+                        ' Str spells True, False and Null as VB does; JSON takes them in lower case.
+                        Dim s As String = Str(feat.DataRow(col)).Trim.ToLower
+                        If IsNumeric(feat.DataRow(col)) And s.TrimStart("-"c).StartsWith(".") Then s = s.Insert(s.IndexOf("."), "0")
                         geoJSON &= s
                     End If
                     If col IsNot lastCol Then geoJSON &= ","
@@ -53,21 +54,26 @@ Namespace dsUtils
                 geoJSON &= tabs(8) & """geometry"":" & vbCrLf
                 geoJSON &= tabs(10) & "{" & vbCrLf
                 geoJSON &= """type"": """
+                ' Brackets around each geometry: 2 for a polygon (around it and around each ring),
+                ' 1 for a line, none for a point.
+                Dim brackets As Int32 = 0
                 Select Case feat.FeatureType
 
-                    ' Polygons are written as MultiPolygon because every geometry of the feature
-                    ' goes into one coordinates array.
+                    ' Every feature is written as a multi-part type because every geometry of the
+                    ' feature goes into one coordinates array.
                     Case DotSpatial.Topology.FeatureType.Polygon
                         geoJSON &= "MultiPolygon"
+                        brackets = 2
 
                     Case DotSpatial.Topology.FeatureType.Point
-                        geoJSON &= "Point"
+                        geoJSON &= "MultiPoint"
 
                     Case DotSpatial.Topology.FeatureType.MultiPoint
                         geoJSON &= "MultiPoint"
 
                     Case DotSpatial.Topology.FeatureType.Line
-                        geoJSON &= "LineString"
+                        geoJSON &= "MultiLineString"
+                        brackets = 1
                 End Select
                 geoJSON &= """," & vbCrLf
 
@@ -78,24 +84,34 @@ Namespace dsUtils
                 geoJSON &= tabs(12) & """coordinates"":" & vbCrLf
                 geoJSON &= tabs(14) & "[ " & vbCrLf
 
-                ' each ring 
+                ' each geometry
                 For n = 0 To feat.NumGeometries - 1
-                    ' Each geometry becomes one doubly bracketed coordinate list, giving the
-                    ' polygon > ring > position nesting of MultiPolygon.
-                    geoJSON &= tabs(16) & "[ [ "
+                    ' A polygon is bracketed around its rings and each ring or line around its
+                    ' positions, giving the nesting of MultiPolygon and MultiLineString; a point
+                    ' is a position of the MultiPoint itself.
+                    If brackets = 2 Then geoJSON &= tabs(16) & "[ "
 
                     Dim g As IBasicGeometry = feat.GetBasicGeometryN(n)
+                    ' The shell and each hole of a polygon are rings of their own.
+                    Dim rings As IBasicGeometry() = {g}
+                    If TypeOf g Is IPolygon Then rings = {CType(g, IPolygon).Shell}.Concat(CType(g, IPolygon).Holes).ToArray
 
-                    ' each coordinate
-                    Dim numC As Int32 = g.Coordinates.Count
-                    For c = 0 To numC - 1
-                        Dim crd As Coordinate = g.Coordinates(c)
-                        geoJSON &= tabs(16) & "[ " & Str(crd.X) & ", " & Str(crd.Y) & " ]"
-                        If c <> numC - 1 Then geoJSON &= ","
-                        geoJSON &= vbCrLf
+                    ' each ring
+                    For r = 0 To rings.Length - 1
+                        If brackets > 0 Then geoJSON &= tabs(16) & "[ "
+                        ' each coordinate, written with a leading zero whatever the culture
+                        Dim numC As Int32 = rings(r).Coordinates.Count
+                        For c = 0 To numC - 1
+                            Dim crd As Coordinate = rings(r).Coordinates(c)
+                            geoJSON &= tabs(16) & "[ " & crd.X.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & crd.Y.ToString(Globalization.CultureInfo.InvariantCulture) & " ]"
+                            If c <> numC - 1 Then geoJSON &= ","
+                            geoJSON &= vbCrLf
+                        Next
+                        If brackets > 0 Then geoJSON &= tabs(16) & " ]"
+                        If r <> rings.Length - 1 Then geoJSON &= "," & vbCrLf
                     Next
 
-                    geoJSON &= tabs(16) & " ] ]"
+                    If brackets = 2 Then geoJSON &= " ]"
                     If n <> feat.NumGeometries - 1 Then geoJSON &= ","
                     geoJSON &= vbCrLf
                 Next
