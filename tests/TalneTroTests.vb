@@ -162,6 +162,7 @@ Partial Public Class TalneTroTests
         Assert.Equal(c1.ToArgb, Colors.blendColors(c1, c2, 0).ToArgb)
         Assert.Equal(c2.ToArgb, Colors.blendColors(c1, c2, 1).ToArgb)
         Assert.Equal(150, Colors.blendColors(c1, c2, 0.5).A)
+        Assert.Equal(Color.Black.ToArgb, Colors.blendColors(Color.Black, Color.Red, 0).ToArgb)
         Dim back = Colors.LUVtoRGB(Colors.RGBtoLUV({200.0, 30.0, 90.0}))
         Assert.Equal({200.0, 30.0, 90.0}, back.Select(Function(v) Math.Round(v)))
         Dim white = Colors.RGBtoLUV({255.0, 255.0, 255.0})

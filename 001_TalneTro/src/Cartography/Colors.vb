@@ -39,9 +39,9 @@ Namespace Cartography
             Dim refU As Double = 4 * refX / (refX + 15 * refY + 3 * refZ)
             Dim refV As Double = 9 * refY / (refX + 15 * refY + 3 * refZ)
 
-            ' Requires L greater than 0, or these divisions are undefined.
-            Dim sU As Double = U / (13 * L) + refU
-            Dim sV As Double = V / (13 * L) + refV
+            ' L of 0 is black, where U and V add nothing (and the divisions are undefined).
+            Dim sU As Double = If(L = 0, 0, U / (13 * L)) + refU
+            Dim sV As Double = If(L = 0, 0, V / (13 * L)) + refV
 
             Dim sY As Double = Ys * 100
 
@@ -82,9 +82,10 @@ Namespace Cartography
 
         Public Shared Function XYZtoLUV(XYZ As Double()) As Double()
             Dim X As Double = XYZ(0), Y As Double = XYZ(1), Z As Double = XYZ(2)
-            ' u' and v' chromaticity. All-zero XYZ makes these 0/0.
-            Dim U As Double = 4 * X / (X + 15 * Y + 3 * Z)
-            Dim V As Double = 9 * Y / (X + 15 * Y + 3 * Z)
+            ' u' and v' chromaticity. All-zero XYZ (black, whose L is 0) would make these 0/0,
+            ' so they are taken as 0 there.
+            Dim U As Double = If(X + 15 * Y + 3 * Z = 0, 0, 4 * X / (X + 15 * Y + 3 * Z))
+            Dim V As Double = If(X + 15 * Y + 3 * Z = 0, 0, 9 * Y / (X + 15 * Y + 3 * Z))
 
             Dim Ys As Double = Y / 100
             If (Ys > 0.008856) Then

@@ -24,8 +24,8 @@ Namespace Cartography
             Dim filterString As String, legendText As String, legendValLowText As String, legendValHighText As String
             For i = 0 To numColors - 1
                 ' Proportion i / (numColors - 1) makes the first band exactly lowColor and the
-                ' last exactly highColor.
-                catColor = blendColors(lowColor, highColor, i / (numColors - 1))
+                ' last exactly highColor; a single band is lowColor.
+                catColor = blendColors(lowColor, highColor, If(numColors > 1, i / (numColors - 1), 0))
                 cat = New PolygonCategory(catColor, outlineColor, outlineWidth)
                 ' Example: with 4 colours, i = 1 gives the band 0.25 to 0.5.
                 valFilterLow = i / numColors
