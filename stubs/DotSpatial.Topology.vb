@@ -254,12 +254,12 @@ Namespace DotSpatial.Topology
     ''' <summary>
     ''' A line of several parts (a multipart line feature as one geometry).
     ''' </summary>
-    Friend Class MultiLineString
+    Public Class MultiLineString
         Inherits Geometry
 
         Friend ReadOnly Lines As List(Of LineString)
 
-        Friend Sub New(lines As List(Of LineString))
+        Public Sub New(lines As List(Of LineString))
             Me.Lines = lines
         End Sub
 

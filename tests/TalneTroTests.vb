@@ -306,6 +306,10 @@ Partial Public Class TalneTroTests
 
         Dim lines = DsFS.moveVecFS({New PointF(0, 0)}, {New PointF(1, 1)})
         Assert.Equal(1, DsFS.DuplicateFeatureSet(lines).NumRows)
+        Dim holed As New FeatureSet(FeatureType.Polygon)
+        holed.AddFeature(holedSquare())
+        Assert.Equal(holedSquare().Coordinates.Select(Function(c) (c.X, c.Y)), DsFS.DuplicateFeatureSet(holed).GetFeature(0).Coordinates.Select(Function(c) (c.X, c.Y)))
+        Assert.Equal(holedSquare().Coordinates.Select(Function(c) (c.X, c.Y)), holed.GetFeature(0).Coordinates.Select(Function(c) (c.X, c.Y)))
 
         Dim dup = DsFS.duplicatePolyFeature(holedSquare())
         Dim g As IPolygon = dup.GetBasicGeometryN(0)
@@ -337,10 +341,10 @@ Partial Public Class TalneTroTests
         Dim ins = New List(Of List(Of DsFS.sVertexInsertion)) From {
             New List(Of DsFS.sVertexInsertion) From {New DsFS.sVertexInsertion With {.priorVertexID = 1, .newCoord = New PointF(1, 2)},
                                                       New DsFS.sVertexInsertion With {.priorVertexID = 3, .newCoord = New PointF(3, 2)}},
-            New List(Of DsFS.sVertexInsertion)}
+            New List(Of DsFS.sVertexInsertion) From {New DsFS.sVertexInsertion With {.priorVertexID = 7, .newCoord = New PointF(21.5, 4)}}}
         Dim more As FeatureSet = DsFS.insertVerticesIntoFS(polys, ins)
         Assert.Equal({1.0, 2.0, 3.0, 3.0, 2.0, 1.0, 1.0}, more.GetFeature(0).Coordinates.Select(Function(c) c.Y))
-        Assert.Equal(10, more.GetFeature(1).NumPoints)
+        Assert.Equal({5, 6}, more.GetFeature(1).ShapeIndex.Parts.Select(Function(p) p.NumVertices))
         Assert.Equal(polys.DataTable.Rows(0).ItemArray, more.DataTable.Rows(0).ItemArray)
 
         Dim vecs = DsFS.moveVecFS({New PointF(0, 0), New PointF(5, 5), New PointF(9, 9)}, {New PointF(1, 1), New PointF(6, 7)})

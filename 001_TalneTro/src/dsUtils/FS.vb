@@ -231,7 +231,9 @@ Namespace dsUtils
         ''' <remarks></remarks>
         Public Shared Sub editMoveCoordinate(ByVal FS As FeatureSet, ByVal FID As Int32, ByVal CID As Int32, ByVal newC As Coordinate)
             ' FID is the row index for GetFeature. CID indexes the whole coordinate list across
-            ' all parts, and Z is left unchanged.
+            ' all parts, and Z is left unchanged. Events are suspended for the edit, so the
+            ' resume after it leaves a caller's own suspension in place.
+            FS.Features.SuspendEvents()
             FS.GetFeature(FID).Coordinates(CID).X = newC.X
             FS.GetFeature(FID).Coordinates(CID).Y = newC.Y
             FS.Features.ResumeEvents()
@@ -297,6 +299,10 @@ Namespace dsUtils
                 'convert the feature's coordinates to a list that can be altered
                 Dim tcoords As Collections.Generic.List(Of DotSpatial.Topology.Coordinate) =
                     feat.Coordinates.ToList
+                ' The vertex count of each part (each ring of a polygon), grown below by the
+                ' insertions that fall in it.
+                Dim parts As List(Of PartRange) = feat.ShapeIndex.Parts
+                Dim partSizes() As Int32 = parts.Select(Function(p) p.NumVertices).ToArray
 
                 'add the new coordinates
                 For i = (vertexInsertions.Count - 1) To 0 Step -1
@@ -306,9 +312,31 @@ Namespace dsUtils
                     ' Insert places the new coordinate before the one now at priorVertexID, so it
                     ' lands after vertex priorVertexID - 1.
                     tcoords.Insert(nvid, New Coordinate(pt.X, pt.Y))
+                    ' The new coordinate joins the part of the vertex it is placed before.
+                    partSizes(parts.FindLastIndex(Function(p) p.StartIndex <= nvid)) += 1
                 Next
 
-                Dim newfeat As New Feature(feat.FeatureType, tcoords)
+                ' Each part is rebuilt from its own run of tcoords, so a multi-part feature keeps
+                ' its parts and a polygon its holes.
+                Dim rings As New List(Of List(Of Coordinate))
+                For Each size In partSizes
+                    rings.Add(tcoords.GetRange(rings.Sum(Function(ring) ring.Count), size))
+                Next
+                Dim newfeat As Feature
+                Select Case feat.FeatureType
+                    Case DotSpatial.Topology.FeatureType.Polygon
+                        Dim polys As New List(Of Polygon)
+                        For n = 0 To feat.NumGeometries - 1
+                            Dim numHoles As Int32 = CType(feat.GetBasicGeometryN(n), IPolygon).NumHoles
+                            polys.Add(New Polygon(New LinearRing(rings(0)), rings.Skip(1).Take(numHoles).Select(Function(h) CType(New LinearRing(h), ILinearRing)).ToArray))
+                            rings.RemoveRange(0, numHoles + 1)
+                        Next
+                        newfeat = New Feature(New MultiPolygon(polys.ToArray))
+                    Case DotSpatial.Topology.FeatureType.Line
+                        newfeat = New Feature(New MultiLineString(rings.Select(Function(ring) New LineString(ring)).ToList))
+                    Case Else
+                        newfeat = New Feature(feat.FeatureType, tcoords)
+                End Select
                 outFS.AddFeature(newfeat)
                 ' AddFeature appends a row, so the last row receives the source feature's
                 ' attributes.
@@ -484,7 +512,7 @@ Namespace dsUtils
             'create schema
             For Each col As DataColumn In FS.DataTable.Columns
                 Dim dc As New DataColumn(col.ColumnName, col.DataType)
-                outFS.DataTable.Columns.Add(dc)
+                If includeAttributes Then outFS.DataTable.Columns.Add(dc)
             Next
 
             For Each Feat As IFeature In FS.Features
@@ -492,10 +520,10 @@ Namespace dsUtils
                 If Feat.FeatureType = DotSpatial.Topology.FeatureType.Polygon Then
                     'fix the closure of multipolygon data
                     Dim prevId = 0
-                    For n As Int32 = 0 To Feat.NumGeometries - 1
-                        ' Feat.Coordinates lists all parts end to end. With parts of 5 and 4
-                        ' coordinates, index 4 is set to index 0, then index 8 to index 5.
-                        Dim nextId As Int32 = prevId + Feat.GetBasicGeometryN(n).Coordinates.Count - 1
+                    For Each part As PartRange In Feat.ShapeIndex.Parts
+                        ' Feat.Coordinates lists all rings (shells and holes) end to end. With rings
+                        ' of 5 and 4 coordinates, index 4 is set to index 0, then index 8 to index 5.
+                        Dim nextId As Int32 = prevId + part.NumVertices - 1
                         Dim c1 As Coordinate = Feat.Coordinates(prevId)
                         ' This writes into the source feature, so the input set is changed as well
                         ' as copied.
@@ -515,7 +543,7 @@ Namespace dsUtils
             For i = 0 To FS.Features.Count - 1
                 ' Rows are matched by index, so row i of the copy takes the attributes of source
                 ' feature i.
-                outFS.DataTable.Rows(i).ItemArray = FS.DataTable.Rows(i).ItemArray
+                If includeAttributes Then outFS.DataTable.Rows(i).ItemArray = FS.DataTable.Rows(i).ItemArray
             Next
 
             'add projection and name
