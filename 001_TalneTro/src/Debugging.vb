@@ -34,6 +34,7 @@ Public Class Debugging
                     If A.Peek < lastNum Then
                         OK = False
                     End If
+                    lastNum = A.Peek
                 Next
                 If OK = False Then
                     allOK = False

@@ -25,8 +25,11 @@ Public Class sfUtils
             sfd.Filter = "Shapefiles (*.shp)|*.shp"
             If dialogTitle <> "" Then sfd.Title = dialogTitle
             If (sfd.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
-                Return sfd.FileName
+                Dim retval As String = sfd.FileName
+                sfd.Dispose()
+                Return retval
             Else
+                sfd.Dispose()
                 Return ""
             End If
         Else
