@@ -303,6 +303,9 @@ Public Class CartogramStudioTests
             ' A loaded TIN has no failed constraints to review.
             frm.cgFailedConstraints.toggle()
             Assert.Equal(0, frm.dgvFailedConstraints.Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            ' Without base features there are no added points to tell apart, and nothing is saved.
+            inFileDialog(Path.Combine(dir, "added.shp"), Sub() press(frm.cgData, frm.btnSaveAddedPoints))
+            Assert.False(File.Exists(Path.Combine(dir, "added.shp")))
         End Using
     End Sub
 

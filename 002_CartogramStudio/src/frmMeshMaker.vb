@@ -331,6 +331,10 @@ Public Class frmMeshMaker
     ''' the base features held in locNodeTree. This needs featFS from Load Base Features.
     ''' </summary>
     Private Sub btnSaveAddedPoints_Click(sender As Object, e As EventArgs) Handles btnSaveAddedPoints.Click
+        If featFS Is Nothing Then
+            MsgBox("Load the base features first.")
+            Exit Sub
+        End If
         'extract added nodes
         Dim locNodeTree As New SpatialIndexing.twoDTree
         For x = 0 To featFS.NumRows - 1
@@ -380,8 +384,8 @@ Public Class frmMeshMaker
         Dim tID As Integer = TIN.TriangleContainingPoint(mousePt.X, mousePt.Y, 0.00000001, -1)
         Dim nID As Integer, eID As Integer
         If tID = -1 Then
-            nearNodeID = -1
-            nearEdgeID = -1
+            nID = -1
+            eID = -1
         Else
             nID = TIN.nearestNodeID(mousePt.X, mousePt.Y)
             eID = TIN.nearestEdgeID(mousePt.X, mousePt.Y, tID)
@@ -396,7 +400,7 @@ Public Class frmMeshMaker
             statusNode.Text = "Node: " & Str(nearNodeID)
             statusEdge.Text = "Edge: " & Str(nearEdgeID)
             statusTriangle.Text = "Triangle: " & Str(tID)
-            If TIN.edgeConstrained(eID) Then
+            If eID > -1 AndAlso TIN.edgeConstrained(eID) Then
                 statusConstrained.Text = "constrained"
             Else
                 statusConstrained.Text = "unconstrained"
