@@ -528,6 +528,23 @@ Public Class CartogramStudioTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Before any mesh is loaded, the buttons that work on one do nothing, and nothing is saved.
+    ''' </summary>
+    <Fact>
+    Public Sub ButtonsBeforeAnyMeshIsLoadedDoNothing()
+        Using frm As New frmMeshMaker
+            frm.Show()
+            For Each cg In frm.flowGroups.Controls.OfType(Of TalneTro.CollapsableGroup)()
+                For Each b In cg.Controls.OfType(Of Button)().Where(Function(x) x IsNot frm.btnLoad AndAlso x IsNot frm.btnLoadTIN).ToList()
+                    inFileDialog(Path.Combine(dir, "none"), Sub() press(cg, b))
+                Next
+            Next
+            tool(frm.btnSmoothAll)
+            Assert.Empty(Directory.GetFiles(dir))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SmoothAllMovesOnlyFreeInteriorNodes()
         Using frm = meshMaker()

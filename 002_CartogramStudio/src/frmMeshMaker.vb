@@ -157,6 +157,7 @@ Public Class frmMeshMaker
     End Sub
 
     Private Sub btnSaveTIN_Click(sender As Object, e As EventArgs) Handles btnSaveTIN.Click
+        If TIN Is Nothing Then Exit Sub
         Dim sdlg As New SaveFileDialog With {.Filter = "Shapefiles (*.shp)|*.shp", .Title = "Choose Line or Polygon Shapefile:"}
         If sdlg.ShowDialog(Me) = DialogResult.OK Then
             Call TIN.saveEdges(sdlg.FileName, True)
@@ -192,6 +193,7 @@ Public Class frmMeshMaker
     ''' nodes are both constrained.
     ''' </summary>
     Private Sub btnSplitConnected_Click(sender As Object, e As EventArgs) Handles btnSplitConnected.Click
+        If TIN Is Nothing Then Exit Sub
         Dim eIDs As List(Of Integer) = sequenceVector(TIN.numEdges).ToList
         eIDs = cTINUtils.filterEdgesByConstraint(TIN, False, eIDs, PT, 100)
         eIDs = cTINUtils.filterEdgesByNodeConstraint(TIN, True, True, eIDs, PT, 100)
@@ -202,6 +204,7 @@ Public Class frmMeshMaker
     ''' "Flip Connected": flips the edges that btnSplitConnected splits.
     ''' </summary>
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        If TIN Is Nothing Then Exit Sub
         Dim eIDs As List(Of Integer) = sequenceVector(TIN.numEdges).ToList
         eIDs = cTINUtils.filterEdgesByConstraint(TIN, False, eIDs, PT, 100)
         eIDs = cTINUtils.filterEdgesByNodeConstraint(TIN, True, True, eIDs, PT, 100)
@@ -231,6 +234,7 @@ Public Class frmMeshMaker
     ''' resumed before the counts and refresh.
     ''' </summary>
     Private Sub btnSmoothAll_Click(sender As Object, e As EventArgs) Handles btnSmoothAll.Click
+        If TIN Is Nothing Then Exit Sub
         'smooth all free nodes
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         Dim nIDs As List(Of Integer) = sequenceVector(TIN.numNodes).ToList
@@ -242,6 +246,7 @@ Public Class frmMeshMaker
 
     End Sub
     Private Sub btnAutoFlip_Click(sender As Object, e As EventArgs) Handles btnAutoFlip.Click
+        If TIN Is Nothing Then Exit Sub
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         Dim eIDs As List(Of Integer) = designatedEdges()
         ' Keeps only edges whose flip improves node degree by at least udDegreeImprovement (0 to
@@ -254,6 +259,7 @@ Public Class frmMeshMaker
     End Sub
 
     Private Sub btnBuffer_Click(sender As Object, e As EventArgs) Handles btnBuffer.Click
+        If TIN Is Nothing Then Exit Sub
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         ' udBufferPct is at least 1, defaults to 25 and steps by 5.
         cTINUtils.bufferTIN(TIN, CDbl(udBufferPct.Value), PT, 100)
@@ -263,6 +269,7 @@ Public Class frmMeshMaker
     End Sub
 
     Private Sub btnSplitAngles_Click(sender As Object, e As EventArgs) Handles btnSplitAngles.Click
+        If TIN Is Nothing Then Exit Sub
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         Dim eIDs As List(Of Integer) = designatedEdges()
         ' udMinSplitDegrees runs from 0 to 179 and defaults to 100.
@@ -286,6 +293,7 @@ Public Class frmMeshMaker
     ''' are visited in ID order, so later nodes see degrees already changed by earlier flips.
     ''' </summary>
     Private Sub autoFlipFix(ByVal deg As Integer)
+        If TIN Is Nothing Then Exit Sub
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         For rID As Integer = 0 To TIN.numNodes - 1
             If TIN.degree(rID) = deg Then
@@ -317,6 +325,7 @@ Public Class frmMeshMaker
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
+        If TIN Is Nothing Then Exit Sub
         Dim T As New cCartogram(TIN, TIN)
         Dim sdlg As New SaveFileDialog With {.Title = "Save Cartogram Mesh to:", _
                                              .Filter = "Cartogram Transformation Files (*.ctf)|*.ctf"}
