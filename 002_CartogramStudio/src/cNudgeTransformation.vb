@@ -183,12 +183,11 @@ Public Class cNudgeTransformation
 
     Public Sub HandleMouseMove(ByVal onMap As Map, ByVal loc As geoPoint) Implements ITransformation.HandleMouseMove
         pDrawMap = onMap
-        ' Before the first mouse-up the cursor drags From; after it, the cursor drags To. Only
-        ' firstPointSet is tested here, so To keeps following the cursor after the second mouse-up
-        ' as well.
+        ' Before the first mouse-up the cursor drags From; after it, the cursor drags To until the
+        ' second mouse-up fixes it.
         If firstPointSet Then
             '_/_/_/ Check that the new point is actually different.
-            If Not pFrom Is Nothing Then
+            If Not pFrom Is Nothing AndAlso Not secondPointSet Then
                 ' Only a To point distinct from From is accepted. With a distance of 0 the radius
                 ' and chord would both be zero and every node would coincide.
                 If (loc.X <> pFrom.X) Or (loc.Y <> pFrom.Y) Then pTo = New Coordinate(loc.X, loc.Y)
@@ -204,7 +203,7 @@ Public Class cNudgeTransformation
     Public Sub HandleMouseUp(ByVal onMap As Map, ByVal loc As geoPoint) Implements ITransformation.HandleMouseUp
         If Not firstPointSet Then
             firstPointSet = True
-        ElseIf Not secondPointSet Then
+        ElseIf Not secondPointSet AndAlso Not pTo Is Nothing Then
             secondPointSet = True
         End If
     End Sub
