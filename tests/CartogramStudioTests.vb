@@ -303,6 +303,9 @@ Public Class CartogramStudioTests
             ' A loaded TIN has no failed constraints to review.
             frm.cgFailedConstraints.toggle()
             Assert.Equal(0, frm.dgvFailedConstraints.Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            ' Without base features there are no added points to tell apart, and nothing is saved.
+            inFileDialog(Path.Combine(dir, "added.shp"), Sub() press(frm.cgData, frm.btnSaveAddedPoints))
+            Assert.False(File.Exists(Path.Combine(dir, "added.shp")))
         End Using
     End Sub
 
@@ -522,6 +525,23 @@ Public Class CartogramStudioTests
                 cg.toggle()
                 Assert.All(cg.Controls.Cast(Of Control), Sub(c) Assert.True(cg.ClientRectangle.Contains(c.Bounds), c.Name))
             Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Before any mesh is loaded, the buttons that work on one do nothing, and nothing is saved.
+    ''' </summary>
+    <Fact>
+    Public Sub ButtonsBeforeAnyMeshIsLoadedDoNothing()
+        Using frm As New frmMeshMaker
+            frm.Show()
+            For Each cg In frm.flowGroups.Controls.OfType(Of TalneTro.CollapsableGroup)()
+                For Each b In cg.Controls.OfType(Of Button)().Where(Function(x) x IsNot frm.btnLoad AndAlso x IsNot frm.btnLoadTIN).ToList()
+                    inFileDialog(Path.Combine(dir, "none"), Sub() press(cg, b))
+                Next
+            Next
+            tool(frm.btnSmoothAll)
+            Assert.Empty(Directory.GetFiles(dir))
         End Using
     End Sub
 
