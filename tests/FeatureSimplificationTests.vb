@@ -1,6 +1,8 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Reflection
+Imports System.Runtime.Serialization
+Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Windows.Forms
 Imports DotSpatial.Data
 Imports DotSpatial.Projections
@@ -575,6 +577,12 @@ Public Class FeatureSimplificationTests
             f.LoadSimplificationSliceToolStripMenuItem.PerformClick()
             Assert.Equal(simplified, xys(coords(smpl(f), 0)))
             Assert.Equal(xys(coords(orig(f), 2)), xys(coords(smpl(f), 2)))
+            ' A file holding anything else is refused before what it holds is made.
+            Using s = File.Create(Path.Combine(dir, "other.ssl"))
+                Call New BinaryFormatter().Serialize(s, New List(Of String) From {"no slice"})
+            End Using
+            answerDialog(Path.Combine(dir, "other.ssl"))
+            Assert.Throws(Of SerializationException)(Sub() f.LoadSimplificationSliceToolStripMenuItem.PerformClick())
         End Using
     End Sub
 

@@ -21,6 +21,24 @@ Partial Public Class frmSimplification
     End Class
 
     ''' <summary>
+    ''' Admits only the types a saved cSimplificationSlice holds, so reading a slice file makes no
+    ''' object of any other type.
+    ''' </summary>
+    Private Class cSliceBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Private Shared ReadOnly sliceTypes As Type() = {GetType(cSimplificationSlice), GetType(List(Of simpleTreeNode)),
+            GetType(simpleTreeNode), GetType(geoPoint), GetType(List(Of Integer))}
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            For Each t In sliceTypes
+                If t.FullName = typeName AndAlso t.Assembly.GetName().Name = New System.Reflection.AssemblyName(assemblyName).Name Then Return t
+            Next
+            Throw New System.Runtime.Serialization.SerializationException("A simplification slice holds no " & typeName)
+        End Function
+    End Class
+
+    ''' <summary>
     ''' This handles the loading of a previously saved simplification slice
     ''' which is saved as frmSimplification.cSimplificationSlice object
     ''' with the extension ssl.
@@ -33,12 +51,12 @@ Partial Public Class frmSimplification
             Dim filename As String = openDlg.FileName
 
             If My.Computer.FileSystem.FileExists(filename) Then
-                Dim I As System.IO.Stream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
-                Dim formatter As New BinaryFormatter
-                Dim simpSlice As cSimplificationSlice = DirectCast(formatter.Deserialize(I), cSimplificationSlice)
-                Me.ST = simpSlice.ST
-                Me.nodeIDList = simpSlice.nodeIDList
-                I.Close()
+                Using I As System.IO.Stream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
+                    Dim formatter As New BinaryFormatter With {.Binder = New cSliceBinder}
+                    Dim simpSlice As cSimplificationSlice = DirectCast(formatter.Deserialize(I), cSimplificationSlice)
+                    Me.ST = simpSlice.ST
+                    Me.nodeIDList = simpSlice.nodeIDList
+                End Using
             End If
             origEdgeLayer.SelectAll()
             applySimplificationToMap(False)
