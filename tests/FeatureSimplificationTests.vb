@@ -413,6 +413,43 @@ Public Class FeatureSimplificationTests
             f.radCollapse.Checked = True
             click(f, New Coordinate((added(0).X + added(1).X) / 2, (added(0).Y + added(1).Y) / 2))
             Assert.Equal(before, xys(coords(smpl(f), 0)))
+            ' A line whose vertices were moved by hand no longer follows its tree: a click leaves it.
+            f.radSmoothExpand.Checked = True
+            click(f, coords(smpl(f), 0)(3))
+            Dim moved = coords(smpl(f), 0)
+            f.radCollapse.Checked = True
+            click(f, moved.Last)
+            Assert.Equal(xys(moved), xys(coords(smpl(f), 0)))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The highlighted segment follows the cursor from one side of a vertex to the other.
+    ''' </summary>
+    <Fact>
+    Public Sub CollapseHighlightFollowsTheCursorAroundAVertex()
+        Using f = openForm(lineFile(newDir()))
+            simplifyLine0(f, 8)
+            Dim before = xys(coords(smpl(f), 0))
+            f.radExpand.Checked = True
+            click(f, mergedVertex(f))
+            Dim c = coords(smpl(f), 0)
+            Dim k = c.FindIndex(Function(p) Not before.Contains(xys({p})))
+            f.radCollapse.Checked = True
+            Dim m = f.mapMain
+            Dim near = Function(q As Coordinate) m.ProjToPixel(New Coordinate(0.7 * c(k).X + 0.3 * q.X, 0.7 * c(k).Y + 0.3 * q.Y))
+            Dim lit = Function(p As Drawing.Point)
+                          raise(m, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, p.X, p.Y, 0))
+                          Dim mid = m.ProjToPixel(New Coordinate((c(k).X + c(k + 1).X) / 2, (c(k).Y + c(k + 1).Y) / 2))
+                          Using bmp As New Drawing.Bitmap(m.Width, m.Height)
+                              m.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, m.Width, m.Height))
+                              Return bmp.GetPixel(mid.X, mid.Y).ToArgb() = Drawing.Color.DarkTurquoise.ToArgb()
+                          End Using
+                      End Function
+            ' The pair the expansion added collapses; the segment before it does not.
+            Assert.True(lit(near(c(k + 1))))
+            Assert.False(lit(near(c(k - 1))))
+            Assert.True(lit(near(c(k + 1))))
         End Using
     End Sub
 

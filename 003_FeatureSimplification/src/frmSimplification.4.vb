@@ -55,8 +55,8 @@ Partial Public Class frmSimplification
             Dim nodeXY As geoPoint
             getVertexInfo(nodeInf, featID, vertexID, nodeXY)
 
-            ' lastNodeXY is shared by both highlight blocks, so a highlight is rebuilt only when
-            ' the nearest vertex changes.
+            ' lastNodeXY belongs to this highlight, so it is rebuilt only when the nearest vertex
+            ' changes.
             If nodeXY <> lastNodeXY Then
                 If featID < nodeIDList.Count AndAlso vertexID < nodeIDList(featID).Count Then
                     nearestNodeGraphic = New PointGraphic(featID, nodeXY, System.Drawing.Color.Red, System.Drawing.Color.Transparent, 7)
@@ -71,7 +71,9 @@ Partial Public Class frmSimplification
             Dim vertexID As Integer
             Dim nodeXY As geoPoint
             getVertexInfo(nodeInf, featID, vertexID, nodeXY)
-            If nodeXY <> lastNodeXY Then
+            ' The segment is worked out on every move, as the cursor can cross to the other side of
+            ' the same vertex. A feature whose vertices were moved by hand no longer follows its tree.
+            If simpState(featID) <> eSimpState.vertices_adjusted Then
                 Dim featTree As List(Of modSegmentCollapse.simpleTreeNode) = ST(featID)
                 Dim lineNodeIDs As List(Of Integer) = nodeIDList(featID)
                 ' End vertices have no triangle, so only interior vertices can pick a segment.
@@ -95,7 +97,6 @@ Partial Public Class frmSimplification
                     If featID < nodeIDList.Count AndAlso vertexID < nodeIDList(featID).Count Then
                         If isCollapsible(featTree, lineNodeIDs, triIndex) Then
                             nearestSegGraphic = New LineGraphic(featID, segXY, xy2, System.Drawing.Color.DarkTurquoise, 5)
-                            lastNodeXY = segXY
                         Else
                             nearestSegGraphic = Nothing
                         End If
@@ -233,6 +234,10 @@ Partial Public Class frmSimplification
         Dim vertexID As Integer
         Dim nodeXY As geoPoint
         getVertexInfo(nodeInfo, featID, vertexID, nodeXY)
+        If simpState(featID) = eSimpState.vertices_adjusted Then
+            lblStatus.Text = "can't collapse feature " + Str(featID) + " segments, its vertices have been manually adjusted"
+            Return
+        End If
 
         Dim featTree As List(Of modSegmentCollapse.simpleTreeNode) = ST(featID)
         Dim lineNodeIDs As List(Of Integer) = nodeIDList(featID)
