@@ -391,6 +391,10 @@ Public Class FeatureSimplificationTests
     <Fact>
     Public Sub ExpandNodeClick()
         Using f = openForm(lineFile(newDir()))
+            ' With nothing selected, a click finds no vertex and changes nothing.
+            f.radExpand.Checked = True
+            click(f, coords(smpl(f), 0)(1))
+            Assert.Equal(20, coords(smpl(f), 0).Count)
             simplifyLine0(f, 8)
             f.radExpand.Checked = True
             Dim node = mergedVertex(f)

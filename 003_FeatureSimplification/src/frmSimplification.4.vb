@@ -180,7 +180,7 @@ Partial Public Class frmSimplification
     End Function
 
     Private Sub handleExpand(nodeLoc As Coordinate)
-        If ptIndex Is Nothing OrElse mouseMode <> eMouseMode.expand Then Return 'quit if no index exists or not in the right mode
+        If ptIndex Is Nothing OrElse ptIndex.numPoints = 0 OrElse mouseMode <> eMouseMode.expand Then Return 'quit if no index exists, it holds no vertex (nothing selected) or not in the right mode
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False)) 'this will contain the featureset index and vertexID
         Dim featID As Integer
         Dim vertexID As Integer
@@ -229,6 +229,7 @@ Partial Public Class frmSimplification
         'necessary changes to the data grid, buffer to be recontoured and to
         'the dcel.  Redo the point index.
 
+        If ptIndex.numPoints = 0 Then Return 'quit if the index holds no vertex (nothing selected)
         Dim nodeInfo As twoDTree.NodeInfo = ptIndex.nodeInformation(ptIndex.nearestNodeID(mapC.X, mapC.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer
@@ -280,7 +281,7 @@ Partial Public Class frmSimplification
     End Sub
 
     Private Sub handleTutic(nodeLoc As Coordinate)
-        If mouseMode <> eMouseMode.tuticPoint Then Return 'quit if not in the right mode
+        If mouseMode <> eMouseMode.tuticPoint OrElse ptIndex.numPoints = 0 Then Return 'quit if not in the right mode or nothing is selected
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer
@@ -311,7 +312,7 @@ Partial Public Class frmSimplification
     End Sub
 
     Private Sub handleSmoothExpand(nodeLoc As Coordinate)
-        If mouseMode <> eMouseMode.smoothExpand Then Return 'quit if not in the right mode
+        If mouseMode <> eMouseMode.smoothExpand OrElse ptIndex.numPoints = 0 Then Return 'quit if not in the right mode or nothing is selected
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer
