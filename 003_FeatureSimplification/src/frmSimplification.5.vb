@@ -95,6 +95,9 @@ Partial Public Class frmSimplification
 
         If selFeats.Count <> 1 Then
             MsgBox("Exactly one feature must be selected.")
+            FS.Features.ResumeEvents()
+            mapMain.Layers.ResumeEvents()
+            mapMain.ResumeLayout()
             Return
         End If
         Dim fid As Integer = selFeats(0).Fid
@@ -128,6 +131,9 @@ Partial Public Class frmSimplification
             Next
             sw3.Close()
         End If
+        FS.Features.ResumeEvents()
+        mapMain.Layers.ResumeEvents()
+        mapMain.ResumeLayout()
     End Sub
 
     Private Sub mapMain_MouseLeave(sender As Object, e As EventArgs) Handles mapMain.MouseLeave
