@@ -352,6 +352,8 @@ Partial Public Class frmSimplification
                 pR = pM
             End If
         End While
+        ' The search never reads the last value, so it is taken here when it is not above the target.
+        If pR > pL AndAlso sortedVals(pR) <= value Then pL = pR
 
         Return pL
     End Function
