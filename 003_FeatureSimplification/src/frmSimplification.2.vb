@@ -155,10 +155,12 @@ Partial Public Class frmSimplification
         cmbMethod.SelectedIndex = 0
 
         '---Calibrate Scale---
-        txtPPI.ValidatingType = Type.GetType("double")
+        txtPPI.ValidatingType = GetType(Double)
         ' This seeds the screen resolution from the form's horizontal DPI, with one decimal place,
         ' such as 96.0.
-        txtPPI.Text = Me.CreateGraphics().DpiX.ToString("F1")
+        Using g As Graphics = Me.CreateGraphics()
+            txtPPI.Text = g.DpiX.ToString("F1")
+        End Using
 
         initMetrics()
 

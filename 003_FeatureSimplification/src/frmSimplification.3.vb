@@ -394,9 +394,7 @@ Partial Public Class frmSimplification
 
     Private Sub trackTolerance_Scroll(sender As Object, e As EventArgs) Handles trackTolerance.Scroll
         '   Scroll event is called when the program itself sets the value
-        '   Catch scroll update triggered by the program itself.  We do not want THESE events to cause the tolerance text to be updated.
-
-        If Not checkAutoSimplify.Checked Then Return
+        '   handleScroll catches a scroll update triggered by the program itself.  We do not want THESE events to cause the tolerance text to be updated.
 
         '   This command is always called when the slider moves
         handleScroll()

@@ -206,11 +206,12 @@ Partial Public Class frmSimplification
         Dim bbox As IFeature = New Feature(FeatureType.Line, boxCoords)
         Dim bboxLayer As New FeatureSet(FeatureType.Line)
         bboxLayer.AddFeature(bbox)
-        Dim lineLayer As New LineLayer(bboxLayer)
+        Dim lineLayer As New MapLineLayer(bboxLayer)
         lineLayer.Name = "extent layer"
         lineLayer.Projection = mapMain.Projection
         If mapMain.Layers.Contains(extentLayer) Then mapMain.Layers.Remove(extentLayer)
-        extentLayer = mapMain.Layers.Add(bboxLayer)
+        extentLayer = lineLayer
+        mapMain.Layers.Add(extentLayer)
         mapMain.ViewExtents = view1
     End Sub
     Private Sub mapMain_ViewExtentsChanged(sender As Object, e As ExtentArgs) Handles mapMain.ViewExtentsChanged
