@@ -55,8 +55,8 @@ Partial Public Class frmSimplification
             Dim nodeXY As geoPoint
             getVertexInfo(nodeInf, featID, vertexID, nodeXY)
 
-            ' lastNodeXY is shared by both highlight blocks, so a highlight is rebuilt only when
-            ' the nearest vertex changes.
+            ' lastNodeXY belongs to this highlight, so it is rebuilt only when the nearest vertex
+            ' changes.
             If nodeXY <> lastNodeXY Then
                 If featID < nodeIDList.Count AndAlso vertexID < nodeIDList(featID).Count Then
                     nearestNodeGraphic = New PointGraphic(featID, nodeXY, System.Drawing.Color.Red, System.Drawing.Color.Transparent, 7)
@@ -71,7 +71,9 @@ Partial Public Class frmSimplification
             Dim vertexID As Integer
             Dim nodeXY As geoPoint
             getVertexInfo(nodeInf, featID, vertexID, nodeXY)
-            If nodeXY <> lastNodeXY Then
+            ' The segment is worked out on every move, as the cursor can cross to the other side of
+            ' the same vertex. A feature whose vertices were moved by hand no longer follows its tree.
+            If simpState(featID) <> eSimpState.vertices_adjusted Then
                 Dim featTree As List(Of modSegmentCollapse.simpleTreeNode) = ST(featID)
                 Dim lineNodeIDs As List(Of Integer) = nodeIDList(featID)
                 ' End vertices have no triangle, so only interior vertices can pick a segment.
@@ -95,7 +97,6 @@ Partial Public Class frmSimplification
                     If featID < nodeIDList.Count AndAlso vertexID < nodeIDList(featID).Count Then
                         If isCollapsible(featTree, lineNodeIDs, triIndex) Then
                             nearestSegGraphic = New LineGraphic(featID, segXY, xy2, System.Drawing.Color.DarkTurquoise, 5)
-                            lastNodeXY = segXY
                         Else
                             nearestSegGraphic = Nothing
                         End If
@@ -179,7 +180,7 @@ Partial Public Class frmSimplification
     End Function
 
     Private Sub handleExpand(nodeLoc As Coordinate)
-        If ptIndex Is Nothing OrElse mouseMode <> eMouseMode.expand Then Return 'quit if no index exists or not in the right mode
+        If ptIndex Is Nothing OrElse ptIndex.numPoints = 0 OrElse mouseMode <> eMouseMode.expand Then Return 'quit if no index exists, it holds no vertex (nothing selected) or not in the right mode
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False)) 'this will contain the featureset index and vertexID
         Dim featID As Integer
         Dim vertexID As Integer
@@ -228,11 +229,16 @@ Partial Public Class frmSimplification
         'necessary changes to the data grid, buffer to be recontoured and to
         'the dcel.  Redo the point index.
 
+        If ptIndex.numPoints = 0 Then Return 'quit if the index holds no vertex (nothing selected)
         Dim nodeInfo As twoDTree.NodeInfo = ptIndex.nodeInformation(ptIndex.nearestNodeID(mapC.X, mapC.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer
         Dim nodeXY As geoPoint
         getVertexInfo(nodeInfo, featID, vertexID, nodeXY)
+        If simpState(featID) = eSimpState.vertices_adjusted Then
+            lblStatus.Text = "can't collapse feature " + Str(featID) + " segments, its vertices have been manually adjusted"
+            Return
+        End If
 
         Dim featTree As List(Of modSegmentCollapse.simpleTreeNode) = ST(featID)
         Dim lineNodeIDs As List(Of Integer) = nodeIDList(featID)
@@ -275,7 +281,7 @@ Partial Public Class frmSimplification
     End Sub
 
     Private Sub handleTutic(nodeLoc As Coordinate)
-        If mouseMode <> eMouseMode.tuticPoint Then Return 'quit if not in the right mode
+        If mouseMode <> eMouseMode.tuticPoint OrElse ptIndex.numPoints = 0 Then Return 'quit if not in the right mode or nothing is selected
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer
@@ -306,7 +312,7 @@ Partial Public Class frmSimplification
     End Sub
 
     Private Sub handleSmoothExpand(nodeLoc As Coordinate)
-        If mouseMode <> eMouseMode.smoothExpand Then Return 'quit if not in the right mode
+        If mouseMode <> eMouseMode.smoothExpand OrElse ptIndex.numPoints = 0 Then Return 'quit if not in the right mode or nothing is selected
         Dim nodeInf = ptIndex.nodeInformation(ptIndex.nearestNodeID(nodeLoc.X, nodeLoc.Y, False))
         Dim featID As Integer
         Dim vertexID As Integer

@@ -21,6 +21,24 @@ Partial Public Class frmSimplification
     End Class
 
     ''' <summary>
+    ''' Admits only the types a saved cSimplificationSlice holds, so reading a slice file makes no
+    ''' object of any other type.
+    ''' </summary>
+    Private Class cSliceBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Private Shared ReadOnly sliceTypes As Type() = {GetType(cSimplificationSlice), GetType(List(Of simpleTreeNode)),
+            GetType(simpleTreeNode), GetType(geoPoint), GetType(List(Of Integer))}
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            For Each t In sliceTypes
+                If t.FullName = typeName AndAlso t.Assembly.GetName().Name = New System.Reflection.AssemblyName(assemblyName).Name Then Return t
+            Next
+            Throw New System.Runtime.Serialization.SerializationException("A simplification slice holds no " & typeName)
+        End Function
+    End Class
+
+    ''' <summary>
     ''' This handles the loading of a previously saved simplification slice
     ''' which is saved as frmSimplification.cSimplificationSlice object
     ''' with the extension ssl.
@@ -33,12 +51,12 @@ Partial Public Class frmSimplification
             Dim filename As String = openDlg.FileName
 
             If My.Computer.FileSystem.FileExists(filename) Then
-                Dim I As System.IO.Stream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
-                Dim formatter As New BinaryFormatter
-                Dim simpSlice As cSimplificationSlice = DirectCast(formatter.Deserialize(I), cSimplificationSlice)
-                Me.ST = simpSlice.ST
-                Me.nodeIDList = simpSlice.nodeIDList
-                I.Close()
+                Using I As System.IO.Stream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
+                    Dim formatter As New BinaryFormatter With {.Binder = New cSliceBinder}
+                    Dim simpSlice As cSimplificationSlice = DirectCast(formatter.Deserialize(I), cSimplificationSlice)
+                    Me.ST = simpSlice.ST
+                    Me.nodeIDList = simpSlice.nodeIDList
+                End Using
             End If
             origEdgeLayer.SelectAll()
             applySimplificationToMap(False)
@@ -77,6 +95,9 @@ Partial Public Class frmSimplification
 
         If selFeats.Count <> 1 Then
             MsgBox("Exactly one feature must be selected.")
+            FS.Features.ResumeEvents()
+            mapMain.Layers.ResumeEvents()
+            mapMain.ResumeLayout()
             Return
         End If
         Dim fid As Integer = selFeats(0).Fid
@@ -110,6 +131,9 @@ Partial Public Class frmSimplification
             Next
             sw3.Close()
         End If
+        FS.Features.ResumeEvents()
+        mapMain.Layers.ResumeEvents()
+        mapMain.ResumeLayout()
     End Sub
 
     Private Sub mapMain_MouseLeave(sender As Object, e As EventArgs) Handles mapMain.MouseLeave
@@ -182,11 +206,12 @@ Partial Public Class frmSimplification
         Dim bbox As IFeature = New Feature(FeatureType.Line, boxCoords)
         Dim bboxLayer As New FeatureSet(FeatureType.Line)
         bboxLayer.AddFeature(bbox)
-        Dim lineLayer As New LineLayer(bboxLayer)
+        Dim lineLayer As New MapLineLayer(bboxLayer)
         lineLayer.Name = "extent layer"
         lineLayer.Projection = mapMain.Projection
         If mapMain.Layers.Contains(extentLayer) Then mapMain.Layers.Remove(extentLayer)
-        extentLayer = mapMain.Layers.Add(bboxLayer)
+        extentLayer = lineLayer
+        mapMain.Layers.Add(extentLayer)
         mapMain.ViewExtents = view1
     End Sub
     Private Sub mapMain_ViewExtentsChanged(sender As Object, e As ExtentArgs) Handles mapMain.ViewExtentsChanged
