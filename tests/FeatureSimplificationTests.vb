@@ -621,6 +621,9 @@ Public Class FeatureSimplificationTests
             Assert.Equal({e, e}, {st(st(e).LC).parent, st(st(e).RC).parent})
             Assert.True(st(e).d >= st(e - 1).d)
         Next
+        ' The distance metric: the farthest of E from B-C and of B and C from A-E, here B at 3.
+        Dim g = Function(x As Double, y As Double) New geoPoint(x, y)
+        Assert.Equal(3.0, modSegmentCollapse.localHausdorff(g(0, 0), g(2, 3), g(6, 2), g(10, 0), g(8, 0)))
     End Sub
 
     <Fact>
@@ -639,6 +642,9 @@ Public Class FeatureSimplificationTests
             Assert.All(ids, Sub(id) Assert.True(st(id).d <= tol))
         Next
         Assert.Equal(modSegmentCollapse.simplifiedLineNodeIDs(st, -1, 5).Select(Function(id) st(id).XY), modSegmentCollapse.SimplifiedLine(st, -1, 5))
+        ' Three points give a tree without merges, which keeps all three.
+        Dim three = modSegmentCollapse.SimplificationTree(tenPointLine().Take(3))
+        Assert.Equal({0, 1, 2}, modSegmentCollapse.simplifiedLineNodeIDs(three, -1, 3))
     End Sub
 
     <Fact>

@@ -25,20 +25,21 @@ Module modSegmentCollapse
         Return Math.Max(d1, d2)
     End Function
 
-    ''' <summary>This function returns the Hausdorff distance from point E to the triangle ABC.</summary>
+    ''' <summary>This function returns the local Hausdorff distance: the largest of the distances
+    ''' from E to segment BC and from B and C to segment AE.</summary>
     ''' <param name="A">Any geoPoint object</param>
     ''' <param name="B">Any geoPoint object</param>
     ''' <param name="C">Any geoPoint object</param>
     ''' <param name="D">Any geoPoint object</param>
     ''' <param name="E">Any geoPoint object</param>
-    ''' <returns>Returns the Hausdorff distance from point E to the triangle ABC.</returns>
+    ''' <returns>Returns the largest of the three distances.</returns>
     ''' <remarks>D is ignored and maintained in this function so that it conforms to the 
     ''' displacementFunction definition.</remarks>
     Public Function localHausdorff(A As geoPoint, B As geoPoint, C As geoPoint, D As geoPoint, E As geoPoint) As Double
         Dim distances As New List(Of Double) From {
                 BKGeom.distance(E, BKGeom.nearPtOnLineSeg(E, B, C)),
-                BKGeom.distance(E, BKGeom.nearPtOnLineSeg(B, A, E)),
-                BKGeom.distance(E, BKGeom.nearPtOnLineSeg(C, A, E))}
+                BKGeom.distance(B, BKGeom.nearPtOnLineSeg(B, A, E)),
+                BKGeom.distance(C, BKGeom.nearPtOnLineSeg(C, A, E))}
         Return distances.Max
     End Function
 
@@ -461,7 +462,7 @@ Module modSegmentCollapse
         End If
 
         ' Leaves take IDs 0 to n-1 and merges follow, so i stops at n, the leaf count.
-        While (i < ST.Count - 1) AndAlso (ST(i).LC = -1)
+        While (i < ST.Count) AndAlso (ST(i).LC = -1)
             i = i + 1
         End While
 
