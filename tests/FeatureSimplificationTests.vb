@@ -678,7 +678,8 @@ Public Class FeatureSimplificationTests
                      ({g(0, 0), g(5, 0), g(2, 5), g(2, -5)}, scGeomUtils.eIntersectionType.point, g(2, 0)),
                      ({g(0, 0), g(0, 5), g(2, 5), g(2, 7)}, scGeomUtils.eIntersectionType.none, g(0, 0)),
                      ({g(1, 1), g(5, 5), g(3, 3), g(7, 7)}, scGeomUtils.eIntersectionType.line, g(1, 1)),
-                     ({g(0, 0), g(0, 5), g(0, 7), g(0, 9)}, scGeomUtils.eIntersectionType.line, g(0, 0))}
+                     ({g(0, 0), g(0, 5), g(0, 7), g(0, 9)}, scGeomUtils.eIntersectionType.line, g(0, 0)),
+                     ({g(0, 0), g(5, 0), g(2, 0), g(7, 0)}, scGeomUtils.eIntersectionType.line, g(0, 0))}
         For Each c In cases
             Dim r = scGeomUtils.intersection(c.Item1(0), c.Item1(1), c.Item1(2), c.Item1(3))
             Assert.Equal(c.Item2, r.Item2)
@@ -697,6 +698,11 @@ Public Class FeatureSimplificationTests
         Dim w = scGeomUtils.angleWeightedTLPoint(A, E, D, 1)
         Assert.Equal(4.0, w.Y, 9)
         Assert.InRange(w.X, E.X, tl.X)
+        ' A vertex between coincident neighbours stays; one on a straight line splits along it.
+        Dim still = scGeomUtils.TuticLapainePoint(A, E, A)
+        Assert.Equal({3.0, 4.0}, {still.X, still.Y})
+        Dim flat = scGeomUtils.apSmoothExpand(A, New geoPoint(5, 0), D, 0.2)
+        Assert.Equal({4.0, 0.0, 6.0, 0.0}, {flat.Item1.X, flat.Item1.Y, flat.Item2.X, flat.Item2.Y})
     End Sub
 
 #End Region

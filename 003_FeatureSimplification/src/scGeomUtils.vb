@@ -50,7 +50,8 @@ Public Module scGeomUtils
             If m1 = m2 Then ' the lines are parallel 
                 Dim u1 As Double = (C.X - A.X) / (B.X - A.X)
                 Dim u2 As Double = (C.Y - A.Y) / (B.Y - A.Y)
-                If u1 = u2 Then
+                ' Two horizontal lines give u2 = 0 / 0 when they coincide, so C on A-B is tested directly.
+                If u1 = u2 OrElse (B.Y = A.Y AndAlso C.Y = A.Y) Then
                     'in this case there exists a value of U that solves both equations and therefore D is on the line A-B 
                     intersectionPTnLINE = New Tuple(Of geoPoint, eIntersectionType)(A, eIntersectionType.line)
                 Else
@@ -165,6 +166,9 @@ Public Module scGeomUtils
         Dim MNdist As Double = distance(M, N)
         Dim u As Double = AMdist / MNdist
         Dim y As Double = NDdist / MNdist
+        ' For collinear points, or A = D, a sine above is 0 and u or y is NaN or infinite; M and N,
+        ' which then lie on A-E-D, are returned as they are.
+        If Double.IsNaN(u + y) OrElse Double.IsInfinity(u + y) Then Return New Tuple(Of geoPoint, geoPoint)(M, N)
         ' z extends N-M past M by AMdist; w extends M-N past N by NDdist.
         Dim z As geoPoint = BKGeom.addVectors(BKGeom.scaleVector(M, 1 + u), BKGeom.scaleVector(N, -1 * u))
         Dim w As geoPoint = BKGeom.addVectors(BKGeom.scaleVector(N, 1 + y), BKGeom.scaleVector(M, -1 * y))
@@ -212,6 +216,8 @@ Public Module scGeomUtils
     Public Function TuticLapainePoint(A As geoPoint, E As geoPoint, D As geoPoint) As geoPoint
         'smooth the line so that the area is preserved and the points trace the lines 
         ' first calculate and area preserving line for the smoothing 
+        ' Coincident neighbours give no area preservation line, so the vertex stays where it is.
+        If A = D Then Return E
         Dim preservationLine() As geoPoint = areaPreservationLine(A, E, E, D)
         'the area preservation line now runs perpendicular to the a - vertex - d line with the same area so now project straight onto it 
         Dim Cpt As geoPoint = BKGeom.projectPointToLine(A, preservationLine(0), preservationLine(1))
@@ -280,7 +286,7 @@ Public Module scGeomUtils
             ' The factor has magnitude |headDist| / |Bpt|, so the scaled vector has length
             ' headDist with its direction flipped.
             Dim ApreservationDist As Double = -1 * Math.Abs(headDist) / BptMag
-            If Double.IsNaN(ApreservationDist) Then Return {A, B}
+            If Double.IsNaN(ApreservationDist) Then Return {B, C}
             Bpt = BKGeom.scaleVector(Bpt, ApreservationDist)
             Dim newpreservationPoint1 As geoPoint = BKGeom.addVectors(A, Bpt)
             Dim newPreservationPoint2 As geoPoint = BKGeom.addVectors(D, Bpt)
