@@ -648,6 +648,30 @@ Public Class TopologyCartogramTests
         Assert.Equal(42, C.mapTIN.numNodes)
         Assert.Equal(42, C.cartogramTIN.numNodes)
         Assert.Equal("", C.topologyErrorReport())
+
+        ' Ironing with its default grouping on the empty stack: the bottom move is grouped too.
+        C.ironUnboundNeighbors(nodeAt(C.mapTIN, 48, Y(3)))
+        Assert.True(C.undoAvailable())
+        C.ironInteriorNodes()
+    End Sub
+
+    ''' <summary>
+    ''' The grid turned 20° clockwise: buildTRN lays a lattice from (58,Y2) along its edge nearest
+    ''' to +x, so every node off the hull stays where it stands.
+    ''' </summary>
+    <Fact>
+    Public Sub regularMeshRebuiltAsALatticeStaysWhereItIs()
+        Dim C As cCartogram = gridCartogram()
+        Dim fixedNode As Integer = nodeAt(C.mapTIN, 58, Y(2))
+        Dim a As Double = -20 * Math.PI / 180
+        For n = 0 To C.mapTIN.numNodes - 1
+            Dim p As Coordinate = C.mapTIN.nodeCoordinate(n)
+            C.mapTIN.editMoveNode(n, New Coordinate(p.X * Math.Cos(a) - p.Y * Math.Sin(a), p.X * Math.Sin(a) + p.Y * Math.Cos(a)), Nothing)
+        Next
+        C.buildTRN(fixedNode)
+        For n = 0 To C.mapTIN.numNodes - 1
+            If Not C.mapTIN.nodeOnHull(n) Then near(C.mapTIN.nodeCoordinate(n), C.cartogramTIN.nodeCoordinate(n))
+        Next
     End Sub
 
     ''' <summary>
@@ -741,6 +765,28 @@ Public Class TopologyCartogramTests
         near(qt, outFS.GetFeature(0).Coordinates(0))
         Assert.Equal("q", outFS.DataTable.Rows(0)("NAME"))
         Directory.Delete(dir, True)
+    End Sub
+
+    ''' <summary>
+    ''' fastTransformFS redoes an earlier transform of two lines in place, each time from the map's
+    ''' vertices; the vertex off the mesh keeps its place.
+    ''' </summary>
+    <Fact>
+    Public Sub fastTransformRedoesAnEarlierTransformInItsVertexArray()
+        Dim C As cCartogram = gridCartogram()
+        Dim fs As New FeatureSet(FeatureType.Line) With {.Projection = prj}
+        For Each x In {44.0, 50.0}
+            fs.AddFeature(New Feature(FeatureType.Line, {New Coordinate(x, 20), New Coordinate(x + 3, 30), New Coordinate(200, 50)}))
+        Next
+        Dim tfs As FeatureSet = cCartogram.FScopy(fs)
+        C.moveNodes({nodeAt(C.mapTIN, 48, Y(1))}, New List(Of Coordinate) From {New Coordinate(52, Y(1))}, False)
+        C.fastTransformFS(fs, tfs)
+        C.fastTransformFS(fs, tfs)
+        Dim guess As Integer = -1, k As Integer = 0
+        For Each v In fs.Features.SelectMany(Function(f) f.Coordinates)
+            near(C.transformCoordinate(v, guess), New Coordinate(tfs.Vertex(k), tfs.Vertex(k + 1)))
+            k += 2
+        Next
     End Sub
 
     ''' <summary>
@@ -903,6 +949,9 @@ Public Class TopologyCartogramTests
         Assert.False(gridCartogram().saveTransformation(f, False))
         Assert.Equal("keep", File.ReadAllText(f))
         Assert.Equal({f}, Directory.GetFileSystemEntries(dir))
+        ' Nor is a zip that cannot be written, here over a folder of the file's name.
+        Directory.CreateDirectory(f & "2")
+        Assert.False(gridCartogram().saveTransformation(f & "2"))
         Directory.Delete(dir, True)
     End Sub
 
@@ -918,6 +967,8 @@ Public Class TopologyCartogramTests
         Assert.Equal(1, cCartogramUtils.actionMatchIndex(A, A.Skip(1).Take(1)))
         Assert.Equal(0, cCartogramUtils.actionMatchIndex(A, A.Take(2)))
         Assert.Equal(-1, cCartogramUtils.actionMatchIndex(A, {A(1), A(0)}))
+        ' A run that starts at A's last action and goes on past it.
+        Assert.Equal(-1, cCartogramUtils.actionMatchIndex(A, {A(2), A(0)}))
     End Sub
 
     <Fact>
@@ -955,6 +1006,13 @@ Public Class TopologyCartogramTests
             fs.AddFeature(New Feature(FeatureType.Line, {New Coordinate(50, 50), off}))
             Assert.Null(C.transformFeatureSet(fs))
         Next
+        ' As a shapefile, such a set is not carried either.
+        Dim dir As String = newFolder()
+        Dim lines As New FeatureSet(FeatureType.Line) With {.Projection = prj}
+        lines.AddFeature(New Feature(FeatureType.Line, {New Coordinate(50, 50), inside}))
+        lines.SaveAs(Path.Combine(dir, "in.shp"), True)
+        Assert.False(C.transformShapefile(Path.Combine(dir, "in.shp"), Path.Combine(dir, "out.shp")))
+        Directory.Delete(dir, True)
     End Sub
 
     <Fact>

@@ -654,7 +654,7 @@ Public Class cCartogram
     ''' <summary>
     ''' Writes both networks' edges and the action history into a new folder, zips its files and
     ''' deletes the folder. With overwriteIfExists False and an existing file, returns False without
-    ''' writing the zip.
+    ''' writing the zip; it also returns False when the zip cannot be saved.
     ''' </summary>
     Public Function saveTransformation(filename As String, Optional overwriteIfExists As Boolean = True) As Boolean
 
@@ -697,14 +697,14 @@ Public Class cCartogram
         End If
 
         'zip up the shapefiles
+        Dim done As Boolean = False
         Using zip As New ZipFile()
             ' Files go to the zip root, where loadTransformation looks for source.shp, target.shp
             ' and action.txt.
             zip.AddFiles(Directory.GetFiles(fname), False, "")  'adds files to the zip, internally in root folder
-            Dim done As Boolean = False
             Dim kz As Integer = 0
             ' Makes up to ten save attempts with waits of 1, 4, 9 … 100 ms, 385 ms in all. After
-            ' the tenth failure the loop ends without raising the error.
+            ' the tenth failure the loop ends without raising the error, and False is returned.
             While done = False And kz < 10
                 kz += 1
                 done = True
@@ -721,7 +721,7 @@ Public Class cCartogram
         'delete the temporary folder and all its contents
         TalneTro.bkFiles.deleteFolderAndContents(fname)
 
-        Return True
+        Return done
     End Function
 
     ''' <summary>
@@ -953,8 +953,8 @@ Public Class cCartogram
     'Function to find the actions of the last group
     Public Function lastActionGroup() As List(Of IAction)
         ' Walks down from the top while actions are flagged GroupWithPrevious. The first unflagged
-        ' action starts the group and is included. Returns Nothing, not an empty list, when the
-        ' stack is empty.
+        ' action, or the bottom one, starts the group and is included. Returns Nothing, not an
+        ' empty list, when the stack is empty.
         If actionStack.Count = 0 Then Return Nothing
 
         Dim output As New List(Of IAction)
@@ -964,7 +964,7 @@ Public Class cCartogram
         Dim act As IAction = stepper.Current
         output.Add(act)
         While act.GroupWithPrevious
-            stepper.MoveNext()
+            If Not stepper.MoveNext() Then Exit While
             act = stepper.Current
             output.Add(act)
         End While
@@ -2216,15 +2216,17 @@ Public Class cCartogram
         Dim c2 As New Coordinate(c1.X + 100, c1.Y)
         Dim c3 As Coordinate
         Dim nodeEdges As List(Of Integer) = mapTIN.nodeEdgeIDs(fixedNode)
-        ' Picks the edge at the smallest angle from the +x direction, since c2 lies 100 units to
-        ' the right of the start node. If no edge is under 180, E stays -1 and nothing is built.
+        ' Picks the edge at the smallest angle either side of the +x direction, since c2 lies 100
+        ' units to the right of the start node. The angle is in radians and keeps its sign
+        ' (counterclockwise positive), so the rotation below turns the lattice the edge's way. If
+        ' no edge is under 180, E stays -1 and nothing is built.
         Dim maxAngle As Double = 180
         Dim angle As Double
         For Each edge As Integer In nodeEdges
             Dim nextNode As Integer = mapTIN.otherNode(fromNode, edge)
             c3 = mapTIN.nodeCoordinate(nextNode)
-            angle = BKGeom.angle(c1.X, c1.Y, c2.X, c2.Y, c3.X, c3.Y, False, True)
-            If angle < maxAngle Then
+            angle = BKGeom.angle(c1.X, c1.Y, c2.X, c2.Y, c3.X, c3.Y, False, False)
+            If Math.Abs(angle) < Math.Abs(maxAngle) Then
                 maxAngle = angle
                 E = edge
             End If
@@ -2611,7 +2613,8 @@ Public Class cCartogram
         End If
         Dim tTriangle As Integer = -1
         Dim tFPt As Integer = 0
-        For Each shp As ShapeRange In origTransform.ShapeIndices
+        Dim shpStart As Integer = 0
+        For Each shp As ShapeRange In origFS.ShapeIndices
             Dim sendFeat As Boolean = True
             If transformXT IsNot Nothing AndAlso origTransform IsNot Nothing Then
                 If Not CType(origTransform.GetFeature(tFPt), Feature).Envelope.ToExtent.Intersects(transformXT) Then sendFeat = False
@@ -2624,10 +2627,11 @@ Public Class cCartogram
                     For Each vert As Vertex In part
                         tTriangle = mapTIN.TriangleContainingPoint(vert.X, vert.Y, tolerance, currentTri)
                         currentTri = tTriangle
-                        triangleExcluded(tTriangle)
-
-                        Dim V As Vertex = BarycentricToEuclidean(EuclideanToBarycentric(vert.X, vert.Y, tTriangle, mapTIN), tTriangle, cartogramTIN)
-                        Dim tFCInt As Integer = vertStart + 2 * pNum
+                        ' A vertex outside the mesh or in an excluded triangle keeps its place.
+                        Dim V As Vertex = vert
+                        If Not (triangleExcluded(tTriangle) Or tTriangle = -1) Then V = BarycentricToEuclidean(EuclideanToBarycentric(vert.X, vert.Y, tTriangle, mapTIN), tTriangle, cartogramTIN)
+                        ' StartIndex counts from the shape's first vertex, and each vertex takes two slots.
+                        Dim tFCInt As Integer = 2 * (shpStart + vertStart + pNum)
                         origTransform.Vertex(tFCInt) = V.X
                         vert.X = V.X
 
@@ -2640,6 +2644,7 @@ Public Class cCartogram
             End If
             If PT IsNot Nothing Then PT.setCompleted(tFPt + 1)
             tFPt = tFPt + 1
+            shpStart += shp.NumPoints
         Next
         origTransform.Features.ResumeEvents()
         If PT IsNot Nothing Then PT.finishTask("")
@@ -2688,6 +2693,7 @@ Public Class cCartogram
         'now create a transformFS and transform every feature
 
         Dim transformFS As FeatureSet = transformFeatureSet(dataFS, , , , tolerance, PT)
+        If transformFS Is Nothing Then Return False
         transformFS.DataTable = dataFS.DataTable
         transformFS.SaveAs(outputSF, True)
 

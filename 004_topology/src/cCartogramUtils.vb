@@ -293,8 +293,8 @@ Public Module cCartogramUtils
 
         For Each I As Integer In allIndex
 
-            'Check each match from beginning to end for B phases
-            Dim allPresent As Boolean = True
+            'Check each match from beginning to end for B phases; B cannot be all present if it runs past A's end
+            Dim allPresent As Boolean = B.Count <= A.Count - I
             For j = 0 To Math.Min(B.Count, A.Count - I) - 1
                 If A(I + j).Description <> B(j).Description Then allPresent = False
             Next
