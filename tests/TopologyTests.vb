@@ -124,6 +124,12 @@ Public Class TopologyTests
         Dim inner = Enumerable.Range(0, D.numEdges).Single(Function(e) D.LPoly(e) > -1 AndAlso D.RPoly(e) > -1)
         Assert.Equal({0, 1}, {D.LPoly(inner), D.RPoly(inner)}.OrderBy(Function(p) p))
         Assert.True(D.nodeOnHull(D.FromNode(inner)))
+        ' Round every polygon and the void, each edge is the one before the next.
+        For p = -1 To D.numPolys - 1
+            For Each e In D.polyEdgeIDs(p)
+                Assert.Equal(e, D.prevEdgeAroundPoly(D.nextEdgeAroundPoly(e, p), p))
+            Next
+        Next
 
         Dim dir = tempDir()
         Try
@@ -210,10 +216,16 @@ Public Class TopologyTests
         ' from centre (10,10) to centre (10,0).
         Dim c = nodeAt(T, 5, 5), k = nodeAt(T, 15, 5)
         Dim e = T.sharedEdge_nodes(c, k)
+        Dim O = T.copyTIN(), triangles = Function(W As cTriangularNetwork) Enumerable.Range(0, W.numPolys).Select(Function(p) String.Join(",", W.polyNodeIDs(p).OrderBy(Function(n) n))).ToList
+        Dim was = triangles(O)
         Assert.True(T.flipEdge(e))
         Assert.Equal({nodeAt(T, 10, 0), nodeAt(T, 10, 10)}.OrderBy(Function(n) n), {T.FromNode(e), T.ToNode(e)}.OrderBy(Function(n) n))
         Assert.Equal(-1, T.sharedEdge_nodes(c, k))
         assertWhole(T)
+        ' Flipping the spokes beside it too leaves the copy's triangles as they were.
+        T.flipEdge(T.sharedEdge_nodes(nodeAt(T, 10, 10), c))
+        T.flipEdge(T.sharedEdge_nodes(nodeAt(T, 10, 10), k))
+        Assert.Equal(was, triangles(O))
 
         ' Splitting an interior edge adds a node at its middle, three edges and two triangles.
         Dim counts = {T.numNodes, T.numEdges, T.numPolys}
@@ -293,6 +305,17 @@ Public Class TopologyTests
         Assert.True(T.LPoly(hull) = -1 Or T.RPoly(hull) = -1)
         Assert.Equal(25.0, T.nodeCoordinate(T.FromNode(hull)).X)
         Assert.Equal(25.0, T.nodeCoordinate(T.ToNode(hull)).X)
+    End Sub
+
+    <Fact>
+    Public Sub extendedNeighborsAreCountedInRingsOfEdges()
+        ' Round the centre (10,10): its four corners, then the sixteen nodes two edges away, all
+        ' but the grid's four outer corners.
+        Dim T = gridTIN()
+        Dim ring2 = T.nodeExtendedNeighbors(nodeAt(T, 10, 10), 2, False)
+        Assert.Equal(16, ring2.Count)
+        Assert.All(ring2, Sub(nb) Assert.Equal(2.0, nb.distance))
+        Assert.Equal(21, T.nodeExtendedNeighbors(nodeAt(T, 10, 10), 2).Count)
     End Sub
 
     <Fact>

@@ -738,9 +738,10 @@ Public Class DoublyConnectedEdgeList
 
     Public Function prevEdgeAroundPoly(curEdgeID As Integer, polyID As Integer) As Integer
         'uses brute force for now...
-        Dim fromNode As Integer = Me.FromNode(curEdgeID)
+        ' The previous edge ends at the node where curEdgeID starts going round polyID.
+        Dim fromNode As Integer = Me.edgeStartNodeID(curEdgeID, polyID)
         'get the outmost edgeID round the FromNode
-        Dim edges As List(Of Integer) = Me.polyEdgeIDs(fromNode)
+        Dim edges As List(Of Integer) = Me.nodeEdgeIDs(fromNode)
         Dim prevEdge As Integer = -1
         For Each edgeID In edges
             If Me.NextForward(edgeID) = curEdgeID And Me.RPoly(edgeID) = polyID Then
@@ -1051,12 +1052,12 @@ Public Class DoublyConnectedEdgeList
     Public Function copyDCEL() As DoublyConnectedEdgeList
         Dim newDCEL As New DoublyConnectedEdgeList
         With newDCEL
-            ' The feature sets are duplicated, but the start-list array and the void list are the
-            ' same objects in both DCELs.
+            ' The feature sets, the start-list array and the void list are all duplicated, so
+            ' editing one DCEL leaves the other as it was.
             .pEdgeFS = FS.DuplicateFeatureSet(pEdgeFS, True)
             .pNodeFS = FS.DuplicateFeatureSet(pNodeFS, True)
-            .pPolyEdge = Me.pPolyEdge
-            .pNullPolyEdge = Me.pNullPolyEdge
+            .pPolyEdge = If(Me.pPolyEdge Is Nothing, Nothing, Me.pPolyEdge.Select(Function(L) New List(Of Integer)(L)).ToArray)
+            .pNullPolyEdge = If(Me.pNullPolyEdge Is Nothing, Nothing, New List(Of Integer)(Me.pNullPolyEdge))
             .prj = Me.pPrj
         End With
         Return newDCEL
@@ -1201,7 +1202,8 @@ Public Class DoublyConnectedEdgeList
         ' nbDist=2 from node 5, node 5 gets 0, its neighbours get 1, and their new neighbours get
         ' 2.
         For dist = 1 To nbDist
-            inputNodeIDs = newNodeIDs
+            ' Every node already given a distance is kept out of the next ring.
+            inputNodeIDs = New SortedSet(Of Integer)(nodeDist.Keys)
             newNodeIDs = Me.nodeNeighborIDs(base, inputNodeIDs)
             For Each newNode In newNodeIDs
                 ' nodeDist.Add throws if a node is found a second time, so each node must first
