@@ -877,6 +877,13 @@ Public Class TopologyCartogramTests
         MA.densifyFeatures(30)
         Assert.True(MA.insertPtFS.NumRows > 0)
         Assert.Equal(MA.insertPtFS.NumRows, MA.insertPtFS.DataTable.Rows.Count)
+        ' The points put after one vertex run away from it in their insertion order.
+        Dim D As FeatureSet = districts()
+        For Each g In MA.insertPtFS.DataTable.Rows.Cast(Of DataRow).GroupBy(Function(r) (CInt(r("FeatID")), CInt(r("PriorVertexID"))))
+            Dim v As Coordinate = D.Features(g.Key.Item1).Coordinates(g.Key.Item2)
+            Dim away = g.OrderBy(Function(r) CInt(r("InsertSeq"))).Select(Function(r) Math.Abs(CDbl(r("X")) - v.X) + Math.Abs(CDbl(r("Y")) - v.Y)).ToList
+            Assert.Equal(away.OrderBy(Function(x) x), away)
+        Next
         Dim dir As String = newFolder()
         Assert.True(MA.saveToFolder(dir))
         Dim tri As FeatureSet = TalneTro.dsUtils.FS.loadInFeatureMode(Path.Combine(dir, "Triangles.shp"))

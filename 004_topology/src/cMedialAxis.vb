@@ -238,7 +238,7 @@ Public Class cMedialAxis
 
                 For ipt = 0 To insertPts.Count - 1
 
-                    addPointToInsertionTable(Anode, Bnode, New Coordinate(insertPts(ipt).X, insertPts(ipt).Y), ipt, iTable)
+                    addPointToInsertionTable(Math.Min(Anode, Bnode), Math.Max(Anode, Bnode), New Coordinate(insertPts(ipt).X, insertPts(ipt).Y), ipt, iTable, insertPts.Count)
 
                 Next
             End If
@@ -333,10 +333,11 @@ Public Class cMedialAxis
     End Sub
     ''' <summary>
     ''' One row is written per feature whose consecutive vertices lie on this node pair, so a
-    ''' boundary shared by two features gets a row for each.
+    ''' boundary shared by two features gets a row for each. seqAfterPrior counts the numInserted
+    ''' points from priorNode; a feature running from postNode numbers them from its own end.
     ''' </summary>
     Private Sub addPointToInsertionTable(ByVal priorNode As Integer, ByVal postNode As Integer, ByVal newPt As Coordinate,
-                                         ByVal seqAfterPrior As Integer, ByVal insertTable As DataTable)
+                                         ByVal seqAfterPrior As Integer, ByVal insertTable As DataTable, Optional ByVal numInserted As Integer = 1)
         'Set up the point to be added on the feature curve between priorNode and postNode
         'Looks up the above relationship in the node-feature MD
         Dim pRelList As List(Of sNodePairRel) = NodePairRelations(priorNode, postNode)
@@ -344,9 +345,11 @@ Public Class cMedialAxis
         For Each prel As sNodePairRel In pRelList
             'If there is an entry,
             Dim irow As DataRow = insertTable.NewRow
+            Dim seq As Integer = seqAfterPrior
+            If Not pNodeFeatureMD(priorNode).Contains(New sNodeFeatInfo With {.fsName = prel.FS.Name, .featID = prel.FeatID, .vertexNum = prel.priorNodeID}) Then seq = numInserted - 1 - seqAfterPrior
             'Before using this function we need to fill new rows with these data
             '   fsName  FeatID      PriorVertexID   InsertionSequence   X   Y
-            irow.ItemArray = {prel.FS.Name, prel.FeatID, prel.priorNodeID, seqAfterPrior, newPt.X, newPt.Y}
+            irow.ItemArray = {prel.FS.Name, prel.FeatID, prel.priorNodeID, seq, newPt.X, newPt.Y}
             insertTable.Rows.Add(irow)
         Next
     End Sub
