@@ -804,6 +804,25 @@ Public Class TopologyCartogramTests
         near(New Coordinate(58, Y(4)), C.cartogramTIN.nodeCoordinate(n))
     End Sub
 
+    ''' <summary>
+    ''' The fit on the map holds its hull nodes where the map has them: a map lying 1000 to the
+    ''' right of its cartogram answers a nudge as the map lying under it does, 1000 to the right.
+    ''' </summary>
+    <Fact>
+    Public Sub optimalFitOnAMapAwayFromItsCartogramMovesItTheSame()
+        Dim C As cCartogram = gridCartogram()
+        Dim S As New cCartogram(New cCartogram(New Extent(1000, 0, 1100, 100), 20.0, prj).mapTIN, gridCartogram().cartogramTIN)
+        For Each K In {C, S}
+            Dim cage As cCageTransform = nudge(K, cCageTransform.eTransformMethod.optimalOnMap)
+            Assert.Empty(cage.solve())
+            Assert.Empty(cage.apply())
+        Next
+        For n = 0 To C.mapTIN.numNodes - 1
+            Dim m As Coordinate = S.mapTIN.nodeCoordinate(n)
+            near(C.mapTIN.nodeCoordinate(n), New Coordinate(m.X - 1000, m.Y), 0.0001)
+        Next
+    End Sub
+
     <Fact>
     Public Sub districtBoundariesGiveJunctionsSpokesPathsAndANewMesh()
         Dim C As cCartogram = gridCartogram()
@@ -964,6 +983,17 @@ Public Class TopologyCartogramTests
         Assert.Null(mixed.solve())
         Assert.Empty(mixed.apply())
         Assert.Equal(1, C.numActions())
+
+        ' On one triangle every working node is on the hull: the fit on the map has nothing to solve.
+        Dim T As New cTriangularNetwork
+        For Each p In {New Coordinate(0, 0), New Coordinate(120, 0), New Coordinate(58, Y(4))}
+            T.addPoint(p)
+        Next
+        Dim one As New cCartogram(T, Nothing)
+        Dim fit As cCageTransform = nudge(one, cCageTransform.eTransformMethod.optimalOnMap)
+        Assert.Null(fit.solve())
+        Assert.Empty(fit.apply())
+        Assert.Equal(0, one.numActions())
     End Sub
 
     <Fact>

@@ -722,18 +722,11 @@ Public Class cCageTransform
     ''' coordinates.
     ''' </summary>
     Function solveOptimalMap() As SortedSet(Of Integer)
-        If validNodeIDs.Count = 0 Then
-            ' With no valid nodes a non-empty set is returned: the working node IDs, or {-1} when
-            ' there are none.
-            If pNodeIDs.Count > 0 Then
-                Return pNodeIDs
-            Else
-                Return New SortedSet(Of Integer) From {-1}
-            End If
-        End If
-
         pMapNodesChanged = False
         pCartNodesChanged = False
+
+        ' With no valid nodes there is nothing to solve, as in solveOptimalCartogram.
+        If validNodeIDs.Count = 0 Then Return Nothing
 
         'deformation mat, from source points moved onto the map
         Dim dX As New DenseMatrix(origPt.Count, 2)
@@ -765,7 +758,8 @@ Public Class cCageTransform
                     Dim nid As Integer = nIDs(k)
                     If pNodeIDs.Contains(nid) Then
                         Dim mc As Coordinate = CT.nodeCoordinate(nid)
-                        nodeVec.Add(mc)
+                        ' A fixed node is held at its map coordinate, the space of the targets.
+                        nodeVec.Add(MT.nodeCoordinate(nid))
                         nodesInTri.Add(New PointF(mc.X, mc.Y))
                         If validNodeIDs.Contains(nid) Then
                             E_ids.Add(validNodeLookup(nid))
