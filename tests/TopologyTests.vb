@@ -124,6 +124,12 @@ Public Class TopologyTests
         Dim inner = Enumerable.Range(0, D.numEdges).Single(Function(e) D.LPoly(e) > -1 AndAlso D.RPoly(e) > -1)
         Assert.Equal({0, 1}, {D.LPoly(inner), D.RPoly(inner)}.OrderBy(Function(p) p))
         Assert.True(D.nodeOnHull(D.FromNode(inner)))
+        ' Round every polygon and the void, each edge is the one before the next.
+        For p = -1 To D.numPolys - 1
+            For Each e In D.polyEdgeIDs(p)
+                Assert.Equal(e, D.prevEdgeAroundPoly(D.nextEdgeAroundPoly(e, p), p))
+            Next
+        Next
 
         Dim dir = tempDir()
         Try
@@ -210,10 +216,16 @@ Public Class TopologyTests
         ' from centre (10,10) to centre (10,0).
         Dim c = nodeAt(T, 5, 5), k = nodeAt(T, 15, 5)
         Dim e = T.sharedEdge_nodes(c, k)
+        Dim O = T.copyTIN(), triangles = Function(W As cTriangularNetwork) Enumerable.Range(0, W.numPolys).Select(Function(p) String.Join(",", W.polyNodeIDs(p).OrderBy(Function(n) n))).ToList
+        Dim was = triangles(O)
         Assert.True(T.flipEdge(e))
         Assert.Equal({nodeAt(T, 10, 0), nodeAt(T, 10, 10)}.OrderBy(Function(n) n), {T.FromNode(e), T.ToNode(e)}.OrderBy(Function(n) n))
         Assert.Equal(-1, T.sharedEdge_nodes(c, k))
         assertWhole(T)
+        ' Flipping the spokes beside it too leaves the copy's triangles as they were.
+        T.flipEdge(T.sharedEdge_nodes(nodeAt(T, 10, 10), c))
+        T.flipEdge(T.sharedEdge_nodes(nodeAt(T, 10, 10), k))
+        Assert.Equal(was, triangles(O))
 
         ' Splitting an interior edge adds a node at its middle, three edges and two triangles.
         Dim counts = {T.numNodes, T.numEdges, T.numPolys}
@@ -293,6 +305,17 @@ Public Class TopologyTests
         Assert.True(T.LPoly(hull) = -1 Or T.RPoly(hull) = -1)
         Assert.Equal(25.0, T.nodeCoordinate(T.FromNode(hull)).X)
         Assert.Equal(25.0, T.nodeCoordinate(T.ToNode(hull)).X)
+    End Sub
+
+    <Fact>
+    Public Sub extendedNeighborsAreCountedInRingsOfEdges()
+        ' Round the centre (10,10): its four corners, then the sixteen nodes two edges away, all
+        ' but the grid's four outer corners.
+        Dim T = gridTIN()
+        Dim ring2 = T.nodeExtendedNeighbors(nodeAt(T, 10, 10), 2, False)
+        Assert.Equal(16, ring2.Count)
+        Assert.All(ring2, Sub(nb) Assert.Equal(2.0, nb.distance))
+        Assert.Equal(21, T.nodeExtendedNeighbors(nodeAt(T, 10, 10), 2).Count)
     End Sub
 
     <Fact>
@@ -827,6 +850,25 @@ Public Class TopologyCartogramTests
         near(New Coordinate(58, Y(4)), C.cartogramTIN.nodeCoordinate(n))
     End Sub
 
+    ''' <summary>
+    ''' The fit on the map holds its hull nodes where the map has them: a map lying 1000 to the
+    ''' right of its cartogram answers a nudge as the map lying under it does, 1000 to the right.
+    ''' </summary>
+    <Fact>
+    Public Sub optimalFitOnAMapAwayFromItsCartogramMovesItTheSame()
+        Dim C As cCartogram = gridCartogram()
+        Dim S As New cCartogram(New cCartogram(New Extent(1000, 0, 1100, 100), 20.0, prj).mapTIN, gridCartogram().cartogramTIN)
+        For Each K In {C, S}
+            Dim cage As cCageTransform = nudge(K, cCageTransform.eTransformMethod.optimalOnMap)
+            Assert.Empty(cage.solve())
+            Assert.Empty(cage.apply())
+        Next
+        For n = 0 To C.mapTIN.numNodes - 1
+            Dim m As Coordinate = S.mapTIN.nodeCoordinate(n)
+            near(C.mapTIN.nodeCoordinate(n), New Coordinate(m.X - 1000, m.Y), 0.0001)
+        Next
+    End Sub
+
     <Fact>
     Public Sub districtBoundariesGiveJunctionsSpokesPathsAndANewMesh()
         Dim C As cCartogram = gridCartogram()
@@ -900,6 +942,13 @@ Public Class TopologyCartogramTests
         MA.densifyFeatures(30)
         Assert.True(MA.insertPtFS.NumRows > 0)
         Assert.Equal(MA.insertPtFS.NumRows, MA.insertPtFS.DataTable.Rows.Count)
+        ' The points put after one vertex run away from it in their insertion order.
+        Dim D As FeatureSet = districts()
+        For Each g In MA.insertPtFS.DataTable.Rows.Cast(Of DataRow).GroupBy(Function(r) (CInt(r("FeatID")), CInt(r("PriorVertexID"))))
+            Dim v As Coordinate = D.Features(g.Key.Item1).Coordinates(g.Key.Item2)
+            Dim away = g.OrderBy(Function(r) CInt(r("InsertSeq"))).Select(Function(r) Math.Abs(CDbl(r("X")) - v.X) + Math.Abs(CDbl(r("Y")) - v.Y)).ToList
+            Assert.Equal(away.OrderBy(Function(x) x), away)
+        Next
         Dim dir As String = newFolder()
         Assert.True(MA.saveToFolder(dir))
         Dim tri As FeatureSet = TalneTro.dsUtils.FS.loadInFeatureMode(Path.Combine(dir, "Triangles.shp"))
@@ -985,6 +1034,17 @@ Public Class TopologyCartogramTests
         Assert.Null(mixed.solve())
         Assert.Empty(mixed.apply())
         Assert.Equal(1, C.numActions())
+
+        ' On one triangle every working node is on the hull: the fit on the map has nothing to solve.
+        Dim T As New cTriangularNetwork
+        For Each p In {New Coordinate(0, 0), New Coordinate(120, 0), New Coordinate(58, Y(4))}
+            T.addPoint(p)
+        Next
+        Dim one As New cCartogram(T, Nothing)
+        Dim fit As cCageTransform = nudge(one, cCageTransform.eTransformMethod.optimalOnMap)
+        Assert.Null(fit.solve())
+        Assert.Empty(fit.apply())
+        Assert.Equal(0, one.numActions())
     End Sub
 
     <Fact>
