@@ -317,6 +317,11 @@ Public Class TopologyTests
         Assert.Equal(40 + 2 * Math.Sqrt(125), length, 6)
         ' No original corner moved.
         Assert.Equal(20.0, C.nodeCoordinate(4).X)
+        ' The nearest locked edge, as the Simplifier's error metrics ask: from (3, 4) the square's
+        ' left side. The search's ring wraps round nodes of the fill on its way out.
+        Dim nearest = Threading.Tasks.Task.Run(Function() cTINUtils.nearestConstrainedEdge(New geoPoint(3, 4), C))
+        Assert.True(nearest.Wait(10000))
+        Assert.Equal(3.0, nearest.Result.distance, 9)
     End Sub
 
     <Fact>
@@ -367,6 +372,7 @@ Public Class TopologyTests
 
         ' Flips that even out node degrees, away from the hull and never on a locked edge.
         Dim flips = cTINUtils.filterEdgesByFlipNodeEquality(C, 1, True)
+        Assert.All(flips, Sub(e) Assert.True(C.LPoly(e) > -1 And C.RPoly(e) > -1))
         Dim flipped = cTINUtils.flipEdges(C, flips, True, Nothing, 10)
         Assert.InRange(flipped, 1, flips.Count)
         Assert.Equal(10 + 2 * Math.Sqrt(34), lockedLength(), 6)

@@ -96,9 +96,7 @@ Public Module cTINUtils
                             ec -= 1
                         Else
                             Dim ef As List(Of Integer) = T.polyEdgeIDs(oThreshPoly)
-                            ' Drop the opened edge, then both ring neighbours. Where the new
-                            ' triangle shares an edge with a neighbour, that edge would otherwise
-                            ' enter the ring twice. Remove does nothing for an ID not in the list.
+                            ' Drop the opened edge. Remove does nothing for an ID not in the list.
                             ef.Remove(pq.edgeID)
 
                             Dim fromLL As LinkedListNode(Of (edgeID As Integer, distance As Double, onFromSide As Boolean, isPending As Boolean))
@@ -108,13 +106,28 @@ Public Module cTINUtils
                             Dim toLL As LinkedListNode(Of (edgeID As Integer, distance As Double, onFromSide As Boolean, isPending As Boolean))
                             If llN.Next Is Nothing Then toLL = ll.First Else toLL = llN.Next
 
-                            ef.Remove(fromLL.Value.edgeID)
-                            ef.Remove(toLL.Value.edgeID)
-
                             Dim cn As Integer
                             ' cn is the ring node where insertion starts. Each inserted edge must
                             ' begin at cn, so the new edges join the ring in order after fromLL.
                             If pq.onFromSide Then cn = T.FromNode(pq.edgeID) Else cn = T.ToNode(pq.edgeID)
+
+                            ' A ring neighbour that is an edge of the new triangle, as when the ring
+                            ' wraps around a node, is now inside the ring: it leaves both ef and the
+                            ' ring, a pending constrained one counting first. Sharing fromLL's edge,
+                            ' the chain starts at that edge's far node.
+                            For Each nb In {fromLL, toLL}
+                                If ef.Remove(nb.Value.edgeID) Then
+                                    If nb.Value.isPending Then
+                                        ec -= 1
+                                        If T.edgeConstrained(nb.Value.edgeID) AndAlso nb.Value.distance < bestE.distance Then bestE = (nb.Value.edgeID, nb.Value.distance)
+                                    End If
+                                    If nb Is fromLL Then
+                                        cn = T.otherNode(cn, nb.Value.edgeID)
+                                        If fromLL.Previous Is Nothing Then fromLL = ll.Last Else fromLL = fromLL.Previous
+                                    End If
+                                    ll.Remove(nb)
+                                End If
+                            Next
 
                             Dim eq As Queue(Of Integer) = New Queue(Of Integer)(ef)
                             Do While eq.Count > 0
@@ -526,7 +539,9 @@ Public Module cTINUtils
                 ' would worsen the balance by at least that much.
                 If Not keepEdgesWhereFlipWouldImproveEquality Then improvement = -improvement
 
-                If improvement >= equalityImprovementThreshold Then
+                ' A hull edge has no node on one side (degree 0) and cannot be flipped, so it is
+                ' left out whichever way the flag is set.
+                If improvement >= equalityImprovementThreshold And .lPoly(e) > -1 And .rPoly(e) > -1 Then
                     flagEdges.Add(e)
                 End If
                 If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
