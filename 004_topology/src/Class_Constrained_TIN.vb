@@ -242,7 +242,7 @@ Public Class cConstrainedTIN
         Dim c As Boolean = edgeConstrained(edgeID)
         If c Then edgeConstrained(edgeID) = False
 
-        Dim s As Boolean = MyBase.splitEdge(edgeID, newLoc, True)
+        Dim s As Boolean = MyBase.splitEdge(edgeID, newLoc, makeDelauney)
 
         If s And c Then
             Dim newNode As Integer = numNodes - 1

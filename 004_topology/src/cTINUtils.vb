@@ -443,7 +443,7 @@ Public Module cTINUtils
                 'both nodes or either
                 If Not requireBothNodes And numConstrainedNodes = 1 Then flagFound = True
                 If flagFound = keepConstrained Then flagEdges.Add(e)
-                If Not progTrack Is Nothing Then progTrack.setCompleted(e + 1)
+                If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
             Next
         End With
         If Not progTrack Is Nothing Then progTrack.finishTask("identifying edges that meet node constraint...")
@@ -491,7 +491,7 @@ Public Module cTINUtils
                     If Not requireBothNodes And numConstrainedNodes = 1 Then flagFound = True
                     If flagFound = keepConstrained Then flagEdges.Add(e)
                 End If
-                If Not progTrack Is Nothing Then progTrack.setCompleted(e + 1)
+                If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
             Next
         End With
         If Not progTrack Is Nothing Then progTrack.finishTask("identifying edges that meet flip node constraint condition...")
@@ -596,14 +596,14 @@ Public Module cTINUtils
         If edges Is Nothing Then edges = BKU.Sorting.sequenceVector(TIN.numEdges)
 
         With TIN
-            If Not progTrack Is Nothing Then progTrack.setTotal(.numEdges)
+            If Not progTrack Is Nothing Then progTrack.setTotal(edges.Count)
             For n = 0 To edges.Count - 1
                 Dim ei As Integer = edges(n)
                 Dim P1 As geoPoint = TIN.nodeGeo(.FromNode(ei))
                 Dim P2 As geoPoint = TIN.nodeGeo(.ToNode(ei))
                 Dim mPt As geoPoint = BKGeom.midPoint(P1, P2)
                 .addPoint(New Coordinate(mPt.X, mPt.Y), True, 0.00001)
-                If Not progTrack Is Nothing Then progTrack.setCompleted(ei + 1)
+                If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
             Next
             If Not progTrack Is Nothing Then progTrack.finishTask("splitting angles...")
             ' The node index and vertices are rebuilt once at the end, not after each point.
@@ -629,19 +629,19 @@ Public Module cTINUtils
 
         Dim num As Integer = 0
         With TIN
-            If Not progTrack Is Nothing Then progTrack.setTotal(.numEdges)
+            If Not progTrack Is Nothing Then progTrack.setTotal(edges.Count)
             For n = 0 To edges.Count - 1
                 Dim ei As Integer = edges(n)
                 Dim isHull As Boolean = False
-                ' An edge is flipped only when none of the four nodes of its two triangles lies on
-                ' the hull.
-                If .nodeOnHull(.FromNode(ei)) Or .nodeOnHull(.ToNode(ei)) Or .nodeOnHull(.leftNode(ei)) Or .nodeOnHull(.rightNode(ei)) Then isHull = True
+                ' With avoidHull, an edge is flipped only when none of the four nodes of its two
+                ' triangles lies on the hull.
+                If avoidHull AndAlso (.nodeOnHull(.FromNode(ei)) Or .nodeOnHull(.ToNode(ei)) Or .nodeOnHull(.leftNode(ei)) Or .nodeOnHull(.rightNode(ei))) Then isHull = True
                 If Not isHull Then
                     ' num counts only the flips that flipEdge reports as done.
                     Dim flipped As Boolean = .flipEdge(ei)
                     If flipped Then num += 1
                 End If
-                If Not progTrack Is Nothing Then progTrack.setCompleted(ei + 1)
+                If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
             Next
             If Not progTrack Is Nothing Then progTrack.finishTask("flipping edges...")
             .updateVertices()
@@ -661,7 +661,7 @@ Public Module cTINUtils
 
         Dim num As Integer = 0
         With TIN
-            If Not progTrack Is Nothing Then progTrack.setTotal(.numEdges)
+            If Not progTrack Is Nothing Then progTrack.setTotal(nodes.Count)
             For n = 0 To nodes.Count - 1
                 Dim ni As Integer = nodes(n)
                 ' Hull nodes never move, and progress advances only for non-hull nodes.

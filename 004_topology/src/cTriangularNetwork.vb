@@ -964,7 +964,14 @@ Public Class cTriangularNetwork
                     ' that edge into four triangles.
                     insertPointOnConvexHull(C.X, C.Y, edgeID, makeDelauney)
                 Else
-                    splitEdge(edgeID, geo(C.X, C.Y), True)
+                    splitEdge(edgeID, geo(C.X, C.Y), makeDelauney)
+                    ' splitEdge flips nothing itself, so the four triangles round the new node are
+                    ' tested here, as the other insertion paths test theirs.
+                    If makeDelauney Then
+                        For Each triID As Integer In nodePolyIDs(numNodes - 1)
+                            Me.forceDelauney(numNodes - 1, triID, 0.1)
+                        Next
+                    End If
                 End If
             Else
                 ' If the point is outside the convex hull
@@ -3086,7 +3093,7 @@ Public Class cTriangularNetwork
         nodeEdge(lastEdgeToNode) = splitEdgeID
         ' The index is rebuilt because the deleted node's entry would otherwise remain in it.
         updateNodeIndex(False)
-
+        Return True
     End Function
     ''' <summary>
     ''' Splits edgeID at newLoc, or at its midpoint when newLoc is omitted, into four triangles.
