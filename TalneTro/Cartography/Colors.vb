@@ -54,10 +54,10 @@ Namespace Cartography
 
         Public Shared Function XYZtoRGB(XYZ As Double()) As Double()
             ' The input is X, Y, Z on a 0-100 scale, reduced to 0-1 for the sRGB matrix.
-            Dim Y As Double = XYZ(0) / 100, U As Double = XYZ(1) / 100, V As Double = XYZ(2) / 100
-            Dim R As Double = Y * 3.2406 + U * -1.5372 + V * -0.4986
-            Dim G As Double = Y * -0.9689 + U * 1.8758 + V * 0.0415
-            Dim B As Double = Y * 0.0557 + U * -0.204 + V * 1.057
+            Dim X As Double = XYZ(0) / 100, Y As Double = XYZ(1) / 100, Z As Double = XYZ(2) / 100
+            Dim R As Double = X * 3.2406 + Y * -1.5372 + Z * -0.4986
+            Dim G As Double = X * -0.9689 + Y * 1.8758 + Z * 0.0415
+            Dim B As Double = X * 0.0557 + Y * -0.204 + Z * 1.057
             ' sRGB gamma encoding. Results may fall outside 0-255, and blendColors clamps them.
             If (R > 0.0031308) Then
                 R = 1.055 * (R ^ (1 / 2.4)) - 0.055
