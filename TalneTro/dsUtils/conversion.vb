@@ -120,15 +120,15 @@ Public Class conversion
                     Dim nDups As Integer = 0
                     ' Each vertex is compared with the one after it, and the last wraps to the
                     ' first. In a run of equal vertices only the final one is kept.
-                    For nextCoordID = rngStart To rngEnd Step rngInc
-                        Dim curCID As Integer
+                    For coordID = rngStart To rngEnd Step rngInc
+                        Dim nextCoordID As Integer
 
-                        curCID = nextCoordID + rngInc
-                        If nextCoordID = rngEnd Then
-                            curCID = rngStart
+                        nextCoordID = coordID + rngInc
+                        If coordID = rngEnd Then
+                            nextCoordID = rngStart
                         End If
 
-                        If geometry.sameCoordinate(ring.Coordinates(curCID), ring.Coordinates(nextCoordID), decimalPrecision) Then
+                        If geometry.sameCoordinate(ring.Coordinates(nextCoordID), ring.Coordinates(coordID), decimalPrecision) Then
                             nDups += 1
                         End If
                     Next
@@ -200,7 +200,7 @@ Public Class conversion
 
         Dim idxPtID As Integer = addField(ptFS, "PtID", int1)
         Dim idxShpID As Integer = addField(ptFS, "ShpID", int1)
-        Dim idxPntNum As Integer = addField(ptFS, "PartNum", int1)
+        Dim idxPartNum As Integer = addField(ptFS, "PartNum", int1)
 
         Dim idxPrevPt As Integer = addField(ptFS, "PrevPt", int1)
         Dim idxNextPt As Integer = addField(ptFS, "NextPt", int1)
@@ -217,7 +217,7 @@ Public Class conversion
 
             ptFS.DataTable.Rows(PT).Item(idxPtID) = pts(PT).PtID
             ptFS.DataTable.Rows(PT).Item(idxShpID) = pts(PT).ShpID
-            ptFS.DataTable.Rows(PT).Item(idxPntNum) = pts(PT).PartNum
+            ptFS.DataTable.Rows(PT).Item(idxPartNum) = pts(PT).PartNum
             ptFS.DataTable.Rows(PT).Item(idxPrevPt) = pts(PT).prevID
             ptFS.DataTable.Rows(PT).Item(idxNextPt) = pts(PT).nextID
 
