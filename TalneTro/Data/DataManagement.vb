@@ -100,9 +100,9 @@ Public Class sortedQueue(Of T As IComparable)
             ' Strict less-than stops at an equal parent, so equal items never swap past each other
             ' on insert.
             If (data(loc).CompareTo(data(parentNode))) < 0 Then
-                Dim pom As T = data(loc)
+                Dim temp As T = data(loc)
                 data(loc) = data(parentNode)
-                data(parentNode) = pom
+                data(parentNode) = temp
                 loc = parentNode
             Else
                 loc = -1
@@ -158,9 +158,9 @@ Public Class sortedQueue(Of T As IComparable)
                     keepGoing = False
                 Else
                     ' swap
-                    Dim pom As T = data(loc)
+                    Dim temp As T = data(loc)
                     data(loc) = data(child)
-                    data(child) = pom
+                    data(child) = temp
 
                     loc = child
                 End If
