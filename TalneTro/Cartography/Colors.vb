@@ -14,9 +14,8 @@ Namespace Cartography
             ' RGB packs red into the low byte, giving r + g*256 + b*65536. For example, RGB(1, 2,
             ' 3) is 197121.
             Dim RGBCode As Integer = RGB(r, g, b)
-            Dim MWColor As UInteger = Convert.ToUInt32(RGBCode)
 
-            Return MWColor
+            Return Convert.ToUInt32(RGBCode)
         End Function
 
         Public Shared Function LUVtoXYZ(LUV As Double()) As Double()

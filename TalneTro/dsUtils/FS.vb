@@ -479,9 +479,8 @@ Namespace dsUtils
             Next
             ' The result is always a MultiPolygon, even when the input has a single part.
             Dim outMP As New DotSpatial.Topology.MultiPolygon(ps.ToArray)
-            Dim outFeat As New Feature(outMP)
 
-            Return outFeat
+            Return New Feature(outMP)
         End Function
 
         ''' <summary>
@@ -494,8 +493,7 @@ Namespace dsUtils
             If name IsNot Nothing Then
                 ' Every double quote is removed, not just the outer pair, and a Nothing name is
                 ' left as is.
-                Dim name2 As String = name.Replace("""", "")
-                FS.Projection.Name = name2
+                FS.Projection.Name = name.Replace("""", "")
             End If
         End Sub
 
