@@ -1137,9 +1137,9 @@ Public Class cCageTransform
         Dim mp As New Polygon(lr)
 
         'for initial clip:
-        Dim pppp As IEnumerable(Of geoPoint) = TalneTro.dsUtils.conversion.geoList(pp)
+        Dim ppGeos As IEnumerable(Of geoPoint) = TalneTro.dsUtils.conversion.geoList(pp)
 
-        Dim ex As IEnumerable(Of geoPoint) = TalneTro.Spatial.BKGeom.extentCorners(pppp)
+        Dim ex As IEnumerable(Of geoPoint) = TalneTro.Spatial.BKGeom.extentCorners(ppGeos)
 
         Dim bx As SpatialIndexing.twoDTree.Box
         bx.Left = ex(0).X
@@ -1154,7 +1154,7 @@ Public Class cCageTransform
         Dim pipNIDs As New SortedSet(Of Integer)
         For Each gid As Integer In initialSet
             Dim pcrd As Coordinate = CT.nodeCoordinate(gid) 'get coordinate of relevant global node
-            If TalneTro.Spatial.BKGeom.pointInPolygon(New geoPoint(pcrd.X, pcrd.Y), pppp) = True Then
+            If TalneTro.Spatial.BKGeom.pointInPolygon(New geoPoint(pcrd.X, pcrd.Y), ppGeos) = True Then
                 pipNIDs.Add(gid) 'this is the initial PIP node set; add to solution set
             End If
         Next
@@ -1196,8 +1196,8 @@ Public Class cCageTransform
 
         For i As Integer = 1 To bufferBy
             'additional padding takes in neighbor nodes
-            Dim nnn As SortedSet(Of Integer) = CT.nodeNeighborIDs(nodeSet, Nothing)
-            nodeSet.UnionWith(nnn)
+            Dim nbIDs As SortedSet(Of Integer) = CT.nodeNeighborIDs(nodeSet, Nothing)
+            nodeSet.UnionWith(nbIDs)
         Next
 
         Return nodeSet

@@ -1866,9 +1866,9 @@ Public Class cCartogram
     ''' <summary>
     ''' True when triID is -1 or when any triangle across triID's other two edges is excluded.
     ''' </summary>
-    Private Function oppositeTriangleExcluded(ByVal triID As Integer, frobaseTINdge As Integer) As Boolean
+    Private Function oppositeTriangleExcluded(ByVal triID As Integer, fromEdge As Integer) As Boolean
         If triID = -1 Then Return True
-        For Each oppTri In oppositeTriangles(triID, frobaseTINdge)
+        For Each oppTri In oppositeTriangles(triID, fromEdge)
             If triangleExcluded(oppTri) Then Return True
         Next
         Return False
@@ -3822,12 +3822,12 @@ Public Class cCartogram
     ''' Triangles across triID's edges other than the given one. A -1 entry stands for the outside
     ''' of the mesh.
     ''' </summary>
-    Private Function oppositeTriangles(triID As Integer, frobaseTINdgeID As Integer) As List(Of Integer)
+    Private Function oppositeTriangles(triID As Integer, fromEdgeID As Integer) As List(Of Integer)
         Dim output As New List(Of Integer)
         If triID = -1 Then Return output
         Dim edgeList As List(Of Integer) = mapTIN.polyEdgeIDs(triID)
         For Each E In edgeList
-            If E <> frobaseTINdgeID Then
+            If E <> fromEdgeID Then
                 Dim ot As Integer = mapTIN.RPoly(E)
                 If ot = triID Then ot = mapTIN.LPoly(E)
                 output.Add(ot)

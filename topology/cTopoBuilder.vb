@@ -617,8 +617,8 @@ Public Class cTopoBuilder
         backwardEdgeEndAndID.Sort(sorter)
 
         Dim sortIndex As New List(Of Integer)
-        For Each till As TwoInts In backwardEdgeEndAndID
-            sortIndex.Add(till.IndexForSorting)
+        For Each entry As TwoInts In backwardEdgeEndAndID
+            sortIndex.Add(entry.IndexForSorting)
         Next
 
 
