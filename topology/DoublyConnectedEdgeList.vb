@@ -115,15 +115,15 @@ Public Class DoublyConnectedEdgeList
 
     Public Shared Function addEdgeDCELfields(edgeTab As DataTable) As Integer()
         'returns the field ID numbers. The fields are added only if not present.
-        Dim bool As Integer = 1
+        Dim sampInt As Integer = 1
 
         'topological fields
-        Dim indexLPolyField As Integer = FS.addField(edgeTab, "LPoly", bool)
-        Dim indexRPolyField As Integer = FS.addField(edgeTab, "RPoly", bool)
-        Dim indexFromNodeField As Integer = FS.addField(edgeTab, "FromNode", bool)
-        Dim indexToNodeField As Integer = FS.addField(edgeTab, "ToNode", bool)
-        Dim indexNextForwardField As Integer = FS.addField(edgeTab, "NxtFwd", bool)
-        Dim indexNextBackwardField As Integer = FS.addField(edgeTab, "NxtBack", bool)
+        Dim indexLPolyField As Integer = FS.addField(edgeTab, "LPoly", sampInt)
+        Dim indexRPolyField As Integer = FS.addField(edgeTab, "RPoly", sampInt)
+        Dim indexFromNodeField As Integer = FS.addField(edgeTab, "FromNode", sampInt)
+        Dim indexToNodeField As Integer = FS.addField(edgeTab, "ToNode", sampInt)
+        Dim indexNextForwardField As Integer = FS.addField(edgeTab, "NxtFwd", sampInt)
+        Dim indexNextBackwardField As Integer = FS.addField(edgeTab, "NxtBack", sampInt)
 
         Return {indexLPolyField, indexRPolyField, indexFromNodeField, indexToNodeField, indexNextForwardField, indexNextBackwardField}
     End Function
@@ -141,22 +141,22 @@ Public Class DoublyConnectedEdgeList
             pPolyEdge(i) = New List(Of Integer)
         Next
     End Sub
-    Default Property polyStartEdgeList(edgeID As Integer) As List(Of Integer)
+    Default Property polyStartEdgeList(polyID As Integer) As List(Of Integer)
         'a list of edges starting each polygon.  Area void (null) label is -1... empty list if no starting edges.
         Get
             ' The index is a polygon ID. Only -1 maps to the void list; any other negative value
             ' indexes the array and throws.
-            If edgeID = -1 Then
+            If polyID = -1 Then
                 Return Me.pNullPolyEdge
             Else
-                Return Me.pPolyEdge(edgeID)
+                Return Me.pPolyEdge(polyID)
             End If
         End Get
         Set(ByVal value As List(Of Integer))
-            If edgeID = -1 Then
+            If polyID = -1 Then
                 Me.pNullPolyEdge = value
             Else
-                Me.pPolyEdge(edgeID) = value
+                Me.pPolyEdge(polyID) = value
             End If
         End Set
     End Property
@@ -617,10 +617,10 @@ Public Class DoublyConnectedEdgeList
             Next
         End If
 
-        ' Only the Integer type of bool matters; it makes both columns Int32.
-        Dim bool As Integer = 0
-        polyFS.DataTable.Columns.Add("NumParts", bool.GetType)
-        polyFS.DataTable.Columns.Add("FirstEdge", bool.GetType)
+        ' Only the Integer type of sampInt matters; it makes both columns Int32.
+        Dim sampInt As Integer = 0
+        polyFS.DataTable.Columns.Add("NumParts", sampInt.GetType)
+        polyFS.DataTable.Columns.Add("FirstEdge", sampInt.GetType)
 
 
         If prog IsNot Nothing Then prog.setTotal(Me.pPolyEdge.Count)
@@ -877,8 +877,8 @@ Public Class DoublyConnectedEdgeList
     ''' </summary>
     Public Function DCEL_Table() As DataTable
         Dim output As New DataTable
-        Dim bool As Integer = 3
-        Dim IntType As Type = bool.GetType
+        Dim sampInt As Integer = 3
+        Dim IntType As Type = sampInt.GetType
         output.Columns.Add("LPoly", IntType)
         output.Columns.Add("RPoly", IntType)
         output.Columns.Add("FromNode", IntType)
@@ -933,8 +933,8 @@ Public Class DoublyConnectedEdgeList
 
         ' Any previous nodes are discarded; nodes are rebuilt from the edge endpoints.
         pNodeFS = New FeatureSet(FeatureType.Point)
-        Dim bool As Integer = 1
-        anyEdgeField = TalneTro.dsUtils.FS.addField(pNodeFS, "AnyEdge", bool)
+        Dim sampInt As Integer = 1
+        anyEdgeField = TalneTro.dsUtils.FS.addField(pNodeFS, "AnyEdge", sampInt)
         pNodeFS.Name = "DCEL Nodes"
 
         'find max # nodes / polygons
@@ -1161,9 +1161,9 @@ Public Class DoublyConnectedEdgeList
         Dim output As New SortedSet(Of Integer)
         For Each nodeID In nodeIDlist
             Dim NB As List(Of Integer) = Me.surroundingNodes(nodeID)
-            For Each edgeID In NB
-                If Not base.Contains(edgeID) AndAlso Not output.Contains(edgeID) Then
-                    output.Add(edgeID)
+            For Each nbID In NB
+                If Not base.Contains(nbID) AndAlso Not output.Contains(nbID) Then
+                    output.Add(nbID)
                 End If
             Next
         Next
