@@ -359,7 +359,7 @@ Public Module cTINUtils
                                            Optional progTrack As TalneTro.Feedback.ProgressTracker = Nothing, Optional displayInterval As Integer = 100) As List(Of Integer)
         If Not progTrack Is Nothing Then progTrack.initializeTask("identifying edges on or off null polygon...") : progTrack.displayInterval = displayInterval
 
-        Dim largeAngleIdx As New List(Of Integer)
+        Dim flagEdges As New List(Of Integer)
         If fromEdges Is Nothing Then fromEdges = BKD.Sorting.sequenceVector(TIN.numEdges)
         With TIN
             If Not progTrack Is Nothing Then progTrack.setTotal(fromEdges.Count)
@@ -371,12 +371,12 @@ Public Module cTINUtils
                 If .rPoly(e) = -1 Then nullPoly = True
                 If .lPoly(e) = -1 Then nullPoly = True
 
-                If nullPoly = keepNullPolyEdges Then largeAngleIdx.Add(e)
+                If nullPoly = keepNullPolyEdges Then flagEdges.Add(e)
                 If Not progTrack Is Nothing Then progTrack.setCompleted(n + 1)
             Next
         End With
         If Not progTrack Is Nothing Then progTrack.finishTask("identifying edges on or off null polygon...")
-        Return largeAngleIdx
+        Return flagEdges
     End Function
 
     ''' <summary> Returns indices of edges whose constraint state equals keepConstrained.</summary>

@@ -285,23 +285,23 @@ Public Class cTopoBuilder
             If fcCount > 2 Then
                 If fcCount = 3 Then
                     'get the next neighbor
-                    Dim newCandedges() As Coordinate = f.Coordinates.ToArray
+                    Dim edgeCoords() As Coordinate = f.Coordinates.ToArray
                     Dim formerCenterPointID = TIN.forwardLeft(r)
                     ' Read before r's ToNode is overwritten below; afterwards this node is the end
                     ' of newEdge, not of r.
                     Dim formerCenterNodeID = TIN.ToNode(r)
 
                     'add a node at the middle coordinate
-                    Dim newNodeID As Integer = TIN.addNode(newCandedges(1).X, newCandedges(1).Y, r)
+                    Dim newNodeID As Integer = TIN.addNode(edgeCoords(1).X, edgeCoords(1).Y, r)
 
                     'the new edge runs from the new node to the former last point of f
-                    Dim newEdgeInFeature As New Feature(FeatureType.Line, {newCandedges(1), newCandedges(2)})
+                    Dim newEdgeInFeature As New Feature(FeatureType.Line, {edgeCoords(1), edgeCoords(2)})
                     ' newEdge inherits r's sides, end node and forward link, so walking forward
                     ' past B continues where r used to.
                     Dim newEdge As Integer = TIN.addEdge(newEdgeInFeature, TIN.LPoly(r), TIN.RPoly(r), newNodeID, TIN.ToNode(r), TIN.NextForward(r), r)
 
                     'now r is shortened to end at the new node
-                    Dim newEdgeFeature As New Feature(FeatureType.Line, {newCandedges(0), newCandedges(1)})
+                    Dim newEdgeFeature As New Feature(FeatureType.Line, {edgeCoords(0), edgeCoords(1)})
                     Dim newLeft As Integer = TIN.LPoly(r)
                     Dim newRight As Integer = TIN.RPoly(r)
                     Dim newFrom As Integer = TIN.FromNode(r)
@@ -1028,16 +1028,16 @@ Public Class cTopoBuilder
 
                 Dim coincPointN1(), coincPointN2() As Integer
                 Dim coincPoint1, coincPoint2 As Integer
-                Dim coincExtraInfo1, coincExtraInfo2 As FSptInfo
+                Dim coincPtInfo1, coincPtInfo2 As FSptInfo
                 coincPointN1 = ptTree.coincidentPoints(ptNode1, False, 0)
                 coincPointN2 = ptTree.coincidentPoints(ptNode2, False, 0)
                 coincPoint1 = ptTree.nodeInformation(coincPointN1(0)).UserIndex
                 coincPoint2 = ptTree.nodeInformation(coincPointN2(0)).UserIndex
-                coincExtraInfo1 = ptInfo(coincPoint1)
-                coincExtraInfo2 = ptInfo(coincPoint2)
+                coincPtInfo1 = ptInfo(coincPoint1)
+                coincPtInfo2 = ptInfo(coincPoint2)
 
-                If coincExtraInfo1.ShpID = coincExtraInfo2.ShpID Then
-                    If coincExtraInfo1.nextID = coincPoint2 Or coincExtraInfo1.prevID = coincPoint2 Then
+                If coincPtInfo1.ShpID = coincPtInfo2.ShpID Then
+                    If coincPtInfo1.nextID = coincPoint2 Or coincPtInfo1.prevID = coincPoint2 Then
                         Return True
                     Else
                         Return False
