@@ -3031,12 +3031,12 @@ Public Class cCartogram
         PT.finishTask("Assigning edge directions...")
     End Sub
     Public Function checkTopologyMatchAtEdge(edgeID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim E As Integer = CInt(edgeID)
         Dim errorMsg As String = ""
-        Dim topoMap() As Integer = cartogram.edgeTopology(E)
-        Dim topoCart() As Integer = pCartogram.edgeTopology(E)
+        Dim topoMap() As Integer = MT.edgeTopology(E)
+        Dim topoCart() As Integer = CT.edgeTopology(E)
         ' Names for the six entries of edgeTopology, in order.
         Dim edgeItems() As String = "LPoly,RPoly,FromNode, ToNode, NextForward, NextBackward".Split(","c)
         For k = 0 To 5
@@ -3047,23 +3047,23 @@ Public Class cCartogram
 
     End Function
     Public Function checkTopologyMatchAtNode(nodeID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim N As Integer = CInt(nodeID)
         Dim errorMsg As String = ""
-        If cartogram.nodeEdge(N) <> pCartogram.nodeEdge(N) Then errorMsg += vbCrLf & "Node edge: " & vbTab & Str(cartogram.nodeEdge(N)) & vbTab & Str(pCartogram.nodeEdge(N))
+        If MT.nodeEdge(N) <> CT.nodeEdge(N) Then errorMsg += vbCrLf & "Node edge: " & vbTab & Str(MT.nodeEdge(N)) & vbTab & Str(CT.nodeEdge(N))
 
         Return errorMsg
 
 
     End Function
     Public Function checkTopologyMatchAtTriangle(triangleID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim T As Integer = CInt(triangleID)
         Dim errorMsg As String = ""
-        Dim topoMap As List(Of Integer) = CType(cartogram.polyEdges(T), List(Of Integer))
-        Dim topoCart As List(Of Integer) = CType(pCartogram.polyEdges(T), List(Of Integer))
+        Dim topoMap As List(Of Integer) = CType(MT.polyEdges(T), List(Of Integer))
+        Dim topoCart As List(Of Integer) = CType(CT.polyEdges(T), List(Of Integer))
         If topoMap.Count <> topoCart.Count Then errorMsg += vbCrLf & "Triangle: " & vbTab & Str(T) & vbCrLf & "Map edge lookups: " & vbTab & Str(topoMap.Count) & vbCrLf & "Cartogram edge lookups: " & vbTab & Str(topoCart.Count)
 
         For m = 0 To Math.Min(topoMap.Count, topoCart.Count) - 1
@@ -3079,19 +3079,19 @@ Public Class cCartogram
     ''' triangle entry compared.
     ''' </summary>
     Public Function topologyErrorReport() As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim errorMsg As String = ""
-        If cartogram.numNodes <> pCartogram.numNodes Then errorMsg += vbCrLf & "Node count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numNodes) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numNodes)
-        If cartogram.numEdges <> pCartogram.numEdges Then errorMsg += vbCrLf & "Edge count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numEdges) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numEdges)
-        If cartogram.numPolys <> pCartogram.numPolys Then errorMsg += vbCrLf & "Triangle count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numPolys) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numPolys)
-        For n = 0 To Math.Min(cartogram.numNodes, pCartogram.numNodes) - 1
+        If MT.numNodes <> CT.numNodes Then errorMsg += vbCrLf & "Node count: " & vbCrLf & "Map: " & vbTab & Str(MT.numNodes) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numNodes)
+        If MT.numEdges <> CT.numEdges Then errorMsg += vbCrLf & "Edge count: " & vbCrLf & "Map: " & vbTab & Str(MT.numEdges) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numEdges)
+        If MT.numPolys <> CT.numPolys Then errorMsg += vbCrLf & "Triangle count: " & vbCrLf & "Map: " & vbTab & Str(MT.numPolys) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numPolys)
+        For n = 0 To Math.Min(MT.numNodes, CT.numNodes) - 1
             errorMsg += checkTopologyMatchAtNode(n)
         Next
-        For e = 0 To Math.Min(cartogram.numEdges, pCartogram.numEdges) - 1
+        For e = 0 To Math.Min(MT.numEdges, CT.numEdges) - 1
             errorMsg += checkTopologyMatchAtEdge(e)
         Next
-        For t = 0 To Math.Min(cartogram.numPolys, pCartogram.numPolys) - 1
+        For t = 0 To Math.Min(MT.numPolys, CT.numPolys) - 1
             errorMsg += checkTopologyMatchAtTriangle(t)
         Next
 
