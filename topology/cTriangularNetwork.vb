@@ -445,7 +445,7 @@ Public Class cTriangularNetwork
 
 
         ' Find all outer edges that are "visible" to the point. It has to be visible to both nodes of the edge
-        Dim visEdgeIDs As New List(Of Integer)
+        Dim visTriIDs As New List(Of Integer)
         ' The grouping below and the wrap-around merge both rely on polyEdgeIDs(-1) listing the
         ' hull edges in ring order.
         Dim outerEdgeIDs As List(Of Integer) = polyEdgeIDs(-1)
@@ -569,7 +569,7 @@ Public Class cTriangularNetwork
             polyEdges.Add(OldEdgeID)
             newPolyID = addPolygon(polyEdges)
             ' The visible edge gets a new triangle
-            visEdgeIDs.Add(newPolyID)
+            visTriIDs.Add(newPolyID)
 
             ' Swapping when the outer region lies on the left makes currNodeID and otherNodeID
             ' follow the ring direction whatever the edge's stored direction.
@@ -647,7 +647,7 @@ Public Class cTriangularNetwork
 
         ' Ensure that the new triangles are Delauney-compliant
         If makeDelauney Then
-            For Each triID As Integer In visEdgeIDs
+            For Each triID As Integer In visTriIDs
                 Me.forceDelauney(newNodeID, triID, 0.1)
             Next
         End If
@@ -3104,13 +3104,13 @@ Public Class cTriangularNetwork
     Public Overridable Function splitEdge(edgeID As Integer, Optional newLoc As geoPoint = Nothing,
                                           Optional makeDelauney As Boolean = True) As Boolean
         ' Part 1: Identify the node, edge and triangle IDs to be added to the topology
-        Dim oldNodeID As Integer = numNodes
+        Dim newNodeID As Integer = numNodes
         ' The new node, the three new edges and the two new triangles take the next free IDs: node
         ' numNodes, edges numEdges to numEdges + 2, and triangles numPolys and numPolys + 1. The
         ' setDCEL calls below rely on nodeFS.AddFeature, edgeFS.AddFeature and addPolygon
         ' appending in exactly that order.
-        Dim oldEdgeID As Integer = numEdges
-        Dim oldTriID As Integer = numPolys
+        Dim newEdgeID As Integer = numEdges
+        Dim newTriID As Integer = numPolys
 
         ' Part 2. Fetch the values of the elements that are related to the edge to be split:
         '   the "to" and "from" nodes of the edge;
@@ -3158,7 +3158,7 @@ Public Class cTriangularNetwork
         ' Set the location of the original edge between the old from node and the new node.
         dsUtils.FS.editMoveCoordinate(edgeFS, edgeID, 1, New Coordinate(pointCoord.X, pointCoord.Y))
         ' The original edge keeps its ID and its from node and now ends at the new node. The half
-        ' beyond the new node becomes edge oldEdgeID.
+        ' beyond the new node becomes edge newEdgeID.
         edgeFS.GetFeature(edgeID).UpdateEnvelope()
 
         ' ============================ Part 5: Create the new edge features ==================
@@ -3184,17 +3184,17 @@ Public Class cTriangularNetwork
         edgeFS.AddFeature(edgeFeature2)
         edgeFS.AddFeature(edgeFeature3)
 
-        ' Each new triangle is seeded with oldEdgeID, which borders both of them.
-        addPolygon(New List(Of Integer) From {oldEdgeID})   ' The newest edge
-        addPolygon(New List(Of Integer) From {oldEdgeID})
+        ' Each new triangle is seeded with newEdgeID, which borders both of them.
+        addPolygon(New List(Of Integer) From {newEdgeID})   ' The newest edge
+        addPolygon(New List(Of Integer) From {newEdgeID})
         ' Take an edge from F to T with left apex L, right apex R and new node N. Afterwards
-        ' LeftPolyID is F-N-L, oldTriID is N-T-L, oldTriID + 1 is N-T-R and rightPolyID is F-N-R.
+        ' LeftPolyID is F-N-L, newTriID is N-T-L, newTriID + 1 is N-T-R and rightPolyID is F-N-R.
         ' The arguments follow addEdge: edge, from, to, left polygon, right polygon, next forward,
         ' next backward.
-        setDCEL(edgeID, fromNodeID, oldNodeID, LeftPolyID, rightPolyID, oldEdgeID + 2, nextEdgeBackwardID)
-        setDCEL(oldEdgeID, oldNodeID, toNodeID, oldTriID, oldTriID + 1, nextEdgeForwardID, oldEdgeID + 1)
-        setDCEL(oldEdgeID + 1, oldNodeID, leftNodeID, LeftPolyID, oldTriID, leftFarEdgeID, edgeID)
-        setDCEL(oldEdgeID + 2, oldNodeID, rightNodeID, oldTriID + 1, rightPolyID, rightFarEdgeID, oldEdgeID)
+        setDCEL(edgeID, fromNodeID, newNodeID, LeftPolyID, rightPolyID, newEdgeID + 2, nextEdgeBackwardID)
+        setDCEL(newEdgeID, newNodeID, toNodeID, newTriID, newTriID + 1, nextEdgeForwardID, newEdgeID + 1)
+        setDCEL(newEdgeID + 1, newNodeID, leftNodeID, LeftPolyID, newTriID, leftFarEdgeID, edgeID)
+        setDCEL(newEdgeID + 2, newNodeID, rightNodeID, newTriID + 1, rightPolyID, rightFarEdgeID, newEdgeID)
 
         ' ============================ Part 6: The final resetting of neighbour links to complete the edge splitting process ==================
         ' BE SURE NOT TO ADD ANY EXTRA LINKS THAT MESS UP THE ANGULAR SEQUENCES
@@ -3205,44 +3205,44 @@ Public Class cTriangularNetwork
             ' The outer edges of the old triangles still link to the edge they used to meet. Each
             ' is redirected on whichever of its forward or backward links held that reference,
             ' because its stored direction is not known here.
-            NextForward(nextEdgeForwardID) = oldEdgeID + 2
+            NextForward(nextEdgeForwardID) = newEdgeID + 2
         Else
-            NextBackward(nextEdgeForwardID) = oldEdgeID + 2
+            NextBackward(nextEdgeForwardID) = newEdgeID + 2
         End If
 
         ' Now, fix the edges themselves
         If NextForward(leftFarEdgeID) = edgeID Then
-            NextForward(leftFarEdgeID) = oldEdgeID
+            NextForward(leftFarEdgeID) = newEdgeID
         Else
-            NextBackward(leftFarEdgeID) = oldEdgeID
+            NextBackward(leftFarEdgeID) = newEdgeID
         End If
 
         If NextForward(nextEdgeBackwardID) = leftFarEdgeID Then
-            NextForward(nextEdgeBackwardID) = oldEdgeID + 1
+            NextForward(nextEdgeBackwardID) = newEdgeID + 1
         Else
-            NextBackward(nextEdgeBackwardID) = oldEdgeID + 1
+            NextBackward(nextEdgeBackwardID) = newEdgeID + 1
         End If
 
         ' update the polygon links to account for the new triangles
         If RPoly(nextEdgeForwardID) = rightPolyID Then
             ' These two outer edges now border the new triangles instead of the original right and
             ' left ones. Their other sides are untouched.
-            RPoly(nextEdgeForwardID) = oldTriID + 1
+            RPoly(nextEdgeForwardID) = newTriID + 1
         Else
-            LPoly(nextEdgeForwardID) = oldTriID + 1
+            LPoly(nextEdgeForwardID) = newTriID + 1
         End If
 
         If RPoly(leftFarEdgeID) = LeftPolyID Then
-            RPoly(leftFarEdgeID) = oldTriID
+            RPoly(leftFarEdgeID) = newTriID
         Else
-            LPoly(leftFarEdgeID) = oldTriID
+            LPoly(leftFarEdgeID) = newTriID
         End If
 
         ' Give the nodes an edge reference
-        nodeEdge(oldNodeID) = edgeID
+        nodeEdge(newNodeID) = edgeID
         ' The to node may have referenced edgeID, which no longer reaches it, so it is pointed at
         ' the far half.
-        nodeEdge(toNodeID) = oldEdgeID
+        nodeEdge(toNodeID) = newEdgeID
         ' Update the polyEdges array with the newly modified polys
         polyEdges(LeftPolyID) = {edgeID}.ToList
         ' The original triangles' edge lists are reset to edgeID, which still borders both of
@@ -3250,7 +3250,7 @@ Public Class cTriangularNetwork
         polyEdges(rightPolyID) = {edgeID}.ToList
 
         ' Update the neighbour index with the new node
-        ptIndex.addPoint(pointCoord.X, pointCoord.Y, oldNodeID, -1, -1, True, True)
+        ptIndex.addPoint(pointCoord.X, pointCoord.Y, newNodeID, -1, -1, True, True)
         Return True
     End Function
 #End Region
