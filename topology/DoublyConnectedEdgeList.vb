@@ -602,9 +602,7 @@ Public Class DoublyConnectedEdgeList
         Else
             BG = New DotSpatial.Topology.MultiPolygon(POL)
         End If
-        Dim feat As New DotSpatial.Data.Feature(BG)
-
-        Return feat
+        Return New DotSpatial.Data.Feature(BG)
 
     End Function
     Public Function polygonFS(Optional data As DataTable = Nothing, Optional prog As TalneTro.Feedback.ProgressTracker = Nothing) As FeatureSet

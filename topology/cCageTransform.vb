@@ -595,8 +595,7 @@ Public Class cCageTransform
             myy(i) = pMapNodeLocs(i).Y
         Next
 
-        Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-        Return brkn 'Returns Nothing if no good solution found
+        Return MT.brokenTriangles(pNodeIDs.ToArray, myx, myy) 'Returns Nothing if no good solution found
 
     End Function
 
@@ -659,8 +658,7 @@ Public Class cCageTransform
             myy(i) = pMapNodeLocs(i).Y
         Next
 
-        Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-        Return brkn 'Returns Nothing if no good solution found
+        Return MT.brokenTriangles(pNodeIDs.ToArray, myx, myy) 'Returns Nothing if no good solution found
 
     End Function
 
@@ -697,9 +695,7 @@ Public Class cCageTransform
                 myy(i) = pMapNodeLocs(i).Y
             Next
 
-            Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-
-            T1brokenTris = brkn
+            T1brokenTris = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
 
             If T1brokenTris.Count = 0 Then
                 pMapNodesChanged = True

@@ -923,7 +923,6 @@ Public Class cCartogram
         Else
             TIN = cartogramTIN
         End If
-        Dim pTIN As cTriangularNetwork = TIN
 
         Dim result As Boolean = False
         Dim mxy As geoPoint
@@ -934,10 +933,10 @@ Public Class cCartogram
             mxy = boundKernelCenter(nodeID, Not (onSourceMap))
 
         Else
-            mxy = pTIN.smoothNodeLoc(nodeID, wt, method)
+            mxy = TIN.smoothNodeLoc(nodeID, wt, method)
         End If
         If Not Double.IsNaN(mxy.X) Then    'no move to NaN
-            Dim fromCoord As Coordinate = pTIN.nodeCoordinate(nodeID)
+            Dim fromCoord As Coordinate = TIN.nodeCoordinate(nodeID)
 
             ' Skipping an unchanged position keeps no-op actions off the undo stack.
             If mxy.X <> fromCoord.X Or mxy.Y <> fromCoord.Y Then
@@ -1307,9 +1306,7 @@ Public Class cCartogram
     End Function
     Private Function actionFromText(actionLine As String) As IAction
 
-        Dim inputString As String = actionLine
-
-        Dim param() As String = inputString.Split(","c)
+        Dim param() As String = actionLine.Split(","c)
         ' Only move lines are rebuilt. The flipEdge, splitEdge and subdivide lines that
         ' saveTransformation writes are dropped on load, so a reloaded history can only undo node
         ' moves.

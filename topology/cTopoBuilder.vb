@@ -63,8 +63,7 @@ Public Class cTopoBuilder
         If col = 1 Then col = 0
         If col = maxCol - 1 Then col = maxCol
 
-        Dim newC As New Coordinate With {.X = origC.X + baseHorizSpacing * col, .Y = origC.Y + baseVSpacing * row}
-        Return newC
+        Return New Coordinate With {.X = origC.X + baseHorizSpacing * col, .Y = origC.Y + baseVSpacing * row}
     End Function
 
 

@@ -1022,8 +1022,7 @@ Public Class cTriangularNetwork
             L.Add(nodeCoordinate(N2))
         End With
 
-        Dim outputFeature As Feature = New Feature(FeatureType.Line, L)
-        Return outputFeature
+        Return New Feature(FeatureType.Line, L)
     End Function
 
     Private Function createEdgeFeature(X1 As Double, Y1 As Double, X2 As Double, Y2 As Double) As Feature
@@ -1034,8 +1033,7 @@ Public Class cTriangularNetwork
         Dim L As New List(Of Coordinate)
         L.Add(start)
         L.Add(tmpEnd)
-        Dim outputFeature As Feature = New Feature(FeatureType.Line, L)
-        Return outputFeature
+        Return New Feature(FeatureType.Line, L)
     End Function
 
     ''' <summary>
@@ -2103,8 +2101,7 @@ Public Class cTriangularNetwork
         Dim toNodeID As Integer = Me.ToNode(EdgeID)
         Dim fromC As Coordinate = nodeCoordinate(fromNodeID)
         Dim toC As Coordinate = nodeCoordinate(toNodeID)
-        Dim length As Double = distance(fromC.X, fromC.Y, toC.X, toC.Y)
-        Return length
+        Return distance(fromC.X, fromC.Y, toC.X, toC.Y)
     End Function
 
     Public Function rightNode(EdgeID As Integer) As Integer
@@ -2115,8 +2112,7 @@ Public Class cTriangularNetwork
         ' Its other end is the right apex.
         Dim node As Integer = ToNode(EdgeID)
         Dim nextEdge As Integer = NextForward(EdgeID)
-        Dim newNodeNdx As Integer = otherNode(node, nextEdge)
-        Return (newNodeNdx)
+        Return otherNode(node, nextEdge)
     End Function
     Public Function leftNode(edgeID As Integer) As Integer
         ' Returns the opposite node along the left triangle of an edgeID
@@ -2127,8 +2123,7 @@ Public Class cTriangularNetwork
         Dim node As Integer = FromNode(edgeID)
         Dim nextEdge As Integer = NextBackward(edgeID)
 
-        Dim newNodeNdx As Integer = otherNode(node, nextEdge)
-        Return (newNodeNdx)
+        Return otherNode(node, nextEdge)
     End Function
 
     Public Function oppositeNode(fromEdge As Integer, onTriangle As Integer) As Integer
@@ -2851,8 +2846,7 @@ Public Class cTriangularNetwork
         ' largest angle equal to MinWeightAngle scores 1, twice it scores 0.5, and three times it
         ' scores 0.
         Dim largestDeviationFromGoodTriangle As Double = a.Max - MinWeightAngle
-        Dim normDev As Double = 1 - (largestDeviationFromGoodTriangle / (2 * MinWeightAngle))
-        Return (normDev)
+        Return 1 - (largestDeviationFromGoodTriangle / (2 * MinWeightAngle))
 
     End Function
 
