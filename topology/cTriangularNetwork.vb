@@ -358,7 +358,7 @@ Public Class cTriangularNetwork
 
         hullNode2 = oppositeNode(HullEdge, middleTri)
 
-        ' The new node is given HullEdge as its reference straight away. set_nodeEdge repeats this
+        ' The new node is given HullEdge as its reference straight away. nodeEdge is set again
         ' after HullEdge has been rewritten.
         Dim newNodeID As Integer = addNode(ptX, ptY, HullEdge)
         ptIndex.addPoint(ptX, ptY, newNodeID, -1, -1, True, True)
@@ -3145,7 +3145,7 @@ Public Class cTriangularNetwork
 
         Dim newPointFeature As New Feature(New Coordinate(pointCoord.X, pointCoord.Y))
         ' The node is appended straight to nodeFS rather than through addNode. Its edge reference
-        ' is only set by set_nodeEdge further down, and its index entry only by ptIndex.addPoint
+        ' is only set through nodeEdge further down, and its index entry only by ptIndex.addPoint
         ' at the end.
         nodeFS.AddFeature(newPointFeature)
 
