@@ -3771,10 +3771,10 @@ Public Class cCartogram
         If BKGeom.polygonArea(bndGeos) > 0 Then
             Dim kernel As List(Of geoPoint) = BKGeom.polygonKernel(bndGeos)
             If kernel.Count > 0 Then
-                Dim cGUI As geoPoint = BKGeom.polygonCentroid(kernel)
-                If BKGeom.pointInPolygon(cGUI, bndGeos) Then
-                    If Double.IsNaN(cGUI.X) Then Return activeTIN.nodeGeo(nodeID)
-                    Return cGUI
+                Dim centroid As geoPoint = BKGeom.polygonCentroid(kernel)
+                If BKGeom.pointInPolygon(centroid, bndGeos) Then
+                    If Double.IsNaN(centroid.X) Then Return activeTIN.nodeGeo(nodeID)
+                    Return centroid
                 End If
             End If
         End If
@@ -3782,10 +3782,10 @@ Public Class cCartogram
         'then try the centroid of all the neighbors
         Dim clNbrs As List(Of geoPoint) = activeTIN.nodeGeos(nbrs)
         If BKGeom.polygonArea(clNbrs) > 0 Then
-            Dim cGUI As geoPoint = BKGeom.polygonCentroid(clNbrs)
-            If BKGeom.pointInPolygon(cGUI, clNbrs) Then
-                If Double.IsNaN(cGUI.X) Then Return activeTIN.nodeGeo(nodeID)
-                Return cGUI
+            Dim centroid As geoPoint = BKGeom.polygonCentroid(clNbrs)
+            If BKGeom.pointInPolygon(centroid, clNbrs) Then
+                If Double.IsNaN(centroid.X) Then Return activeTIN.nodeGeo(nodeID)
+                Return centroid
             End If
         End If
 
@@ -3963,52 +3963,52 @@ Public Class cCartogram
     ''' gives the same result as the general case.
     ''' </summary>
     Public Function nextNodeCoordinate(fromNodeCoord As Coordinate, direction As eHexDirection, distance As Double) As Coordinate
-        Dim vrz As New Coordinate()
+        Dim nextC As New Coordinate()
         If distance = 1 Then
             Select Case direction
                 Case eHexDirection.right
-                    vrz.X = fromNodeCoord.X + 1
-                    vrz.Y = fromNodeCoord.Y
+                    nextC.X = fromNodeCoord.X + 1
+                    nextC.Y = fromNodeCoord.Y
                 Case eHexDirection.upRight
-                    vrz.X = fromNodeCoord.X + 0.5
-                    vrz.Y = fromNodeCoord.Y + sqrt3over2
+                    nextC.X = fromNodeCoord.X + 0.5
+                    nextC.Y = fromNodeCoord.Y + sqrt3over2
                 Case eHexDirection.upLeft
-                    vrz.X = fromNodeCoord.X - 0.5
-                    vrz.Y = fromNodeCoord.Y + sqrt3over2
+                    nextC.X = fromNodeCoord.X - 0.5
+                    nextC.Y = fromNodeCoord.Y + sqrt3over2
                 Case eHexDirection.left
-                    vrz.X = fromNodeCoord.X - 1
-                    vrz.Y = fromNodeCoord.Y
+                    nextC.X = fromNodeCoord.X - 1
+                    nextC.Y = fromNodeCoord.Y
                 Case eHexDirection.downleft
-                    vrz.X = fromNodeCoord.X - 0.5
-                    vrz.Y = fromNodeCoord.Y - sqrt3over2
+                    nextC.X = fromNodeCoord.X - 0.5
+                    nextC.Y = fromNodeCoord.Y - sqrt3over2
                 Case eHexDirection.downright
-                    vrz.X = fromNodeCoord.X + 0.5
-                    vrz.Y = fromNodeCoord.Y - sqrt3over2
+                    nextC.X = fromNodeCoord.X + 0.5
+                    nextC.Y = fromNodeCoord.Y - sqrt3over2
             End Select
-            Return vrz
+            Return nextC
         End If
 
         Select Case direction
             Case eHexDirection.right
-                vrz.X = fromNodeCoord.X + distance
-                vrz.Y = fromNodeCoord.Y
+                nextC.X = fromNodeCoord.X + distance
+                nextC.Y = fromNodeCoord.Y
             Case eHexDirection.upRight
-                vrz.X = fromNodeCoord.X + (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X + (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
             Case eHexDirection.upLeft
-                vrz.X = fromNodeCoord.X - (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X - (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
             Case eHexDirection.left
-                vrz.X = fromNodeCoord.X - distance
-                vrz.Y = fromNodeCoord.Y
+                nextC.X = fromNodeCoord.X - distance
+                nextC.Y = fromNodeCoord.Y
             Case eHexDirection.downleft
-                vrz.X = fromNodeCoord.X - (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X - (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
             Case eHexDirection.downright
-                vrz.X = fromNodeCoord.X + (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X + (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
         End Select
-        Return vrz
+        Return nextC
     End Function
 
 End Class
