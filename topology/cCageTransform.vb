@@ -595,8 +595,7 @@ Public Class cCageTransform
             myy(i) = pMapNodeLocs(i).Y
         Next
 
-        Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-        Return brkn 'Returns Nothing if no good solution found
+        Return MT.brokenTriangles(pNodeIDs.ToArray, myx, myy) 'Returns Nothing if no good solution found
 
     End Function
 
@@ -659,8 +658,7 @@ Public Class cCageTransform
             myy(i) = pMapNodeLocs(i).Y
         Next
 
-        Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-        Return brkn 'Returns Nothing if no good solution found
+        Return MT.brokenTriangles(pNodeIDs.ToArray, myx, myy) 'Returns Nothing if no good solution found
 
     End Function
 
@@ -697,9 +695,7 @@ Public Class cCageTransform
                 myy(i) = pMapNodeLocs(i).Y
             Next
 
-            Dim brkn As SortedSet(Of Integer) = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
-
-            T1brokenTris = brkn
+            T1brokenTris = MT.brokenTriangles(pNodeIDs.ToArray, myx, myy)
 
             If T1brokenTris.Count = 0 Then
                 pMapNodesChanged = True
@@ -1137,9 +1133,9 @@ Public Class cCageTransform
         Dim mp As New Polygon(lr)
 
         'for initial clip:
-        Dim pppp As IEnumerable(Of geoPoint) = TalneTro.dsUtils.conversion.geoList(pp)
+        Dim ppGeos As IEnumerable(Of geoPoint) = TalneTro.dsUtils.conversion.geoList(pp)
 
-        Dim ex As IEnumerable(Of geoPoint) = TalneTro.Spatial.BKGeom.extentCorners(pppp)
+        Dim ex As IEnumerable(Of geoPoint) = TalneTro.Spatial.BKGeom.extentCorners(ppGeos)
 
         Dim bx As SpatialIndexing.twoDTree.Box
         bx.Left = ex(0).X
@@ -1154,7 +1150,7 @@ Public Class cCageTransform
         Dim pipNIDs As New SortedSet(Of Integer)
         For Each gid As Integer In initialSet
             Dim pcrd As Coordinate = CT.nodeCoordinate(gid) 'get coordinate of relevant global node
-            If TalneTro.Spatial.BKGeom.pointInPolygon(New geoPoint(pcrd.X, pcrd.Y), pppp) = True Then
+            If TalneTro.Spatial.BKGeom.pointInPolygon(New geoPoint(pcrd.X, pcrd.Y), ppGeos) = True Then
                 pipNIDs.Add(gid) 'this is the initial PIP node set; add to solution set
             End If
         Next
@@ -1196,8 +1192,8 @@ Public Class cCageTransform
 
         For i As Integer = 1 To bufferBy
             'additional padding takes in neighbor nodes
-            Dim nnn As SortedSet(Of Integer) = CT.nodeNeighborIDs(nodeSet, Nothing)
-            nodeSet.UnionWith(nnn)
+            Dim nbIDs As SortedSet(Of Integer) = CT.nodeNeighborIDs(nodeSet, Nothing)
+            nodeSet.UnionWith(nbIDs)
         Next
 
         Return nodeSet

@@ -923,7 +923,6 @@ Public Class cCartogram
         Else
             TIN = cartogramTIN
         End If
-        Dim pTIN As cTriangularNetwork = TIN
 
         Dim result As Boolean = False
         Dim mxy As geoPoint
@@ -934,10 +933,10 @@ Public Class cCartogram
             mxy = boundKernelCenter(nodeID, Not (onSourceMap))
 
         Else
-            mxy = pTIN.smoothNodeLoc(nodeID, wt, method)
+            mxy = TIN.smoothNodeLoc(nodeID, wt, method)
         End If
         If Not Double.IsNaN(mxy.X) Then    'no move to NaN
-            Dim fromCoord As Coordinate = pTIN.nodeCoordinate(nodeID)
+            Dim fromCoord As Coordinate = TIN.nodeCoordinate(nodeID)
 
             ' Skipping an unchanged position keeps no-op actions off the undo stack.
             If mxy.X <> fromCoord.X Or mxy.Y <> fromCoord.Y Then
@@ -1307,9 +1306,7 @@ Public Class cCartogram
     End Function
     Private Function actionFromText(actionLine As String) As IAction
 
-        Dim inputString As String = actionLine
-
-        Dim param() As String = inputString.Split(","c)
+        Dim param() As String = actionLine.Split(","c)
         ' Only move lines are rebuilt. The flipEdge, splitEdge and subdivide lines that
         ' saveTransformation writes are dropped on load, so a reloaded history can only undo node
         ' moves.
@@ -1866,9 +1863,9 @@ Public Class cCartogram
     ''' <summary>
     ''' True when triID is -1 or when any triangle across triID's other two edges is excluded.
     ''' </summary>
-    Private Function oppositeTriangleExcluded(ByVal triID As Integer, frobaseTINdge As Integer) As Boolean
+    Private Function oppositeTriangleExcluded(ByVal triID As Integer, fromEdge As Integer) As Boolean
         If triID = -1 Then Return True
-        For Each oppTri In oppositeTriangles(triID, frobaseTINdge)
+        For Each oppTri In oppositeTriangles(triID, fromEdge)
             If triangleExcluded(oppTri) Then Return True
         Next
         Return False
@@ -3031,12 +3028,12 @@ Public Class cCartogram
         PT.finishTask("Assigning edge directions...")
     End Sub
     Public Function checkTopologyMatchAtEdge(edgeID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim E As Integer = CInt(edgeID)
         Dim errorMsg As String = ""
-        Dim topoMap() As Integer = cartogram.edgeTopology(E)
-        Dim topoCart() As Integer = pCartogram.edgeTopology(E)
+        Dim topoMap() As Integer = MT.edgeTopology(E)
+        Dim topoCart() As Integer = CT.edgeTopology(E)
         ' Names for the six entries of edgeTopology, in order.
         Dim edgeItems() As String = "LPoly,RPoly,FromNode, ToNode, NextForward, NextBackward".Split(","c)
         For k = 0 To 5
@@ -3047,23 +3044,23 @@ Public Class cCartogram
 
     End Function
     Public Function checkTopologyMatchAtNode(nodeID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim N As Integer = CInt(nodeID)
         Dim errorMsg As String = ""
-        If cartogram.nodeEdge(N) <> pCartogram.nodeEdge(N) Then errorMsg += vbCrLf & "Node edge: " & vbTab & Str(cartogram.nodeEdge(N)) & vbTab & Str(pCartogram.nodeEdge(N))
+        If MT.nodeEdge(N) <> CT.nodeEdge(N) Then errorMsg += vbCrLf & "Node edge: " & vbTab & Str(MT.nodeEdge(N)) & vbTab & Str(CT.nodeEdge(N))
 
         Return errorMsg
 
 
     End Function
     Public Function checkTopologyMatchAtTriangle(triangleID As Object) As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim T As Integer = CInt(triangleID)
         Dim errorMsg As String = ""
-        Dim topoMap As List(Of Integer) = CType(cartogram.polyEdges(T), List(Of Integer))
-        Dim topoCart As List(Of Integer) = CType(pCartogram.polyEdges(T), List(Of Integer))
+        Dim topoMap As List(Of Integer) = CType(MT.polyEdges(T), List(Of Integer))
+        Dim topoCart As List(Of Integer) = CType(CT.polyEdges(T), List(Of Integer))
         If topoMap.Count <> topoCart.Count Then errorMsg += vbCrLf & "Triangle: " & vbTab & Str(T) & vbCrLf & "Map edge lookups: " & vbTab & Str(topoMap.Count) & vbCrLf & "Cartogram edge lookups: " & vbTab & Str(topoCart.Count)
 
         For m = 0 To Math.Min(topoMap.Count, topoCart.Count) - 1
@@ -3079,19 +3076,19 @@ Public Class cCartogram
     ''' triangle entry compared.
     ''' </summary>
     Public Function topologyErrorReport() As String
-        Dim cartogram As cTriangularNetwork = mapTIN
-        Dim pCartogram As cTriangularNetwork = cartogramTIN
+        Dim MT As cTriangularNetwork = mapTIN
+        Dim CT As cTriangularNetwork = cartogramTIN
         Dim errorMsg As String = ""
-        If cartogram.numNodes <> pCartogram.numNodes Then errorMsg += vbCrLf & "Node count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numNodes) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numNodes)
-        If cartogram.numEdges <> pCartogram.numEdges Then errorMsg += vbCrLf & "Edge count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numEdges) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numEdges)
-        If cartogram.numPolys <> pCartogram.numPolys Then errorMsg += vbCrLf & "Triangle count: " & vbCrLf & "Map: " & vbTab & Str(cartogram.numPolys) & vbCrLf & "Cartogram: " & vbTab & Str(pCartogram.numPolys)
-        For n = 0 To Math.Min(cartogram.numNodes, pCartogram.numNodes) - 1
+        If MT.numNodes <> CT.numNodes Then errorMsg += vbCrLf & "Node count: " & vbCrLf & "Map: " & vbTab & Str(MT.numNodes) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numNodes)
+        If MT.numEdges <> CT.numEdges Then errorMsg += vbCrLf & "Edge count: " & vbCrLf & "Map: " & vbTab & Str(MT.numEdges) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numEdges)
+        If MT.numPolys <> CT.numPolys Then errorMsg += vbCrLf & "Triangle count: " & vbCrLf & "Map: " & vbTab & Str(MT.numPolys) & vbCrLf & "Cartogram: " & vbTab & Str(CT.numPolys)
+        For n = 0 To Math.Min(MT.numNodes, CT.numNodes) - 1
             errorMsg += checkTopologyMatchAtNode(n)
         Next
-        For e = 0 To Math.Min(cartogram.numEdges, pCartogram.numEdges) - 1
+        For e = 0 To Math.Min(MT.numEdges, CT.numEdges) - 1
             errorMsg += checkTopologyMatchAtEdge(e)
         Next
-        For t = 0 To Math.Min(cartogram.numPolys, pCartogram.numPolys) - 1
+        For t = 0 To Math.Min(MT.numPolys, CT.numPolys) - 1
             errorMsg += checkTopologyMatchAtTriangle(t)
         Next
 
@@ -3774,10 +3771,10 @@ Public Class cCartogram
         If BKGeom.polygonArea(bndGeos) > 0 Then
             Dim kernel As List(Of geoPoint) = BKGeom.polygonKernel(bndGeos)
             If kernel.Count > 0 Then
-                Dim cGUI As geoPoint = BKGeom.polygonCentroid(kernel)
-                If BKGeom.pointInPolygon(cGUI, bndGeos) Then
-                    If Double.IsNaN(cGUI.X) Then Return activeTIN.nodeGeo(nodeID)
-                    Return cGUI
+                Dim centroid As geoPoint = BKGeom.polygonCentroid(kernel)
+                If BKGeom.pointInPolygon(centroid, bndGeos) Then
+                    If Double.IsNaN(centroid.X) Then Return activeTIN.nodeGeo(nodeID)
+                    Return centroid
                 End If
             End If
         End If
@@ -3785,10 +3782,10 @@ Public Class cCartogram
         'then try the centroid of all the neighbors
         Dim clNbrs As List(Of geoPoint) = activeTIN.nodeGeos(nbrs)
         If BKGeom.polygonArea(clNbrs) > 0 Then
-            Dim cGUI As geoPoint = BKGeom.polygonCentroid(clNbrs)
-            If BKGeom.pointInPolygon(cGUI, clNbrs) Then
-                If Double.IsNaN(cGUI.X) Then Return activeTIN.nodeGeo(nodeID)
-                Return cGUI
+            Dim centroid As geoPoint = BKGeom.polygonCentroid(clNbrs)
+            If BKGeom.pointInPolygon(centroid, clNbrs) Then
+                If Double.IsNaN(centroid.X) Then Return activeTIN.nodeGeo(nodeID)
+                Return centroid
             End If
         End If
 
@@ -3822,12 +3819,12 @@ Public Class cCartogram
     ''' Triangles across triID's edges other than the given one. A -1 entry stands for the outside
     ''' of the mesh.
     ''' </summary>
-    Private Function oppositeTriangles(triID As Integer, frobaseTINdgeID As Integer) As List(Of Integer)
+    Private Function oppositeTriangles(triID As Integer, fromEdgeID As Integer) As List(Of Integer)
         Dim output As New List(Of Integer)
         If triID = -1 Then Return output
         Dim edgeList As List(Of Integer) = mapTIN.polyEdgeIDs(triID)
         For Each E In edgeList
-            If E <> frobaseTINdgeID Then
+            If E <> fromEdgeID Then
                 Dim ot As Integer = mapTIN.RPoly(E)
                 If ot = triID Then ot = mapTIN.LPoly(E)
                 output.Add(ot)
@@ -3966,52 +3963,52 @@ Public Class cCartogram
     ''' gives the same result as the general case.
     ''' </summary>
     Public Function nextNodeCoordinate(fromNodeCoord As Coordinate, direction As eHexDirection, distance As Double) As Coordinate
-        Dim vrz As New Coordinate()
+        Dim nextC As New Coordinate()
         If distance = 1 Then
             Select Case direction
                 Case eHexDirection.right
-                    vrz.X = fromNodeCoord.X + 1
-                    vrz.Y = fromNodeCoord.Y
+                    nextC.X = fromNodeCoord.X + 1
+                    nextC.Y = fromNodeCoord.Y
                 Case eHexDirection.upRight
-                    vrz.X = fromNodeCoord.X + 0.5
-                    vrz.Y = fromNodeCoord.Y + sqrt3over2
+                    nextC.X = fromNodeCoord.X + 0.5
+                    nextC.Y = fromNodeCoord.Y + sqrt3over2
                 Case eHexDirection.upLeft
-                    vrz.X = fromNodeCoord.X - 0.5
-                    vrz.Y = fromNodeCoord.Y + sqrt3over2
+                    nextC.X = fromNodeCoord.X - 0.5
+                    nextC.Y = fromNodeCoord.Y + sqrt3over2
                 Case eHexDirection.left
-                    vrz.X = fromNodeCoord.X - 1
-                    vrz.Y = fromNodeCoord.Y
+                    nextC.X = fromNodeCoord.X - 1
+                    nextC.Y = fromNodeCoord.Y
                 Case eHexDirection.downleft
-                    vrz.X = fromNodeCoord.X - 0.5
-                    vrz.Y = fromNodeCoord.Y - sqrt3over2
+                    nextC.X = fromNodeCoord.X - 0.5
+                    nextC.Y = fromNodeCoord.Y - sqrt3over2
                 Case eHexDirection.downright
-                    vrz.X = fromNodeCoord.X + 0.5
-                    vrz.Y = fromNodeCoord.Y - sqrt3over2
+                    nextC.X = fromNodeCoord.X + 0.5
+                    nextC.Y = fromNodeCoord.Y - sqrt3over2
             End Select
-            Return vrz
+            Return nextC
         End If
 
         Select Case direction
             Case eHexDirection.right
-                vrz.X = fromNodeCoord.X + distance
-                vrz.Y = fromNodeCoord.Y
+                nextC.X = fromNodeCoord.X + distance
+                nextC.Y = fromNodeCoord.Y
             Case eHexDirection.upRight
-                vrz.X = fromNodeCoord.X + (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X + (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
             Case eHexDirection.upLeft
-                vrz.X = fromNodeCoord.X - (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X - (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y + (sqrt3over2 * distance)
             Case eHexDirection.left
-                vrz.X = fromNodeCoord.X - distance
-                vrz.Y = fromNodeCoord.Y
+                nextC.X = fromNodeCoord.X - distance
+                nextC.Y = fromNodeCoord.Y
             Case eHexDirection.downleft
-                vrz.X = fromNodeCoord.X - (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X - (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
             Case eHexDirection.downright
-                vrz.X = fromNodeCoord.X + (0.5 * distance)
-                vrz.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
+                nextC.X = fromNodeCoord.X + (0.5 * distance)
+                nextC.Y = fromNodeCoord.Y - (sqrt3over2 * distance)
         End Select
-        Return vrz
+        Return nextC
     End Function
 
 End Class
