@@ -24,7 +24,7 @@ Public Class Test_FeatureClassEdit
     Dim nodeID As Integer = -1
     Dim msg As String = "- idle -"
 
-    Private Sub Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Test_FeatureClassEdit_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Dim testExtent As New Extent(0, 0, 100, 100)
         Dim testProjection As DotSpatial.Projections.ProjectionInfo

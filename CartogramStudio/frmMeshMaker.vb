@@ -44,7 +44,7 @@ Public Class frmMeshMaker
     ''' Hides the standard tool strip items by name, then sizes the panel and toggles each
     ''' collapsible group once.
     ''' </summary>
-    Private Sub frmCreateTransformation_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmMeshMaker_Load(sender As Object, e As EventArgs) Handles Me.Load
         Me.SuspendLayout()
         PT = New ProgressTracker(lblProgress, Nothing)
 

@@ -111,7 +111,7 @@ Public Class frmOptions
         btnOutlineColor.BackColor = outlineColor
     End Sub
 
-    Private Sub frmSymbologyOptions_Shown(sender As Object, e As System.EventArgs) Handles MyBase.Shown
+    Private Sub frmOptions_Shown(sender As Object, e As System.EventArgs) Handles MyBase.Shown
         btnOutlineColor.BackColor = outlineColor
         udOutlineWidth.Value = outlineWidth
         Select Case adjTarget
