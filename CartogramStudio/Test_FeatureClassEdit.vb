@@ -58,33 +58,33 @@ Public Class Test_FeatureClassEdit
         ' Removes the layers of any earlier mesh when a new one is loaded.
         Me.mapMain.Layers.Clear()
 
-        Dim polyFS As FeatureSet = CType(TIN, topology.DoublyConnectedEdgeList).polygonFS(Nothing, Nothing)
+        Dim polyFS As FeatureSet = TIN.polygonFS(Nothing, Nothing)
         PolyFL = Me.mapMain.Layers.Add(polyFS)
         ' Needs PolyFL assigned first, since it writes the "warp" field into that layer's data
         ' set.
         updateAreaSymbology()
 
         'TIN edge layer
-        Me.edgeLayer = Me.mapMain.Layers.Add(CType(TIN, topology.DoublyConnectedEdgeList).edgeFS)
+        Me.edgeLayer = Me.mapMain.Layers.Add(TIN.edgeFS)
         Dim edgeSymbol As New LineSymbolizer(Color.Pink, 1.0F)
-        CType(Me.edgeLayer, LineLayer).Symbolizer = edgeSymbol
+        Me.edgeLayer.Symbolizer = edgeSymbol
         Me.edgeLayer.IsVisible = True
 
         'TIN node layer
-        Me.nodeLayer = Me.mapMain.Layers.Add(CType(TIN, topology.DoublyConnectedEdgeList).nodeFS)
+        Me.nodeLayer = Me.mapMain.Layers.Add(TIN.nodeFS)
         Dim nodeSymb As New PointSymbolizer(Color.Blue, PointShape.Ellipse, 3.0F)
-        CType(Me.nodeLayer, PointLayer).Symbolizer = nodeSymb
+        Me.nodeLayer.Symbolizer = nodeSymb
         Me.nodeLayer.IsVisible = True
 
         ' Fits the view to the edges of the mesh.
-        Me.mapMain.ViewExtents = CType(edgeLayer, FeatureLayer).Extent
+        Me.mapMain.ViewExtents = edgeLayer.Extent
 
         Me.mapMain.Layers.ResumeEvents()
         Me.mapMain.MapFrame.ResumeEvents()
         Me.mapMain.ResumeLayout()
 
-        msg = "Nodes: " & CType(TIN, topology.DoublyConnectedEdgeList).numNodes.ToString
-        msg &= vbCrLf & "Index Mode: " & CType(TIN, topology.DoublyConnectedEdgeList).edgeFS.IndexMode.ToString
+        msg = "Nodes: " & TIN.numNodes.ToString
+        msg &= vbCrLf & "Index Mode: " & TIN.edgeFS.IndexMode.ToString
         lblStatus.Text = msg
     End Sub
     Private Sub loadTinFromShapefile()
@@ -143,7 +143,7 @@ Public Class Test_FeatureClassEdit
         determineMouseMode()
     End Sub
     Private Sub btnZoomAll_Click(sender As Object, e As EventArgs) Handles btnZoomAll.Click
-        mapMain.ViewExtents = CType(TIN, topology.DoublyConnectedEdgeList).edgeFS.Extent
+        mapMain.ViewExtents = TIN.edgeFS.Extent
     End Sub
     Private Sub btnLoadTIN_Click(sender As Object, e As EventArgs) Handles btnLoadTIN.Click
         loadTinFromShapefile()
@@ -252,12 +252,12 @@ Public Class Test_FeatureClassEdit
             Else
                 'consider moved node(s)
                 Dim C As Coordinate
-                C = CType(TIN, topology.DoublyConnectedEdgeList).nodeCoordinate(nodeID)
+                C = TIN.nodeCoordinate(nodeID)
                 rgn.ExpandToInclude(C.X, C.Y)
-                For Each eID As Integer In CType(TIN, topology.DoublyConnectedEdgeList).nodeEdgeIDs(nodeID)
+                For Each eID As Integer In TIN.nodeEdgeIDs(nodeID)
                     Dim otherNodeID As Integer
-                    otherNodeID = CType(TIN, topology.DoublyConnectedEdgeList).otherNode(nodeID, eID)
-                    C = CType(TIN, topology.DoublyConnectedEdgeList).nodeCoordinate(otherNodeID)
+                    otherNodeID = TIN.otherNode(nodeID, eID)
+                    C = TIN.nodeCoordinate(otherNodeID)
                     rgn.ExpandToInclude(C.X, C.Y)
                 Next
                 Return rgn

@@ -160,7 +160,7 @@ Public Class frmOptions
     Private Sub txtMinShapeMetric_Validated(sender As Object, e As System.EventArgs) Handles txtMinShapeMetric.Validated
         Dim valid As Boolean = True
         If IsNumeric(txtMinShapeMetric.Text) Then
-            Dim thisField As Double = CDbl(Val(txtMinShapeMetric.Text))
+            Dim thisField As Double = Val(txtMinShapeMetric.Text)
             If thisField <= 0 Then
                 valid = False
             End If
@@ -173,7 +173,7 @@ Public Class frmOptions
         If valid = False Then
             txtMinShapeMetric.Text = Str(minShapeMetric)
         Else
-            minShapeMetric = CDbl(Val(txtMinShapeMetric.Text))
+            minShapeMetric = Val(txtMinShapeMetric.Text)
         End If
     End Sub
 
