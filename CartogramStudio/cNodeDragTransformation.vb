@@ -49,8 +49,7 @@ Public Class cNodeDragTransformation
     Private Function nearestNodeID(loc As geoPoint) As Integer
         Dim nearestIndexNode = cIndex.nearestNodeID(loc.X, loc.Y, False)
         ' UserIndex holds the TIN node ID stored by setCartogram, not the index's own node number.
-        Dim nodeID As Integer = cIndex.nodeInformation(nearestIndexNode).UserIndex
-        Return nodeID
+        Return cIndex.nodeInformation(nearestIndexNode).UserIndex
     End Function
 
     ''' <summary>
