@@ -239,10 +239,10 @@ Public Class frmMeshMaker
         CType(mapCreate.MapFrame, IGroup).SuspendEvents()
         Dim nIDs As List(Of Integer) = sequenceVector(TIN.numNodes).ToList
         nIDs = cTINUtils.filterNodesByConstraint(TIN, False, nIDs, PT, 100)
-        Dim edgesChanged As Integer = cTINUtils.smoothNodes(TIN, nIDs, eSmoothFunc.random, PT, 10)
+        Dim nodesSmoothed As Integer = cTINUtils.smoothNodes(TIN, nIDs, eSmoothFunc.random, PT, 10)
         CType(mapCreate.MapFrame, IGroup).ResumeEvents()
         updateNodeEdgeTriangleCounts()
-        lblLastActionReport.Text = Str(edgesChanged) & " nodes smoothed."
+        lblLastActionReport.Text = Str(nodesSmoothed) & " nodes smoothed."
 
     End Sub
     Private Sub btnAutoFlip_Click(sender As Object, e As EventArgs) Handles btnAutoFlip.Click
