@@ -82,8 +82,8 @@ Public Class cNudgeTransformation
             If Not srcNodes Is Nothing AndAlso Not trgNodes Is Nothing Then
                 Dim srcCoordList As New List(Of Coordinate)
                 Dim trgCoordList As New List(Of Coordinate)
-                Dim yellowLineCoordList As New List(Of Coordinate)
-                Dim redLineCoordList As New List(Of Coordinate)
+                Dim ccwArcCoordList As New List(Of Coordinate)
+                Dim cwArcCoordList As New List(Of Coordinate)
                 ' Covers only the n + 2 chord nodes; the arc nodes are drawn through the outline
                 ' lines below.
                 For i As Integer = 0 To n + 1
@@ -92,27 +92,27 @@ Public Class cNudgeTransformation
                     Dim curTrgNode = trgNodes(i)
                     trgCoordList.Add(New Coordinate(curTrgNode.X, curTrgNode.Y))
                 Next
-                yellowLineCoordList.Add(New Coordinate(srcNodes(0).X, srcNodes(0).Y))
-                redLineCoordList.Add(New Coordinate(srcNodes(0).X, srcNodes(0).Y))
+                ccwArcCoordList.Add(New Coordinate(srcNodes(0).X, srcNodes(0).Y))
+                cwArcCoordList.Add(New Coordinate(srcNodes(0).X, srcNodes(0).Y))
                 ' Each outline starts at chord end 0, passes the n + 1 nodes of one arc in order
                 ' and closes at chord end n + 1.
                 For k As Integer = 0 To n
-                    Dim nextYellow As geoPoint = srcNodes(n + 2 + k)
-                    Dim nextRed As geoPoint = srcNodes(2 * n + 3 + k)
-                    yellowLineCoordList.Add(New Coordinate(nextYellow.X, nextYellow.Y))
-                    redLineCoordList.Add(New Coordinate(nextRed.X, nextRed.Y))
+                    Dim nextCcwNode As geoPoint = srcNodes(n + 2 + k)
+                    Dim nextCwNode As geoPoint = srcNodes(2 * n + 3 + k)
+                    ccwArcCoordList.Add(New Coordinate(nextCcwNode.X, nextCcwNode.Y))
+                    cwArcCoordList.Add(New Coordinate(nextCwNode.X, nextCwNode.Y))
                 Next
-                yellowLineCoordList.Add(New Coordinate(srcNodes(n + 1).X, srcNodes(n + 1).Y))
-                redLineCoordList.Add(New Coordinate(srcNodes(n + 1).X, srcNodes(n + 1).Y))
+                ccwArcCoordList.Add(New Coordinate(srcNodes(n + 1).X, srcNodes(n + 1).Y))
+                cwArcCoordList.Add(New Coordinate(srcNodes(n + 1).X, srcNodes(n + 1).Y))
                 '_/_/_/ Draw.
                 Dim srcFeat As New Feature(FeatureType.Line, srcCoordList)
                 Dim trgFeat As New Feature(FeatureType.Line, trgCoordList)
-                Dim yellowLineFeat As New Feature(FeatureType.Line, yellowLineCoordList)
-                Dim redLineFeat As New Feature(FeatureType.Line, redLineCoordList)
+                Dim ccwArcFeat As New Feature(FeatureType.Line, ccwArcCoordList)
+                Dim cwArcFeat As New Feature(FeatureType.Line, cwArcCoordList)
                 outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, srcFeat, Color.Red, Color.Red, 3, DashStyle.Dot, False))
                 outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, trgFeat, Color.Red, Color.Red, 3, DashStyle.Solid, False))
-                outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, yellowLineFeat, Color.Black, Color.Black, 3, DashStyle.Solid, False))
-                outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, redLineFeat, Color.Black, Color.Black, 3, DashStyle.Solid, False))
+                outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, ccwArcFeat, Color.Black, Color.Black, 3, DashStyle.Solid, False))
+                outList.Add(New frmCartogramStudio.cDrawObj(-1, pDrawMap, cwArcFeat, Color.Black, Color.Black, 3, DashStyle.Solid, False))
             End If
 
             '_/_/_/ Draw the 'To' point.
