@@ -49,8 +49,7 @@ Public Class cNodeDragTransformation
     Private Function nearestNodeID(loc As geoPoint) As Integer
         Dim nearestIndexNode = cIndex.nearestNodeID(loc.X, loc.Y, False)
         ' UserIndex holds the TIN node ID stored by setCartogram, not the index's own node number.
-        Dim nodeID As Integer = cIndex.nodeInformation(nearestIndexNode).UserIndex
-        Return nodeID
+        Return cIndex.nodeInformation(nearestIndexNode).UserIndex
     End Function
 
     ''' <summary>
@@ -111,8 +110,8 @@ Public Class cNodeDragTransformation
                     Dim nextcoordinate As geoPoint = spoke(i)
                     Dim nextco As New DotSpatial.Topology.Coordinate(nextcoordinate.X, nextcoordinate.Y)
                     Dim fNewEdge As New DotSpatial.Data.Feature(DotSpatial.Topology.FeatureType.Line, {currentco, nextco})
-                    Dim DOnode As New frmCartogramStudio.cDrawObj(-1, map, fNewEdge, Color.Red, Color.Red, 3, Drawing2D.DashStyle.Solid, False)
-                    result.Add(DOnode)
+                    Dim DOedge As New frmCartogramStudio.cDrawObj(-1, map, fNewEdge, Color.Red, Color.Red, 3, Drawing2D.DashStyle.Solid, False)
+                    result.Add(DOedge)
                     Dim fNewVertex As New DotSpatial.Data.Feature(nextco)
                     Dim DOVertex As New frmCartogramStudio.cDrawObj(-1, map, fNewVertex, Color.Gray, Color.Gray, 7, Drawing2D.DashStyle.Solid, False)
                     result.Add(DOVertex)
