@@ -166,7 +166,7 @@ Partial Public Class frmSimplification
 
     Private Sub mapMain_MouseDown(sender As Object, e As MouseEventArgs) Handles mapMain.MouseDown
         '   Deselect all if click on the background (Not shift-click or control-Click)
-        If Not (mapMain.FunctionMode = CType(4, FunctionMode)) Then Return
+        If Not (mapMain.FunctionMode = FunctionMode.Select) Then Return
         If smplEdgeLayer Is Nothing Then Return
         If (ModifierKeys And (Keys.Shift Or Keys.Control)) <> Keys.None Then Return
 
