@@ -521,12 +521,12 @@ Partial Public Class frmSimplification
             '   Simplify SELECTED features only
             For Each feat In tgtFeats
                 Dim fid = feat.Fid
-                Dim simpFeat = origEdgeLayer.DataSet.GetFeature(fid)
+                Dim origFeat = origEdgeLayer.DataSet.GetFeature(fid)
 
                 Dim isPolyEdge As Boolean
 
-                Dim firstPt = simpFeat.Coordinates(0)
-                Dim lastPt = simpFeat.Coordinates(simpFeat.NumPoints - 1)
+                Dim firstPt = origFeat.Coordinates(0)
+                Dim lastPt = origFeat.Coordinates(origFeat.NumPoints - 1)
                 ' A feature whose first and last coordinates coincide is treated as a closed
                 ' polygon edge and keeps more vertices (minPolyPts).
                 If firstPt.X = lastPt.X And firstPt.Y = lastPt.Y Then isPolyEdge = True Else isPolyEdge = False
@@ -678,7 +678,7 @@ Partial Public Class frmSimplification
         Dim newNV = 0
         For Each mapFeat In afList
             Dim fid = mapFeat.Fid
-            Dim simpFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
+            Dim origFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
 
 
             Dim newCaList = SimplifiedLine(ST(fid), nodeIDList(fid))
@@ -689,7 +689,7 @@ Partial Public Class frmSimplification
                 mapFeat.UpdateEnvelope()
             End If
 
-            prevNV += CType(simpFeat, Feature).Coordinates.Count
+            prevNV += origFeat.Coordinates.Count
             newNV += mapFeat.Coordinates.Count
         Next
 
@@ -726,7 +726,7 @@ Partial Public Class frmSimplification
 
             For Each feat In tgtFeats
                 Dim fid = feat.Fid
-                Dim simpFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
+                Dim origFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
 
                 Dim stForFeat = ST(fid)
                 ' This undoes the scaling applied when the tolerance list was built. With
