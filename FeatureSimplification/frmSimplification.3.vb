@@ -67,15 +67,15 @@ Partial Public Class frmSimplification
                 dgvErrorMetrics.Rows(fx).Cells("colState").Value = simpState(fid).ToString
 
                 '   Now add metrics
-                For Each metricTriple In metrics
+                For Each metric In metrics
                     ' Item4 marks a metric that is always computed. Other metrics show "-" until
                     ' the selection is small enough or the calculation is forced.
-                    If metricTriple.Item4 Or totalNumVertices < expensiveCalcVertexLimit Or forceCalculation Then
+                    If metric.Item4 Or totalNumVertices < expensiveCalcVertexLimit Or forceCalculation Then
                         ' The cell name comes from getColumnName, so it must match the grid's
                         ' designer column names.
-                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metricTriple.Item1)).Value = metricTriple.Item3(origFeat, simpFeat, allMetricData).ToString("F2")
+                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metric.Item1)).Value = metric.Item3(origFeat, simpFeat, allMetricData).ToString("F2")
                     Else
-                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metricTriple.Item1)).Value = "-"
+                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metric.Item1)).Value = "-"
                     End If
                 Next
 
