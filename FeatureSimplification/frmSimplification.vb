@@ -80,10 +80,10 @@ Partial Public Class frmSimplification
     Private expensiveCalcVertexLimit As Integer = 500
 
     ''' <summary>
-    ''' Named tuple elements are read as name, id, Function_ and rescale; the trailing underscore is
+    ''' Named tuple elements are read as name, target, Function_ and alwaysComputed; the trailing underscore is
     ''' needed because Function is a reserved word in Visual Basic.
     ''' </summary>
-    Private metrics As New List(Of (name As String, id As Integer, Function_ As metFunc, rescale As Boolean))
+    Private metrics As New List(Of (name As String, target As Integer, Function_ As metFunc, alwaysComputed As Boolean))
     Private metCols As New List(Of DataGridViewTextBoxColumn)
     Private metUDs As New List(Of NumericUpDown)
 
