@@ -89,9 +89,9 @@ Partial Public Class frmSimplification
         mapMain.Layers.SuspendEvents()
         FS.Features.SuspendEvents()
         Dim selFeats As List(Of IFeature) = Nothing
-        Dim totalArea As Double
-        Dim totalPerim As Integer
-        Call getSelectionInfo(selFeats, totalArea, totalPerim)
+        Dim tolerance As Double
+        Dim numVerts As Integer
+        Call getSelectionInfo(selFeats, tolerance, numVerts)
 
         If selFeats.Count <> 1 Then
             MsgBox("Exactly one feature must be selected.")
