@@ -295,8 +295,8 @@ Partial Public Class frmSimplification
             If selFeats.Count > 0 Then
 
                 '   Find the maximum ST node value over all selected features
-                Dim firstFeat = selFeats(0).Fid
-                Dim firstTolerance As Double = ST(firstFeat).Last.d
+                Dim firstFid = selFeats(0).Fid
+                Dim firstTolerance As Double = ST(firstFid).Last.d
 
                 Dim totalNumVertices As Integer = 0
 
