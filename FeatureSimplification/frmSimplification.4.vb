@@ -123,11 +123,11 @@ Partial Public Class frmSimplification
 
         For i = 1 To lineNodeIDs.Count - 2
             If isCollapsible(tree, lineNodeIDs, i) Then
-                Dim π1 As modSegmentCollapse.simpleTreeNode = tree(lineNodeIDs(i))
-                Dim π2 As modSegmentCollapse.simpleTreeNode = tree(lineNodeIDs(i + 1))
+                Dim node1 As modSegmentCollapse.simpleTreeNode = tree(lineNodeIDs(i))
+                Dim node2 As modSegmentCollapse.simpleTreeNode = tree(lineNodeIDs(i + 1))
                 ' The triangle at node i is drawn as the segment from node i to node i+1. With
                 ' fewer than three nodes the loop does not run and the list stays empty.
-                Dim lineGr As New LineGraphic(featID, π1.realXY, π2.realXY, System.Drawing.Color.DarkOrange, 3)
+                Dim lineGr As New LineGraphic(featID, node1.realXY, node2.realXY, System.Drawing.Color.DarkOrange, 3)
                 out.Add(lineGr)
             End If
         Next
@@ -150,18 +150,18 @@ Partial Public Class frmSimplification
         Else
             For i = 1 To lineNodeIDs.Count - 2 'do not include end points
                 Dim nodeIDi As Integer = lineNodeIDs(i)
-                Dim π0 = tree(nodeIDi)
+                Dim node = tree(nodeIDi)
                 ' A node whose ID exceeds both neighbours' IDs is expandable, the same test as in
                 ' expandableNodePositions. For IDs [0, 7, 3, 9, 2], positions 1 and 3 are maxima
                 ' and position 2 is a minimum.
                 If lineNodeIDs(i) > lineNodeIDs(i - 1) AndAlso lineNodeIDs(i) > lineNodeIDs(i + 1) Then
-                    Dim itemGr As New PointGraphic(featID, π0.realXY, System.Drawing.Color.Black, System.Drawing.Color.SeaGreen, 5)
+                    Dim itemGr As New PointGraphic(featID, node.realXY, System.Drawing.Color.Black, System.Drawing.Color.SeaGreen, 5)
                     out.Add(itemGr)  'draw point to screen
                 ElseIf lineNodeIDs(i) < lineNodeIDs(i - 1) AndAlso lineNodeIDs(i) < lineNodeIDs(i + 1) Then
-                    Dim itemGr As New PointGraphic(featID, π0.realXY, System.Drawing.Color.Black, System.Drawing.Color.PaleVioletRed, 4)
+                    Dim itemGr As New PointGraphic(featID, node.realXY, System.Drawing.Color.Black, System.Drawing.Color.PaleVioletRed, 4)
                     out.Add(itemGr)
                 Else
-                    Dim itemGr As New PointGraphic(featID, π0.realXY, System.Drawing.Color.DarkGray, System.Drawing.Color.DarkGray, 3)
+                    Dim itemGr As New PointGraphic(featID, node.realXY, System.Drawing.Color.DarkGray, System.Drawing.Color.DarkGray, 3)
                     out.Add(itemGr)
                 End If
             Next i
