@@ -195,8 +195,8 @@ Partial Public Class frmSimplification
         Dim height1 As Double = height0 * newScaleFact
         Dim xChange As Double = (width1 - width0) / 2
         Dim yChange As Double = (height1 - height0) / 2
-        Dim newExtent As Extent = mapMain.ViewExtents
-        Dim view1 As New Extent(newExtent.MinX - xChange, newExtent.MinY - yChange, newExtent.MaxX + xChange, newExtent.MaxY + yChange)
+        Dim view0 As Extent = mapMain.ViewExtents
+        Dim view1 As New Extent(view0.MinX - xChange, view0.MinY - yChange, view0.MaxX + xChange, view0.MaxY + yChange)
         Dim boxCoords As New List(Of Coordinate)
         boxCoords.Add(New Coordinate(view1.MinX, view1.MinY))
         boxCoords.Add(New Coordinate(view1.MinX, view1.MaxY))
