@@ -292,10 +292,10 @@ Public Module scGeomUtils
             Dim newPreservationPoint2 As geoPoint = BKGeom.addVectors(D, Bpt)
             ' This centres the new segment on the base. Example: BmC 3 and bc 1 give fractions 1/3
             ' and 2/3.
-            Dim someX As Double = (1 - (bc / BmC)) / 2
-            Dim someY As Double = 1 - someX
-            Dim newB As geoPoint = BKGeom.moveAlongLine(newpreservationPoint1, newPreservationPoint2, someX)
-            Dim newC As geoPoint = BKGeom.moveAlongLine(newpreservationPoint1, newPreservationPoint2, someY)
+            Dim fracB As Double = (1 - (bc / BmC)) / 2
+            Dim fracC As Double = 1 - fracB
+            Dim newB As geoPoint = BKGeom.moveAlongLine(newpreservationPoint1, newPreservationPoint2, fracB)
+            Dim newC As geoPoint = BKGeom.moveAlongLine(newpreservationPoint1, newPreservationPoint2, fracC)
             polygonArea({A, newB, newC, D})
             Return {newB, newC}
         End If
