@@ -67,15 +67,15 @@ Partial Public Class frmSimplification
                 dgvErrorMetrics.Rows(fx).Cells("colState").Value = simpState(fid).ToString
 
                 '   Now add metrics
-                For Each metricTriple In metrics
+                For Each metric In metrics
                     ' Item4 marks a metric that is always computed. Other metrics show "-" until
                     ' the selection is small enough or the calculation is forced.
-                    If metricTriple.Item4 Or totalNumVertices < expensiveCalcVertexLimit Or forceCalculation Then
+                    If metric.Item4 Or totalNumVertices < expensiveCalcVertexLimit Or forceCalculation Then
                         ' The cell name comes from getColumnName, so it must match the grid's
                         ' designer column names.
-                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metricTriple.Item1)).Value = metricTriple.Item3(origFeat, simpFeat, allMetricData).ToString("F2")
+                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metric.Item1)).Value = metric.Item3(origFeat, simpFeat, allMetricData).ToString("F2")
                     Else
-                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metricTriple.Item1)).Value = "-"
+                        dgvErrorMetrics.Rows(fx).Cells(getColumnName(metric.Item1)).Value = "-"
                     End If
                 Next
 
@@ -166,7 +166,7 @@ Partial Public Class frmSimplification
 
     Private Sub mapMain_MouseDown(sender As Object, e As MouseEventArgs) Handles mapMain.MouseDown
         '   Deselect all if click on the background (Not shift-click or control-Click)
-        If Not (mapMain.FunctionMode = CType(4, FunctionMode)) Then Return
+        If Not (mapMain.FunctionMode = FunctionMode.Select) Then Return
         If smplEdgeLayer Is Nothing Then Return
         If (ModifierKeys And (Keys.Shift Or Keys.Control)) <> Keys.None Then Return
 
@@ -295,8 +295,8 @@ Partial Public Class frmSimplification
             If selFeats.Count > 0 Then
 
                 '   Find the maximum ST node value over all selected features
-                Dim firstFeat = selFeats(0).Fid
-                Dim firstTolerance As Double = ST(firstFeat).Last.d
+                Dim firstFid = selFeats(0).Fid
+                Dim firstTolerance As Double = ST(firstFid).Last.d
 
                 Dim totalNumVertices As Integer = 0
 
@@ -521,12 +521,12 @@ Partial Public Class frmSimplification
             '   Simplify SELECTED features only
             For Each feat In tgtFeats
                 Dim fid = feat.Fid
-                Dim simpFeat = origEdgeLayer.DataSet.GetFeature(fid)
+                Dim origFeat = origEdgeLayer.DataSet.GetFeature(fid)
 
                 Dim isPolyEdge As Boolean
 
-                Dim firstPt = simpFeat.Coordinates(0)
-                Dim lastPt = simpFeat.Coordinates(simpFeat.NumPoints - 1)
+                Dim firstPt = origFeat.Coordinates(0)
+                Dim lastPt = origFeat.Coordinates(origFeat.NumPoints - 1)
                 ' A feature whose first and last coordinates coincide is treated as a closed
                 ' polygon edge and keeps more vertices (minPolyPts).
                 If firstPt.X = lastPt.X And firstPt.Y = lastPt.Y Then isPolyEdge = True Else isPolyEdge = False
@@ -678,7 +678,7 @@ Partial Public Class frmSimplification
         Dim newNV = 0
         For Each mapFeat In afList
             Dim fid = mapFeat.Fid
-            Dim simpFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
+            Dim origFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
 
 
             Dim newCaList = SimplifiedLine(ST(fid), nodeIDList(fid))
@@ -689,7 +689,7 @@ Partial Public Class frmSimplification
                 mapFeat.UpdateEnvelope()
             End If
 
-            prevNV += CType(simpFeat, Feature).Coordinates.Count
+            prevNV += origFeat.Coordinates.Count
             newNV += mapFeat.Coordinates.Count
         Next
 
@@ -726,7 +726,7 @@ Partial Public Class frmSimplification
 
             For Each feat In tgtFeats
                 Dim fid = feat.Fid
-                Dim simpFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
+                Dim origFeat = CType(origEdgeLayer.DataSet.GetFeature(fid), Feature)
 
                 Dim stForFeat = ST(fid)
                 ' This undoes the scaling applied when the tolerance list was built. With
