@@ -83,8 +83,9 @@ Namespace Cartography
             Dim X As Double = XYZ(0), Y As Double = XYZ(1), Z As Double = XYZ(2)
             ' u' and v' chromaticity. All-zero XYZ (black, whose L is 0) would make these 0/0,
             ' so they are taken as 0 there.
-            Dim U As Double = If(X + 15 * Y + 3 * Z = 0, 0, 4 * X / (X + 15 * Y + 3 * Z))
-            Dim V As Double = If(X + 15 * Y + 3 * Z = 0, 0, 9 * Y / (X + 15 * Y + 3 * Z))
+            Dim uvDenominator As Double = X + 15 * Y + 3 * Z
+            Dim U As Double = If(uvDenominator = 0, 0, 4 * X / uvDenominator)
+            Dim V As Double = If(uvDenominator = 0, 0, 9 * Y / uvDenominator)
 
             Dim Ys As Double = Y / 100
             If (Ys > 0.008856) Then
