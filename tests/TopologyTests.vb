@@ -716,6 +716,24 @@ Public Class TopologyCartogramTests
         Assert.Equal({-1, -1, 1, 1}, ends.Concat({C.mapTIN.FromNode(E), C.mapTIN.ToNode(E)}).Select(Function(n) C.nodeSurplus(n)))
     End Sub
 
+    ''' <summary>
+    ''' The pattern-A chain stops at the hull, where an edge has a triangle on one side only: from
+    ''' a hull edge it finds no pattern, and after a seed flip it flips the edges along row 2 up to
+    ''' the hull edge on the right.
+    ''' </summary>
+    <Fact>
+    Public Sub flipPatternChainStopsAtTheHull()
+        Dim C As cCartogram = gridCartogram()
+        Dim T As cTriangularNetwork = C.mapTIN
+        Dim rowEdge = Function(x As Double) T.sharedEdge_nodes(nodeAt(T, x, Y(2)), nodeAt(T, x + 10, Y(1)))
+        Dim hullEdge As Integer = T.sharedEdge_nodes(nodeAt(T, 108, Y(2)), nodeAt(T, 108, Y(1)))
+        Assert.Equal("unable to find flip pattern", C.FlipPatternAExtended(hullEdge))
+        Assert.Equal("success", C.flipCartogramEdge(rowEdge(18)))
+        Assert.Equal("success - last edge flipped: " & hullEdge, C.FlipPatternAExtended(rowEdge(38)))
+        Assert.Equal({-1, -1, -1}, {38, 58, 78}.Select(rowEdge))
+        Assert.Null(cTINUtils.checkTopology(T))
+    End Sub
+
     <Fact>
     Public Sub meshMakerExportOpensInTheStudioAndKeepsItsMoves()
         ' Mesh Maker: a constrained mesh of the districts, exported as New cCartogram(TIN, TIN).

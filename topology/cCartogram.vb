@@ -2912,6 +2912,7 @@ Public Class cCartogram
         ' the one checked last wins. Returns -1 when the pattern does not hold or when the next
         ' triangle is outside the mesh.
         Dim cart As cTriangularNetwork = mapTIN
+        If cart.rightNode(EdgeID) = -1 Or cart.leftNode(EdgeID) = -1 Then Return -1
         Dim aNode As Integer = -1
         Dim dNode As Integer = -1
         Dim aPolyNode As Integer = -1
